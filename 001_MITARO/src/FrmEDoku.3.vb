@@ -71,7 +71,7 @@ Partial Public Class FrmEDoku
         mnuTermineUeberwachen.Checked = My.Settings.EDokuTermineUeberwachen
         mniAnsichtTTS.Checked = My.Settings.EDokuTTS
     End Sub
-    Private Sub FrmEDoku_FormClosing(sender As Object, e As FormClosingEventArgs)
+    Private Sub FrmEDoku_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         Try
             ' While an operation is active, type 90 with "-" is sent before leaving. DoEvents lets
             ' pending events run before the connections are dropped below.
@@ -132,7 +132,7 @@ Partial Public Class FrmEDoku
             ErrLogWrite("EDokuClosing:" & ex.ToString & "/" & If(ex.InnerException IsNot Nothing, ex.InnerException.Message, ""))
         End Try
     End Sub
-    Private Sub FrmEDoku_Load(sender As Object, e As System.EventArgs)
+    Private Sub FrmEDoku_Load(sender As Object, e As System.EventArgs) Handles Me.Load
         Application.DoEvents()
         Me.Refresh()
 
@@ -243,7 +243,7 @@ Partial Public Class FrmEDoku
     ''' <summary>
     ''' Enter moves on to the next control like Tab.
     ''' </summary>
-    Private Sub cmbtxtEnterAsTab_KeyDown(sender As Object, e As KeyEventArgs)
+    Private Sub cmbtxtEnterAsTab_KeyDown(sender As Object, e As KeyEventArgs) Handles cmbMeldungTyp.KeyDown, cmbMeldungSender.KeyDown, cmbMeldungEmpf.KeyDown, cmbMeldungAbschnitt.KeyDown
         If e.KeyCode = Keys.Enter Then
             Me.SelectNextControl(Me.ActiveControl, True, True, True, True)
         End If
@@ -254,7 +254,7 @@ Partial Public Class FrmEDoku
 
 #Region "Update Einsatzdaten"
 
-    Private Sub cmbStichwort_Leave(sender As Object, e As System.EventArgs)
+    Private Sub cmbStichwort_Leave(sender As Object, e As System.EventArgs) Handles cmbStichwort.Leave
         ' The stored keyword may be shown as "Text*ID". That form counts as unchanged and is not
         ' sent again.
         If cmbStichwort.Text <> EDAkt.StichwortText And cmbStichwort.Text <> EDAkt.StichwortText & "*" & EDAkt.StichwortID Then
@@ -264,7 +264,7 @@ Partial Public Class FrmEDoku
             SendeUpdate(15, EDAkt.StichwortText)
         End If
     End Sub
-    Private Sub cmbOrt_Leave(sender As Object, e As System.EventArgs)
+    Private Sub cmbOrt_Leave(sender As Object, e As System.EventArgs) Handles cmbOrt.Leave
         ' A blank entry falls back to the stored place, so clearing the field never sends an empty
         ' place.
         If cmbOrt.Text.Trim = "" Then cmbOrt.Text = EDAkt.Ort
@@ -306,7 +306,7 @@ Partial Public Class FrmEDoku
             Cursor.Current = Cursors.Default
         End If
     End Sub
-    Private Sub cmbStrasse_Leave(sender As Object, e As System.EventArgs)
+    Private Sub cmbStrasse_Leave(sender As Object, e As System.EventArgs) Handles cmbStrasse.Leave
         If cmbStrasse.Text.Trim = "" Then cmbStrasse.Text = EDAkt.Strasse
 
         If cmbStrasse.Text <> EDAkt.Strasse Then
@@ -345,7 +345,7 @@ Partial Public Class FrmEDoku
             Cursor.Current = Cursors.Default
         End If
     End Sub
-    Private Sub txtHausnr_Leave(sender As Object, e As System.EventArgs)
+    Private Sub txtHausnr_Leave(sender As Object, e As System.EventArgs) Handles txtHausnr.Leave
         If txtHausnr.Text <> EDAkt.Hausnummer Then
             txtHausnr.Text = DelimX(txtHausnr.Text)
             EDAkt.Hausnummer = txtHausnr.Text.Trim
@@ -353,7 +353,7 @@ Partial Public Class FrmEDoku
             SendeUpdate(13)
         End If
     End Sub
-    Private Sub cmbInfo_Leave(sender As Object, e As System.EventArgs)
+    Private Sub cmbInfo_Leave(sender As Object, e As System.EventArgs) Handles cmbInfo.Leave
         If cmbInfo.Text <> EDAkt.Text Then
             EDAkt.Text = cmbInfo.Text.Trim
             EDUpdatesZuSenden = EDUpdatesZuSenden & "#14#"
@@ -361,7 +361,7 @@ Partial Public Class FrmEDoku
         End If
     End Sub
 
-    Private Sub txtZeitBeginn_Leave(sender As Object, e As System.EventArgs)
+    Private Sub txtZeitBeginn_Leave(sender As Object, e As System.EventArgs) Handles txtZeitBeginn.Leave
         ' Compared in the display format "dd.MM.yy HH:mm", e.g. "05.03.24 14:30", and parsed as
         ' de-DE. Text that cannot be parsed is replaced by the stored time.
         If txtZeitBeginn.Text <> EDAkt.ZeitBeginn.ToString("dd.MM.yy HH:mm") Then
@@ -375,7 +375,7 @@ Partial Public Class FrmEDoku
             End Try
         End If
     End Sub
-    Private Sub txtZeitEnde_Leave(sender As Object, e As System.EventArgs)
+    Private Sub txtZeitEnde_Leave(sender As Object, e As System.EventArgs) Handles txtZeitEnde.Leave
         ' An empty field is not parsed. It is handled as "delete end time" below.
         If txtZeitEnde.Text <> EDAkt.ZeitEnde.ToString("dd.MM.yy HH:mm") And txtZeitEnde.Text.Trim <> "" Then
             Try
@@ -459,7 +459,7 @@ Partial Public Class FrmEDoku
     ''' tick on top of it. It is switched back on at the end with a 5000 ms interval even after an
     ''' exception, because the Catch does not leave the method.
     ''' </summary>
-    Private Sub TimerCheckConnect_Tick(sender As Object, e As EventArgs)
+    Private Sub TimerCheckConnect_Tick(sender As Object, e As EventArgs) Handles TimerCheckConnect.Tick
         TimerCheckConnect.Enabled = False
         Try
             If IsNothing(cl) Then cl = New TCPClientAHK
@@ -591,10 +591,10 @@ Partial Public Class FrmEDoku
 #End Region
 
 #Region "Personal/Einheit"
-    Private Sub btnMeldungAdd_Click(sender As Object, e As EventArgs)
+    Private Sub btnMeldungAdd_Click(sender As Object, e As EventArgs) Handles btnMeldungAdd.Click
         MeldungAdd()
     End Sub
-    Private Sub cmbMeldungText_KeyDown(sender As Object, e As KeyEventArgs)
+    Private Sub cmbMeldungText_KeyDown(sender As Object, e As KeyEventArgs) Handles cmbMeldungText.KeyDown
         ' Key value 13 is Enter.
         If e.KeyValue = 13 Then
             'Enter

@@ -16,7 +16,7 @@ Partial Public Class FrmEDoku
     Friend WithEvents lblStatus As System.Windows.Forms.Label
     Friend WithEvents TimerDelayRefresh As System.Windows.Forms.Timer
 
-    Private Sub cmbMeldungSender_Leave(sender As Object, e As EventArgs)
+    Private Sub cmbMeldungSender_Leave(sender As Object, e As EventArgs) Handles cmbMeldungSender.Leave
         If cmbMeldungSender.Text <> TempMeldText Then
             Dim strEinheitSender As String = ""
             Dim strEinheitEmpf As String = ""
@@ -67,7 +67,7 @@ Partial Public Class FrmEDoku
         End If
     End Sub
 
-    Private Sub cmbMeldungEmpf_Enter(sender As Object, e As EventArgs)
+    Private Sub cmbMeldungEmpf_Enter(sender As Object, e As EventArgs) Handles cmbMeldungEmpf.Enter
         TempMeldText = cmbMeldungEmpf.Text
     End Sub
 
@@ -75,7 +75,7 @@ Partial Public Class FrmEDoku
     ''' Mirror of cmbMeldungSender_Leave with the roles swapped. The recipient's section is set
     ''' first, and the sender's section replaces it only when the recipient is in section 0.
     ''' </summary>
-    Private Sub cmbMeldungEmpf_Leave(sender As Object, e As EventArgs)
+    Private Sub cmbMeldungEmpf_Leave(sender As Object, e As EventArgs) Handles cmbMeldungEmpf.Leave
         If cmbMeldungEmpf.Text <> TempMeldText Then
             Dim strEinheitSender As String = ""
             Dim strEinheitEmpf As String = ""
@@ -113,15 +113,15 @@ Partial Public Class FrmEDoku
         End If
     End Sub
 
-    Private Sub chkAbschnitt_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub chkAbschnitt_CheckedChanged(sender As Object, e As EventArgs) Handles chkAbschnitt0.CheckedChanged, chkAbschnitt1.CheckedChanged, chkAbschnitt2.CheckedChanged, chkAbschnitt3.CheckedChanged, chkAbschnitt4.CheckedChanged
         MeldungenRefresh()
     End Sub
 
-    Private Sub lblStatus_Click(sender As Object, e As EventArgs)
+    Private Sub lblStatus_Click(sender As Object, e As EventArgs) Handles lblStatus.Click
         lblStatus.Text = ""
     End Sub
 
-    Private Sub TimerDelayRefresh_Tick(sender As Object, e As EventArgs)
+    Private Sub TimerDelayRefresh_Tick(sender As Object, e As EventArgs) Handles TimerDelayRefresh.Tick
         ' Disabled before SetzeListen, so each start of the timer triggers exactly one refresh.
         TimerDelayRefresh.Enabled = False
         SetzeListen()
@@ -184,7 +184,7 @@ Partial Public Class FrmEDoku
         End If
     End Sub
 
-    Private Sub mniLoeschen_Click(sender As Object, e As EventArgs)
+    Private Sub mniLoeschen_Click(sender As Object, e As EventArgs) Handles mniLoeschen.Click
         Loeschen()
     End Sub
 
@@ -242,15 +242,15 @@ Partial Public Class FrmEDoku
         End If
     End Sub
 
-    Private Sub mniBearbeiten_Click(sender As Object, e As EventArgs)
+    Private Sub mniBearbeiten_Click(sender As Object, e As EventArgs) Handles mniBearbeiten.Click
         MeldungBearbeiten()
     End Sub
 
-    Private Sub MnuGelöschteMeldungen_Click(sender As Object, e As EventArgs)
+    Private Sub MnuGelöschteMeldungen_Click(sender As Object, e As EventArgs) Handles MnuGelöschteMeldungen.Click
         MeldungenRefresh()
     End Sub
 
-    Private Sub mnuEinsatzExportieren_Click(sender As Object, e As EventArgs)
+    Private Sub mnuEinsatzExportieren_Click(sender As Object, e As EventArgs) Handles mnuEinsatzExportieren.Click
         ' Aktiv = 0 means there is no incident, so nothing is exported.
         If EDAkt.Aktiv = 0 Then Exit Sub
         Dim json As New JavaScriptSerializer
@@ -268,7 +268,7 @@ Partial Public Class FrmEDoku
         FrmEDokuEinsExport.ShowDialog()
     End Sub
 
-    Private Sub mnuEinsatzMail_Click(sender As Object, e As EventArgs)
+    Private Sub mnuEinsatzMail_Click(sender As Object, e As EventArgs) Handles mnuEinsatzMail.Click
         FrmEDokuSendeMail.MailEID = EDAkt.EID
         ' The subject is built from AppVendor and the incident's keyword text in parentheses.
         FrmEDokuSendeMail.txtBetreff.Text = AppVendor.Replace("dravaZa", "e:LION") & " Einsatzinformation (" & EDAkt.StichwortText & ")"
@@ -276,7 +276,7 @@ Partial Public Class FrmEDoku
         FrmEDokuSendeMail.BringToFront()
     End Sub
 
-    Private Sub mnuXMLExport_Click(sender As Object, e As EventArgs)
+    Private Sub mnuXMLExport_Click(sender As Object, e As EventArgs) Handles mnuXMLExport.Click
         If EDAkt.Aktiv = 0 Then Exit Sub
 
         Dim SaveFileDialog1 As SaveFileDialog = New SaveFileDialog()

@@ -214,7 +214,7 @@ Partial Public Class FrmEDoku
             End Try
         End If
     End Sub
-    Private Sub mnuMeldungenSpeichern_Click(sender As Object, e As EventArgs)
+    Private Sub mnuMeldungenSpeichern_Click(sender As Object, e As EventArgs) Handles mnuMeldungenSpeichern.Click
         ' This only works while an incident is active. The proposed file name carries its start
         ' date.
         If EDAkt.Aktiv <> 0 Then

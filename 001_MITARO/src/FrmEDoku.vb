@@ -87,12 +87,12 @@ Partial Public Class FrmEDoku
                                         EListe(i).ZeitBeginn = DateTime.Parse(Trenn2(6).Trim, New Globalization.CultureInfo("de-DE"))
                                         EListe(i).ZeitEnde = DateTime.Parse(Trenn2(7), New Globalization.CultureInfo("de-DE"))
                                         ' The group ID is replaced by the matching group's name.
-                                        ' With no match, the raw ID stays in GrPRI.
+                                        ' With no match, the raw ID stays in GruppePri.
                                         If UBound(Trenn2) > 7 Then
-                                            EListe(i).GrPRI = Trenn2(8)
+                                            EListe(i).GruppePri = Trenn2(8)
                                             For Each g As EDokuGruppenListeClass In GruppenListe
-                                                If g.ID = EListe(i).GrPRI Then
-                                                    EListe(i).GrPRI = g.Name
+                                                If g.ID = EListe(i).GruppePri Then
+                                                    EListe(i).GruppePri = g.Name
                                                     Exit For
                                                 End If
                                             Next

@@ -14,7 +14,7 @@ Partial Public Class FrmTEL_Einsatz
     Friend WithEvents txtMeldenderTelefon As TextBox
     Friend WithEvents txtMeldenderName As TextBox
 
-    Private Sub cmbStrasse_Leave(sender As Object, e As EventArgs)
+    Private Sub cmbStrasse_Leave(sender As Object, e As EventArgs) Handles cmbStrasse.Leave
         ' Me.Tag holds the EID of the edited record. If that record is no longer in EinsatzColl,
         ' the edit is dropped.
         If EinsatzColl.Contains(Me.Tag.ToString) Then
@@ -74,7 +74,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub txtHausnr_Leave(sender As Object, e As EventArgs)
+    Private Sub txtHausnr_Leave(sender As Object, e As EventArgs) Handles txtHausnr.Leave
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim EDL = CType(EinsatzColl.Item(Me.Tag.ToString), EDokuClass)
             If txtHausnr.Text <> EDL.Hausnummer Then
@@ -88,7 +88,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub cmbInfo_Leave(sender As Object, e As EventArgs)
+    Private Sub cmbInfo_Leave(sender As Object, e As EventArgs) Handles cmbInfo.Leave
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim EDL = CType(EinsatzColl.Item(Me.Tag.ToString), EDokuClass)
             If cmbInfo.Text <> EDL.Text Then
@@ -101,7 +101,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub txtZeitBeginn_Leave(sender As Object, e As EventArgs)
+    Private Sub txtZeitBeginn_Leave(sender As Object, e As EventArgs) Handles txtZeitBeginn.Leave
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim EDL = CType(EinsatzColl.Item(Me.Tag.ToString), EDokuClass)
             ' Comparing against the minute format means a text identical to the stored value
@@ -124,7 +124,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub txtZeitEnde_Leave(sender As Object, e As EventArgs)
+    Private Sub txtZeitEnde_Leave(sender As Object, e As EventArgs) Handles txtZeitEnde.Leave
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim EDL = CType(EinsatzColl.Item(Me.Tag.ToString), EDokuClass)
             Dim dt As DateTime
@@ -259,10 +259,10 @@ Partial Public Class FrmTEL_Einsatz
             End If
             If txtZeitEnde.Text.Trim = "" Then
                 txtZeitEnde.Text = ""
-                If EDL.ZeitEnde > EDAkt.ZeitBeginn Then
+                If EDL.ZeitEnde > EDL.ZeitBeginn Then
                     ' Clearing the field writes a fixed past end date into the record and
                     ' broadcasts it. The check above keeps an end that already lies at or before
-                    ' EDAkt.ZeitBeginn from being written and sent again.
+                    ' EDL.ZeitBeginn from being written and sent again.
                     EDL.ZeitEnde = "01.01.2000"
                     EinsatzColl.Remove(EDL.EID)
                     EinsatzColl.Add(EDL, EDL.EID)
@@ -273,7 +273,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub txtMeldenderName_Leave(sender As Object, e As EventArgs)
+    Private Sub txtMeldenderName_Leave(sender As Object, e As EventArgs) Handles txtMeldenderName.Leave, txtMeldenderTelefon.Leave
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim EDL = CType(EinsatzColl.Item(Me.Tag.ToString), EDokuClass)
             ' Name and phone are saved and sent together as one code-103 update, so a change to
@@ -294,7 +294,7 @@ Partial Public Class FrmTEL_Einsatz
     ''' Performs the same end-of-operation steps as txtZeitEnde_Leave, using the current time.
     ''' Changes to either handler must be mirrored in the other.
     ''' </summary>
-    Private Sub btnZeitEndeNow_Click(sender As Object, e As EventArgs)
+    Private Sub btnZeitEndeNow_Click(sender As Object, e As EventArgs) Handles btnZeitEndeNow.Click
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim EDL = CType(EinsatzColl.Item(Me.Tag.ToString), EDokuClass)
             txtZeitEnde.Text = Now.ToString("dd.MM.yy HH:mm")
@@ -398,7 +398,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub txtLage_Leave(sender As Object, e As EventArgs)
+    Private Sub txtLage_Leave(sender As Object, e As EventArgs) Handles txtLage.Leave
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim EDL = CType(EinsatzColl.Item(Me.Tag.ToString), EDokuClass)
             If txtLage.Text <> EDL.Lage Then
@@ -411,7 +411,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub txtMaßnahmen_Leave(sender As Object, e As EventArgs)
+    Private Sub txtMaßnahmen_Leave(sender As Object, e As EventArgs) Handles txtMaßnahmen.Leave
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim EDL = CType(EinsatzColl.Item(Me.Tag.ToString), EDokuClass)
             If txtMaßnahmen.Text <> EDL.Massnahmen Then
@@ -424,7 +424,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub txtEigentümer_Leave(sender As Object, e As EventArgs)
+    Private Sub txtEigentümer_Leave(sender As Object, e As EventArgs) Handles txtEigentümer.Leave
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim EDL = CType(EinsatzColl.Item(Me.Tag.ToString), EDokuClass)
             If txtEigentümer.Text <> EDL.AdrEigentuemer Then
@@ -437,7 +437,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub txtGeschädigter_Leave(sender As Object, e As EventArgs)
+    Private Sub txtGeschädigter_Leave(sender As Object, e As EventArgs) Handles txtGeschädigter.Leave
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim EDL = CType(EinsatzColl.Item(Me.Tag.ToString), EDokuClass)
             If txtGeschädigter.Text <> EDL.AdrGeschaedigter Then
@@ -450,7 +450,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub txtKostenträger_Leave(sender As Object, e As EventArgs)
+    Private Sub txtKostenträger_Leave(sender As Object, e As EventArgs) Handles txtKostenträger.Leave
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim EDL = CType(EinsatzColl.Item(Me.Tag.ToString), EDokuClass)
             If txtKostenträger.Text <> EDL.AdrKostentraeger Then

@@ -69,7 +69,7 @@ Partial Public Class FrmTEL_Einsatz
                             If geol(0) Is Nothing Then
                                 'keine Daten
                             Else
-                                If MapImage IsNot Nothing Then MapImage.Dispose()
+                                If MapImage IsNot Nothing Then MapImage.Dispose() : MapImage = Nothing
                                 ' Takes the last result whose Ortsteil equals the incident's Ort,
                                 ' ignoring case. If none matches, fi stays 0 and the first result
                                 ' is used.
@@ -141,11 +141,11 @@ Partial Public Class FrmTEL_Einsatz
             End If
             ' Sent even when a coordinate is zero.
             Form1.FrmEDoku.SendeUpdate(tmpeinsatz.EID, 18, CInt(tmpeinsatz.ZielN * 1000000).ToString & Delimiter2 & CInt(tmpeinsatz.ZielE * 1000000) & Delimiter2 & tmpeinsatz.ZielPrecision.ToString, "", "")
-            If MapImage IsNot Nothing Then MapImage.Dispose()
+            If MapImage IsNot Nothing Then MapImage.Dispose() : MapImage = Nothing
         End If
     End Sub
 
-    Private Sub btnLageSpeichern_Click(sender As Object, e As EventArgs)
+    Private Sub btnLageSpeichern_Click(sender As Object, e As EventArgs) Handles btnLageSpeichern.Click
         lblErrorGeocode.Visible = False
         Dim EID As String = Me.Tag.ToString
         If EinsatzColl.Contains(EID) Then
@@ -169,7 +169,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub btnLageKarteAnzeigen_Click(sender As Object, e As EventArgs)
+    Private Sub btnLageKarteAnzeigen_Click(sender As Object, e As EventArgs) Handles btnLageKarteAnzeigen.Click
         Dim EID As String = Me.Tag.ToString
         If EinsatzColl.Contains(EID) Then
             Dim tmpeinsatz As EDokuClass
@@ -189,7 +189,7 @@ Partial Public Class FrmTEL_Einsatz
 
     '=== Einsatzauftrag drucken
     Private WithEvents pdEinsatz As PrintDocument
-    Private Sub btnDruck_Click(sender As Object, e As EventArgs)
+    Private Sub btnDruck_Click(sender As Object, e As EventArgs) Handles btnDruck.Click
         Try
             Dim EID As String = Me.Tag.ToString
             If EinsatzColl.Contains(EID) Then
@@ -224,7 +224,7 @@ Partial Public Class FrmTEL_Einsatz
         End Try
     End Sub
 
-    Private Sub pdEinsatz_PrintPage(sender As Object, e As PrintPageEventArgs)
+    Private Sub pdEinsatz_PrintPage(sender As Object, e As PrintPageEventArgs) Handles pdEinsatz.PrintPage
         Try
             Dim EID As String = Me.Tag.ToString
             If EinsatzColl.Contains(EID) Then
@@ -300,7 +300,7 @@ Partial Public Class FrmTEL_Einsatz
                     ' The map goes into the right 40 % of the width: x = 10 + 1 + 112.2 = 123.2
                     ' mm, width 74.8 - 1 = 73.8 mm. The height follows the image's own aspect
                     ' ratio, minus 2 mm.
-                    g.DrawImage(MapImage, New RectangleF(X0 + LW + (W1 * 0.6), Y0, (W1 * 0.4) - (1 * LW), (((W1 * 0.4) - (1 * LW)) * img.Height / img.Width) - 2), New RectangleF(0, 0, img.Width, img.Height), GraphicsUnit.Pixel)
+                    g.DrawImage(MapImage, New RectangleF(X0 + LW + (W1 * 0.6), Y0, (W1 * 0.4) - (1 * LW), (((W1 * 0.4) - (1 * LW)) * img.Height / img.Width) - 2))
                     img = Nothing
                 End If
                 ' The frame assumes an 800×620 image (73.8 × 620 / 800 - 2 ≈ 55.2 mm high) and is

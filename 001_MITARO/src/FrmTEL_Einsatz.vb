@@ -141,7 +141,7 @@ Partial Public Class FrmTEL_Einsatz
         Return StatusA
     End Function
 
-    Private Sub splEinheiten_SizeChanged(sender As Object, e As EventArgs)
+    Private Sub splEinheiten_SizeChanged(sender As Object, e As EventArgs) Handles splEinheiten.SizeChanged
         ' Height / 2 is a Double and is rounded on assignment. For example, 301 gives 150.5 - 2 =
         ' 148.5, stored as 148 by banker's rounding. Small heights are skipped.
         If splEinheiten.Height > 50 Then splEinheiten.SplitterDistance = splEinheiten.Height / 2 - 2
@@ -180,7 +180,7 @@ Partial Public Class FrmTEL_Einsatz
         grpLage.Visible = False
     End Sub
 
-    Private Sub lvwEinheitenDispo_DragDrop(sender As Object, e As DragEventArgs)
+    Private Sub lvwEinheitenDispo_DragDrop(sender As Object, e As DragEventArgs) Handles lvwEinheitenDispo.DragDrop
         ' Only drags with IDs 120 to 122, set by the unit lists, are accepted.
         If e.Data.GetDataPresent(GetType(ListViewItem)) And (DragDropID = 120 Or DragDropID = 121 Or DragDropID = 122) Then
             Dim EinhItem As ListViewItem = e.Data.GetData(GetType(ListViewItem))
@@ -198,12 +198,12 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub lvwEinheitenDispo_DragEnter(sender As Object, e As DragEventArgs)
+    Private Sub lvwEinheitenDispo_DragEnter(sender As Object, e As DragEventArgs) Handles lvwEinheitenDispo.DragEnter
         e.Effect = DragDropEffects.All
         If DragDropActive And DragDropID >= 120 And DragDropID <= 122 Then BringToFront()
     End Sub
 
-    Private Sub lvwEinheitenDispo_GiveFeedback(sender As Object, e As GiveFeedbackEventArgs)
+    Private Sub lvwEinheitenDispo_GiveFeedback(sender As Object, e As GiveFeedbackEventArgs) Handles lvwEinheitenDispo.GiveFeedback
         ' Copy drags show the unit's icon as the cursor, or the FW icon if the unit has none. The
         ' ID marks the drag as coming from the Dispo list.
         e.UseDefaultCursors = False
@@ -223,7 +223,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub lvwEinheitenDispo_MouseClick(sender As Object, e As MouseEventArgs)
+    Private Sub lvwEinheitenDispo_MouseClick(sender As Object, e As MouseEventArgs) Handles lvwEinheitenDispo.MouseClick
         If (e.Button And MouseButtons.Left) = MouseButtons.Left Then
             MouseKlickPosL = e.Location
             If Me.lvwEinheitenDispo.SelectedItems.Count = 1 Then
@@ -242,7 +242,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub lvwEinheitenDispo_MouseMove(sender As Object, e As MouseEventArgs)
+    Private Sub lvwEinheitenDispo_MouseMove(sender As Object, e As MouseEventArgs) Handles lvwEinheitenDispo.MouseMove
         ' A drag starts only after the mouse moves more than 10 pixels across or 8 pixels down
         ' from the click.
         If (e.Button And MouseButtons.Left) = MouseButtons.Left _
@@ -257,7 +257,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub lvwEinheitenDispo_SelectedIndexChanged(sender As Object, e As EventArgs)
+    Private Sub lvwEinheitenDispo_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lvwEinheitenDispo.SelectedIndexChanged
         If Me.lvwEinheitenDispo.SelectedItems.Count = 1 Then
             ' Clearing the other list keeps a single selected unit across both lists, which the
             ' drag and menu fields rely on.
@@ -272,7 +272,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub lvwEinheitenEinsatz_DragDrop(sender As Object, e As DragEventArgs)
+    Private Sub lvwEinheitenEinsatz_DragDrop(sender As Object, e As DragEventArgs) Handles lvwEinheitenEinsatz.DragDrop
         If e.Data.GetDataPresent(GetType(ListViewItem)) And (DragDropID = 120 Or DragDropID = 121 Or DragDropID = 122) Then
             Dim EinhItem As ListViewItem = e.Data.GetData(GetType(ListViewItem))
             DragDropActive = False
@@ -292,12 +292,12 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub lvwEinheitenEinsatz_DragEnter(sender As Object, e As DragEventArgs)
+    Private Sub lvwEinheitenEinsatz_DragEnter(sender As Object, e As DragEventArgs) Handles lvwEinheitenEinsatz.DragEnter
         e.Effect = DragDropEffects.All
         If DragDropActive And DragDropID >= 120 And DragDropID <= 122 Then BringToFront()
     End Sub
 
-    Private Sub lvwEinheitenEinsatz_GiveFeedback(sender As Object, e As GiveFeedbackEventArgs)
+    Private Sub lvwEinheitenEinsatz_GiveFeedback(sender As Object, e As GiveFeedbackEventArgs) Handles lvwEinheitenEinsatz.GiveFeedback
         e.UseDefaultCursors = False
         If (e.Effect And DragDropEffects.Copy) = DragDropEffects.Copy Then
             If DragImageKey <> "" AndAlso iconListEinh.Images.ContainsKey(DragImageKey) Then
@@ -315,7 +315,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub lvwEinheitenEinsatz_MouseClick(sender As Object, e As MouseEventArgs)
+    Private Sub lvwEinheitenEinsatz_MouseClick(sender As Object, e As MouseEventArgs) Handles lvwEinheitenEinsatz.MouseClick
         If (e.Button And MouseButtons.Left) = MouseButtons.Left Then
             MouseKlickPosL = e.Location
             If Me.lvwEinheitenEinsatz.SelectedItems.Count = 1 Then
@@ -333,7 +333,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub lvwEinheitenEinsatz_MouseMove(sender As Object, e As MouseEventArgs)
+    Private Sub lvwEinheitenEinsatz_MouseMove(sender As Object, e As MouseEventArgs) Handles lvwEinheitenEinsatz.MouseMove
         If (e.Button And MouseButtons.Left) = MouseButtons.Left _
             And (Math.Abs(e.X - MouseKlickPosL.X) > 10 Or Math.Abs(e.Y - MouseKlickPosL.Y) > 8) Then
             If Me.lvwEinheitenEinsatz.SelectedItems.Count = 1 Then
@@ -344,7 +344,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub lvwEinheitenEinsatz_SelectedIndexChanged(sender As Object, e As EventArgs)
+    Private Sub lvwEinheitenEinsatz_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lvwEinheitenEinsatz.SelectedIndexChanged
         If Me.lvwEinheitenEinsatz.SelectedItems.Count = 1 Then
             Me.lvwEinheitenDispo.SelectedItems.Clear()
             DragImageKey = Me.lvwEinheitenEinsatz.SelectedItems(0).ImageKey
@@ -359,7 +359,7 @@ Partial Public Class FrmTEL_Einsatz
 
 #Region "Einsatzbericht"
 
-    Private Sub btnMeldungEdit_Click(sender As Object, e As EventArgs)
+    Private Sub btnMeldungEdit_Click(sender As Object, e As EventArgs) Handles btnMeldungEdit.Click
         If Me.WindowState = FormWindowState.Maximized Then Me.WindowState = FormWindowState.Normal
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim tmpED As EDokuClass = EinsatzColl(Me.Tag.ToString)
@@ -381,7 +381,7 @@ Partial Public Class FrmTEL_Einsatz
 
 #End Region
 
-    Private Sub tmrUpdate_Tick(sender As Object, e As EventArgs)
+    Private Sub tmrUpdate_Tick(sender As Object, e As EventArgs) Handles tmrUpdate.Tick
         If Me.Tag IsNot Nothing Then
             Dim EID As String = Me.Tag.ToString()
             ' Each part is refreshed only when CheckTimestamp reports a change since that part's
@@ -392,7 +392,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub tabEinsatzbericht_Deselecting(sender As Object, e As TabControlCancelEventArgs)
+    Private Sub tabEinsatzbericht_Deselecting(sender As Object, e As TabControlCancelEventArgs) Handles tabEinsatzbericht.Deselecting
         If tabEinsatzbericht.Tag Is Nothing Then
             e.Cancel = False
         Else
@@ -403,14 +403,14 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub cmbtxtEnterAsTab_KeyDown(sender As Object, e As KeyEventArgs)
+    Private Sub cmbtxtEnterAsTab_KeyDown(sender As Object, e As KeyEventArgs) Handles cmbStichwort.KeyDown, cmbOrt.KeyDown, cmbStrasse.KeyDown, txtHausnr.KeyDown, cmbInfo.KeyDown, txtMeldenderName.KeyDown, txtMeldenderTelefon.KeyDown, txtZeitBeginn.KeyDown, txtZeitEnde.KeyDown, txtEntfernung.KeyDown, txtEigentümer.KeyDown, txtGeschädigter.KeyDown, txtKostenträger.KeyDown, txtName.KeyDown
         If e.KeyCode = Keys.Enter Then
             ' Enter moves focus to the next control, like Tab.
             Me.SelectNextControl(Me.ActiveControl, True, True, True, True)
         End If
     End Sub
 
-    Private Sub cmbStichwort_Leave(sender As Object, e As EventArgs)
+    Private Sub cmbStichwort_Leave(sender As Object, e As EventArgs) Handles cmbStichwort.Leave
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim tmpEdoku As EDokuClass = EinsatzColl(Me.Tag.ToString)
             ' The combo may show either the plain text or "Text*ID". Both count as unchanged, so
@@ -439,7 +439,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub cmbPrio_SelectionChangeCommitted(sender As Object, e As EventArgs)
+    Private Sub cmbPrio_SelectionChangeCommitted(sender As Object, e As EventArgs) Handles cmbPrio.SelectionChangeCommitted
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim tmpEdoku As EDokuClass = EinsatzColl(Me.Tag.ToString)
             If cmbPrio.Text <> tmpEdoku.TELSubPrio Then
@@ -454,7 +454,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub cmbOrt_Leave(sender As Object, e As EventArgs)
+    Private Sub cmbOrt_Leave(sender As Object, e As EventArgs) Handles cmbOrt.Leave
         If EinsatzColl.Contains(Me.Tag.ToString) Then
             Dim tmpEdoku As EDokuClass = EinsatzColl(Me.Tag.ToString)
             ' An emptied field falls back to the stored place, so an empty location is never sent.
@@ -496,7 +496,7 @@ Partial Public Class FrmTEL_Einsatz
         End If
     End Sub
 
-    Private Sub cmbStrasse_Enter(sender As Object, e As EventArgs)
+    Private Sub cmbStrasse_Enter(sender As Object, e As EventArgs) Handles cmbStrasse.Enter
         ' The street list is rebuilt only when the place has changed since the last rebuild.
         If cmbOrt.Text <> OrtLast Then
             cmbStrasse.SuspendLayout()

@@ -519,10 +519,13 @@ Module ModGlobals
 
     Public Function ComputerSID() As String
         Dim SID As String = ""
+        Try
         Dim A As String() = Split(System.Security.Principal.WindowsIdentity.GetCurrent.User.Value.ToString, "-")
         For i As Integer = LBound(A) To UBound(A) - 1
             SID &= A(i)
         Next
+        Catch ex As Exception
+        End Try
         Return SID
     End Function
 

@@ -1,6 +1,10 @@
 Partial Class FrmEDoku
     Inherits System.Windows.Forms.Form
 
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
     'Hinweis: Die folgende Prozedur ist für den Windows Form-Designer erforderlich.
     'Das Bearbeiten ist mit dem Windows Form-Designer möglich.
     'Das Bearbeiten mit dem Code-Editor ist nicht möglich.
@@ -1673,4 +1677,114 @@ Partial Class FrmEDoku
     End Sub
 
 
+    Private components As System.ComponentModel.IContainer
+    Friend WithEvents Menu1 As System.Windows.Forms.MenuStrip
+    Friend WithEvents MenuDatei As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents MenuDrucken As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuEinsatzExportieren As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuEinsatzImportieren As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuXMLExport As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuEinsatzMail As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuMeldungenSpeichern As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuBerechtigungen As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSchliessen As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents AnsichtToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents MnuGelöschteMeldungen As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFenster As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFenEinsaetze As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFenPersEinh As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFenEinheiten As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFenPersonal As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFenMaterial As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFenAufträge As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFenAbschnitte As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFenMeldungEdit As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFenLage As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFenTelefon As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFenPatienten As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFenNachrichten As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFenLive As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ColZeit As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColTyp As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColAbschnitt As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColSrc As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColDest As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColText As System.Windows.Forms.ColumnHeader
+    Friend WithEvents mnuMeldungenListe As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents mniLoeschen As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mniClipboard As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mniBearbeiten As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents tlpMeldungNeu As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents btnSEtauschen As System.Windows.Forms.Button
+    Friend WithEvents cmbMeldungText As System.Windows.Forms.ComboBox
+    Friend WithEvents lblMeldungEmpf As System.Windows.Forms.Label
+    Friend WithEvents lblMeldungText As System.Windows.Forms.Label
+    Friend WithEvents lblMeldungSender As System.Windows.Forms.Label
+    Friend WithEvents lblMeldungAbschnitt As System.Windows.Forms.Label
+    Friend WithEvents lblMeldungTyp As System.Windows.Forms.Label
+    Friend WithEvents btnMeldungAdd As System.Windows.Forms.Button
+    Friend WithEvents btnMeldungEdit As System.Windows.Forms.Button
+    Friend WithEvents grpAbschnitte As System.Windows.Forms.GroupBox
+    Friend WithEvents btnAbschnitt As System.Windows.Forms.Button
+    Friend WithEvents chkAbschnitt4 As System.Windows.Forms.CheckBox
+    Friend WithEvents chkAbschnitt3 As System.Windows.Forms.CheckBox
+    Friend WithEvents chkAbschnitt2 As System.Windows.Forms.CheckBox
+    Friend WithEvents chkAbschnitt1 As System.Windows.Forms.CheckBox
+    Friend WithEvents chkAbschnitt0 As System.Windows.Forms.CheckBox
+    Friend WithEvents btnEinheiten As System.Windows.Forms.Button
+    Friend WithEvents btnPersonal As System.Windows.Forms.Button
+    Friend WithEvents btnMaterial As System.Windows.Forms.Button
+    Friend WithEvents PrintDocument1 As System.Drawing.Printing.PrintDocument
+    Friend WithEvents tabEinsatzbericht As System.Windows.Forms.TabControl
+    Friend WithEvents TabPage1 As System.Windows.Forms.TabPage
+    Friend WithEvents btnGetEntfernung As System.Windows.Forms.Button
+    Friend WithEvents Label10 As System.Windows.Forms.Label
+    Friend WithEvents Label9 As System.Windows.Forms.Label
+    Friend WithEvents txtMaßnahmen As System.Windows.Forms.TextBox
+    Friend WithEvents txtLage As System.Windows.Forms.TextBox
+    Friend WithEvents Label5 As System.Windows.Forms.Label
+    Friend WithEvents Label4 As System.Windows.Forms.Label
+    Friend WithEvents chkKostenpfl As System.Windows.Forms.CheckBox
+    Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents lblEinsatzNr As System.Windows.Forms.Label
+    Friend WithEvents btnZeitEndeNow As System.Windows.Forms.Button
+    Friend WithEvents txtEinsatzNr As System.Windows.Forms.TextBox
+    Friend WithEvents TabPage2 As System.Windows.Forms.TabPage
+    Friend WithEvents BtnShowTelefon As System.Windows.Forms.Button
+    Friend WithEvents Label11 As System.Windows.Forms.Label
+    Friend WithEvents txtKennzeichen As System.Windows.Forms.TextBox
+    Friend WithEvents txtKostenträger As System.Windows.Forms.TextBox
+    Friend WithEvents Label8 As System.Windows.Forms.Label
+    Friend WithEvents txtGeschädigter As System.Windows.Forms.TextBox
+    Friend WithEvents txtEigentümer As System.Windows.Forms.TextBox
+    Friend WithEvents Label6 As System.Windows.Forms.Label
+    Friend WithEvents Label7 As System.Windows.Forms.Label
+    Friend WithEvents TabPage3 As System.Windows.Forms.TabPage
+    Friend WithEvents Label15 As System.Windows.Forms.Label
+    Friend WithEvents Label14 As System.Windows.Forms.Label
+    Friend WithEvents txtMeldenderTelefon As System.Windows.Forms.TextBox
+    Friend WithEvents txtMeldenderName As System.Windows.Forms.TextBox
+    Friend WithEvents rbnSoSiJa As System.Windows.Forms.RadioButton
+    Friend WithEvents rbnSoSiNein As System.Windows.Forms.RadioButton
+    Friend WithEvents rbnSoSiKA As System.Windows.Forms.RadioButton
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents txtAlarmschleifen As System.Windows.Forms.TextBox
+    Friend WithEvents Label12 As System.Windows.Forms.Label
+    Friend WithEvents TabPage4 As System.Windows.Forms.TabPage
+    Friend WithEvents btnGetWeather As System.Windows.Forms.Button
+    Friend WithEvents txtWetter As System.Windows.Forms.TextBox
+    Friend WithEvents Label13 As System.Windows.Forms.Label
+    Friend WithEvents btnEinsaetze As System.Windows.Forms.Button
+    Friend WithEvents lblZiel As System.Windows.Forms.Label
+    Friend WithEvents ToolTip1 As System.Windows.Forms.ToolTip
+    Friend WithEvents mnuEigeneID As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents btnTEL As System.Windows.Forms.Button
+    Friend WithEvents btnAuftraege As System.Windows.Forms.Button
+    Friend WithEvents btnEinhPers As System.Windows.Forms.Button
+    Friend WithEvents btnGeoCode As System.Windows.Forms.Button
+    Friend WithEvents TimerMeldungRefresh As System.Windows.Forms.Timer
+    Friend WithEvents Panel1 As System.Windows.Forms.Panel
+    Friend WithEvents tlpEDoku As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents Panel2 As System.Windows.Forms.Panel
 End Class

@@ -17,11 +17,7 @@ Partial Public Class Form1
     ''' stay identical to those of the method it wraps.
     ''' </summary>
     Delegate Sub SSLClRecDelegate(ByRef Client As SecureTcpServer.ClientClass, xData As String)
-    Delegate Sub SendeDiveraAlarmDelegate(EID As String, DiveraKeyAlarm As String)
     Delegate Sub SendeEinsatzMailDelegate(EID As String, MailTo As String, MailSubj As String, MailOpt As MailOptionen)
-    Delegate Sub StatusMasterDelegate(T As String)
-    Delegate Sub StatusUpstrAAFDelegate(T As String)
-    Delegate Sub StatuseMonitorDelegate(T As String)
     Delegate Sub UpdateClientListViewDelegate()
     Delegate Sub UpdateListViewDelegate()
     Delegate Sub delClientConnected(IP As String, Port As Integer)

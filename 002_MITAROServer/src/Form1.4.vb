@@ -38,7 +38,7 @@ Partial Public Class Form1
                     If tUser.Typ <> 3 Or zZugriff < 10 Then
                         ClListeUpdate(ClID, xSlice(2), xSlice(0))
                     Else
-                        ClListeUpdate(ClID, , xSlice(0))
+                        ClListeUpdate(ClID, "", xSlice(0))
                     End If
                     UpdateClientListView()
                 End If
@@ -89,7 +89,7 @@ Partial Public Class Form1
                 End If
                 Dim limitAccess As Boolean = False
                 If tUser2.Typ = 3 Then limitAccess = True
-                lErgebnis = ProcData(lData, False, tUser2.GruppePri, , , limitAccess)
+                lErgebnis = ProcData(lData, False, tUser2.GruppePri, tUser2.GruppenRW, tUser2.GruppenRO, limitAccess)
                 ' Result -1 (duplicate) is only echoed to the sender and never broadcast or
                 ' logged.
                 If lErgebnis = -1 And ClID <> "" Then

@@ -1,0 +1,40 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+
+Public Class StartTests
+
+    ' Start (C1): Hauptfenster liest die Konfiguration aus dem Arbeitsordner und öffnet die
+    ' Einsatzdokumentation mit Einsatzliste; ohne Server zeigt der Status OFFLINE.
+    <Fact>
+    Public Sub HauptfensterOeffnetEinsatzdokumentationOffline()
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim Port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Dim Ordner As String = Path.Combine(Path.GetTempPath(), "mitaro_start_" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(Ordner)
+        File.WriteAllLines(Path.Combine(Ordner, "dravaZa.cfg"), {"EDSERVER1ADR=127.0.0.1", "EDSERVER1PORT=" & Port, "KRYPT=TestSchluessel", "EDDRUCKNAME=Testwache"})
+        Dim AlterOrdner As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = Ordner
+        Try
+            Dim f As New MITARO.Form1
+            f.Show()
+            Dim Status As Control = f.FrmEDoku.Controls.Find("lblClientStatus", True)(0)
+            Dim Ende As Date = Now.AddSeconds(20)
+            Do While Status.Text <> "OFFLINE" And Now < Ende
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            Loop
+            Assert.True(f.FrmEDoku.Visible)
+            Assert.Equal(1.0, f.FrmEDoku.Opacity)
+            Assert.Equal("Einsatzdokumentation - Testwache", f.FrmEDoku.Text)
+            Assert.Contains(Application.OpenForms.Cast(Of Form), Function(x) TypeOf x Is MITARO.FrmEDokuEListe AndAlso x.Visible)
+            Assert.Equal("OFFLINE", Status.Text)
+            f.Close()
+        Finally
+            Environment.CurrentDirectory = AlterOrdner
+        End Try
+    End Sub
+
+End Class
