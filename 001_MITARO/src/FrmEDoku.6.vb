@@ -100,19 +100,20 @@ Partial Public Class FrmEDoku
     ' Ein Rest der vorigen Verbindung gehört nicht zur neuen (Disconnect meldet kein Disconnected).
     Private Sub cl_Connected() Handles cl.Connected
         RecDataOffen1 = ""
-        Anmelden()
+        Anmelden("Online 1")
     End Sub
 
     Private Sub cl2_Connected() Handles cl2.Connected
         RecDataOffen2 = ""
-        Anmelden()
+        Anmelden("Online 2")
     End Sub
 
     ''' <summary>Nach dem Verbindungsaufbau anmelden (4) und einem offenen Einsatz wieder beitreten (1).</summary>
-    Private Sub Anmelden()
+    Private Sub Anmelden(ByVal Status As String)
         If Me.InvokeRequired Then
-            Me.BeginInvoke(New MethodInvoker(AddressOf Anmelden))
+            Me.BeginInvoke(New Action(Of String)(AddressOf Anmelden), Status)
         Else
+            If lblClientStatus.Text = "OFFLINE" Then StatusClient(Status, Color.FromArgb(&H3F, &HFF, &H3F))
             EDLastDataReceived = Now
             SendeUpdate(4)
             If EDAkt.Aktiv > 0 Then SendeUpdate(1, EDAkt.EID & Delimiter2 & ChatUserName)

@@ -34,6 +34,7 @@ Public Class StartTests
             f.Close()
         Finally
             Environment.CurrentDirectory = AlterOrdner
+            Try : Directory.Delete(Ordner, True) : Catch : End Try
         End Try
     End Sub
 

@@ -1,6 +1,8 @@
 Imports System.IO
 Imports System.Net.Sockets
 
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class StartTests
 
     <Fact>
