@@ -93,6 +93,10 @@ Public Class Form1
                         Case "TOUCHMODE" : TouchMode = CInt(Val(Wert))
                         Case "CSVSEP" : CSVsep = Wert
                         Case "GOOGLEGEOCODEAPIKEY" : GoogleGeoCodeAPIKey = Wert
+                        Case "GEOCODEURL" : GeoCodeURL = Wert
+                        Case "WETTERURL" : WetterURL = Wert
+                        Case "WETTERAPIKEY" : WetterAPIKey = Wert
+                        Case "ADRWACHE" : AdrWache = Wert
                     End Select
                 End If
             Next

@@ -101,7 +101,7 @@ Partial Public Class FrmEDoku
                 Sr = New StreamReader("Material.txt", System.Text.Encoding.Default)
                 Do While Not Sr.EndOfStream
                     Eingabe = Sr.ReadLine
-                    If Not (Eingabe.Length > 8 And Eingabe.Contains(Delimiter.ToString) And Not Eingabe.StartsWith("#")) Then
+                    If Eingabe.Length > 8 And Eingabe.Contains(Delimiter.ToString) And Not Eingabe.StartsWith("#") Then
                         FrmEDokuMat.cmbMaterial.Items.Add(Eingabe)
                     End If
                 Loop
@@ -347,7 +347,7 @@ Partial Public Class FrmEDoku
         If St = 4 Then Pos = 7
         If St = 1 Then Pos = 8
         If St = 2 Then Pos = 9
-        If St = 6 Then Pos = 13
+        If St = 6 Then Pos = 15
         If St = 7 Then Pos = 10
         If St = 8 Then Pos = 11
         If Pos = 0 Then Exit Sub

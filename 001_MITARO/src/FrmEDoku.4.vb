@@ -67,8 +67,8 @@ Partial Public Class FrmEDoku
         End If
     End Sub
 
-    Private Sub cmbMeldungEmpf_Enter(sender As Object, e As EventArgs) Handles cmbMeldungEmpf.Enter
-        TempMeldText = cmbMeldungEmpf.Text
+    Private Sub cmbMeldungEmpf_Enter(sender As Object, e As EventArgs) Handles cmbMeldungEmpf.Enter, cmbMeldungSender.Enter
+        TempMeldText = CType(sender, ComboBox).Text
     End Sub
 
     ''' <summary>

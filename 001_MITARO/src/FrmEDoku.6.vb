@@ -13,7 +13,7 @@ Partial Public Class FrmEDoku
 
     ''' <summary>
     ''' Sendet eine Zeile zum aktuellen Einsatz (EDAkt). Ohne Daten wird der Wert aus EDAkt
-    ''' genommen: 4 Anmeldung, 10-18 und 25 die Einsatzfelder, 99 Keep-alive.
+    ''' genommen: 4 Anmeldung, 10-18 und 25 die Einsatzfelder, 99 Keep-alive zum offenen Einsatz.
     ''' </summary>
     Public Sub SendeUpdate(ByVal Typ As Integer, Optional ByVal Daten As String = Nothing, Optional ByVal Op As String = "+")
         Dim EID As String = EDAkt.EID
@@ -31,9 +31,7 @@ Partial Public Class FrmEDoku
                 Case 17 : Daten = EDAkt.ZeitEnde.ToString("dd.MM.yy HH:mm:ss")
                 Case 18 : Daten = CInt(EDAkt.ZielN * 1000000).ToString & Delimiter2 & CInt(EDAkt.ZielE * 1000000).ToString & Delimiter2 & EDAkt.ZielPrecision.ToString
                 Case 25 : Daten = EDAkt.Entfernung
-                Case 99
-                    EID = Now.ToString("yyyyMMddHHmmss") & "KA"
-                    Daten = "KEEPALIVE"
+                Case 99 : Daten = "KEEPALIVE"
                 Case Else : Daten = ""
             End Select
         End If
@@ -153,6 +151,36 @@ Partial Public Class FrmEDoku
     End Sub
 
 #End Region
+
+    Private Sub btnEinsaetze_Click(sender As Object, e As EventArgs) Handles btnEinsaetze.Click, mnuFenEinsaetze.Click
+        Zeige(FrmEDokuEListe)
+    End Sub
+
+    Private Sub mnuFenLive_Click(sender As Object, e As EventArgs) Handles mnuFenLive.Click
+        Zeige(FrmLive)
+    End Sub
+
+    ''' <summary>
+    ''' Berechtigungen des Einsatzes (111): Gruppe, Gruppen mit Schreib- und mit Leserecht als
+    ''' Gruppen-IDs (mehrere mit "$" getrennt); darunter die Gruppen vom Server (07).
+    ''' </summary>
+    Private Sub mnuBerechtigungen_Click(sender As Object, e As EventArgs) Handles mnuBerechtigungen.Click
+        Dim Dlg As New Form With {.Text = "Berechtigungen", .AutoSize = True, .FormBorderStyle = FormBorderStyle.FixedDialog, .StartPosition = FormStartPosition.CenterParent}
+        Dim tlp As New TableLayoutPanel With {.ColumnCount = 2, .AutoSize = True, .Dock = DockStyle.Fill}
+        Dim txt() As TextBox = {New TextBox With {.Text = EDAkt.GruppePRI, .Width = 200}, New TextBox With {.Text = EDAkt.GruppenRW, .Width = 200}, New TextBox With {.Text = EDAkt.GruppenRO, .Width = 200}}
+        Dim btnOK As New Button With {.Text = "OK", .DialogResult = DialogResult.OK}
+        For i As Integer = 0 To 2
+            tlp.Controls.Add(New Label With {.Text = {"Gruppe:", "Schreiben:", "Lesen:"}(i), .AutoSize = True})
+            tlp.Controls.Add(txt(i))
+        Next
+        tlp.Controls.Add(btnOK)
+        tlp.Controls.Add(New Label With {.Text = String.Join(vbNewLine, GruppenListe.Select(Function(g) g.ID & " = " & g.Name)), .AutoSize = True})
+        Dlg.Controls.Add(tlp)
+        Dlg.AcceptButton = btnOK
+        If Dlg.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
+        Dim Neu As String = DelimX(txt(0).Text.Trim) & Delimiter2 & DelimX(txt(1).Text.Trim) & Delimiter2 & DelimX(txt(2).Text.Trim)
+        If Neu <> EDAkt.GruppePRI & Delimiter2 & EDAkt.GruppenRW & Delimiter2 & EDAkt.GruppenRO Then SendeUpdate(111, Neu)
+    End Sub
 
     ''' <summary>
     ''' Führt jede Einsatzzeile (auch anderer Einsätze als EDAkt) in EinsatzColl nach, damit alle

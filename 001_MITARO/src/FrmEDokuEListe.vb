@@ -27,6 +27,11 @@ Public Class FrmEDokuEListe
         If edChangedEliste <> LetzteAnzeige Then UpdateListView()
     End Sub
 
+    ' Der Timer gehört zu keinem Container und liefe nach dem Schließen weiter
+    Private Sub FrmEDokuEListe_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+        TimerRefresh.Dispose()
+    End Sub
+
     Public Sub UpdateListView()
         LetzteAnzeige = edChangedEliste
         lvwEListe.BeginUpdate()

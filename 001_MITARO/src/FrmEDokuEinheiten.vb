@@ -52,6 +52,10 @@ Public Class FrmEDokuEinheiten
             itm.Tag = Einh
             lvwEinheiten.Items.Add(itm)
         Next
+        ' Statuszeiten (S3, S4, S1, S2) nur mit "Zeiten bei Einheiten"
+        For c As Integer = 6 To 9
+            lvwEinheiten.Columns(c).Width = If(My.Settings.ZeitenBeiEinheiten, 75, 0)
+        Next
         lvwEinheiten.EndUpdate()
         lvwFMS.BeginUpdate()
         lvwFMS.Items.Clear()

@@ -56,7 +56,8 @@ Public Class FrmEDokuMat
     End Sub
 
     Private Sub btnUebernehmen_Click(sender As Object, e As EventArgs) Handles btnUebernehmen.Click
-        Dim Name As String = DelimX(cmbMaterial.Text.Trim)
+        ' Einträge aus Material.txt sind "Bezeichnung|Gruppe": übernommen wird die Bezeichnung
+        Dim Name As String = DelimX(Split(cmbMaterial.Text, Delimiter)(0).Trim)
         If Name = "" Then Exit Sub
         Dim Op As String = "+"
         For Each Mat As String In EDAkt.Material

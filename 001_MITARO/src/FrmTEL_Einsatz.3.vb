@@ -22,7 +22,7 @@ Partial Public Class FrmTEL_Einsatz
         ' Format follows the current culture, so a decimal comma is replaced by the dot the URL
         ' needs. For example, centre 50.0 N / 8.0 E gives bounds=49.4,7.3|50.6,8.7.
         Dim GeoCodeUrlBias As String = "&bounds=" & Format(tmpPos.Y - 0.6F, "").Replace(",", ".") & "," & Format(tmpPos.X - 0.7F, "").Replace(",", ".") & "|" & Format(tmpPos.Y + 0.6F, "").Replace(",", ".") & "," & Format(tmpPos.X + 0.7F, "").Replace(",", ".")
-        Dim ULR As String = "https://maps.googleapis.com/maps/api/geocode/xml?address=" & FixURL(AddrNach) & "&region=de" & "&sensor=false" & GeoCodeUrlBias & "&key=" & GoogleGeoCodeAPIKey
+        Dim ULR As String = GeoCodeURL & "?address=" & FixURL(AddrNach) & "&region=de" & "&sensor=false" & GeoCodeUrlBias & "&key=" & GoogleGeoCodeAPIKey
         Try
             Dim wbf As New CGWebClient
             ' Tile carries the incident ID to the completion handler, which looks the incident up

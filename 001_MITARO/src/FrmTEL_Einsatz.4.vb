@@ -142,7 +142,13 @@ Partial Public Class FrmTEL_Einsatz
         If Not EinsatzColl.Contains(Me.Tag.ToString) Then Exit Sub
         Dim EDL As EDokuClass = EinsatzColl(Me.Tag.ToString)
         lblErrorGeocode.Visible = False
-        GeoCodeAsync(EDL.EID, EDL.Strasse & " " & EDL.Hausnummer & ", " & EDL.Ort)
+        ' Ohne Straße kein Geocoding: Ziel von Hand auf die Kartenmitte setzen
+        If EDL.Strasse.Trim = "" Then
+            Dim M As PointF = Form1.GetCenterLatLon
+            SetzeKoordinaten(M.Y, M.X, 0)
+        Else
+            GeoCodeAsync(EDL.EID, EDL.Strasse & " " & EDL.Hausnummer & ", " & EDL.Ort)
+        End If
     End Sub
 
     Private Sub txtEntfernung_Leave(sender As Object, e As EventArgs) Handles txtEntfernung.Leave

@@ -59,7 +59,45 @@ Public Class GeoLocation
     Public Ortsteil As String = ""
 End Class
 
+''' <summary>
+''' Aktuelles Wetter an einem Punkt von openweathermap.org (WetterURL, WetterAPIKey), Antwort als XML.
+''' </summary>
 Public Class WeatherClass
+    Public Zeit As Date
+    Public Temperatur As Double         ' °C
+    Public Beschreibung As String = ""
+    Public Wind As Double               ' m/s
+    Public WindRichtung As String = ""  ' z. B. "SW"
+    Public Luftfeuchte As Integer       ' %
+    Public Luftdruck As Integer         ' hPa
+
+    ''' <summary>Fragt das Wetter bei N/E ab; False, wenn keine gültige Antwort kam.</summary>
+    Public Function Abfragen(ByVal N As Double, ByVal E As Double) As Boolean
+        Dim Inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+        Try
+            Dim webClient As New CGWebClient() With {.Timeout = 3000, .Proxy = HTTPProxy, .Encoding = System.Text.Encoding.UTF8}
+            Dim Doc As New Xml.XmlDocument
+            Doc.LoadXml(webClient.DownloadString(WetterURL & "?lat=" & N.ToString("0.0000", Inv) & "&lon=" & E.ToString("0.0000", Inv) & "&mode=xml&units=metric&lang=de&appid=" & WetterAPIKey))
+            webClient.Dispose()
+            Dim C As Xml.XmlNode = Doc.SelectSingleNode("/current")
+            Temperatur = Double.Parse(C.SelectSingleNode("temperature/@value").Value, Inv)
+            Beschreibung = C.SelectSingleNode("weather/@value").Value
+            Wind = Double.Parse(C.SelectSingleNode("wind/speed/@value").Value, Inv)
+            WindRichtung = If(C.SelectSingleNode("wind/direction/@code")?.Value, "")
+            Luftfeuchte = CInt(Val(C.SelectSingleNode("humidity/@value").Value))
+            Luftdruck = CInt(Val(C.SelectSingleNode("pressure/@value").Value))
+            Zeit = Date.Parse(C.SelectSingleNode("lastupdate/@value").Value, Inv, Globalization.DateTimeStyles.AssumeUniversal)
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>Text für das Wetterfeld, z. B. "12,3 °C, Regen, Wind 4,1 m/s aus SW, 80 % Luftfeuchte, 1013 hPa (05.03.24 14:00)".</summary>
+    Public Overrides Function ToString() As String
+        Return Temperatur.ToString("0.0") & " °C, " & Beschreibung & ", Wind " & Wind.ToString("0.0") & " m/s" & If(WindRichtung <> "", " aus " & WindRichtung, "") &
+               ", " & Luftfeuchte & " % Luftfeuchte, " & Luftdruck & " hPa (" & Zeit.ToString("dd.MM.yy HH:mm") & ")"
+    End Function
 End Class
 
 Public Class ZeichnenClass

@@ -93,7 +93,7 @@ Module ModGlobals
 
     'Orte und Funkrufnamen
     Public Orte(200) As OrtClass
-    Public OrteStr(10000) As OrtStrClass
+    Public OrteStr() As OrtStrClass = {}              ' ohne geladene Straßenliste leer: die Schleifen lesen jeden Eintrag
     Public ObjektInfo(200) As ObjektInfoClass
 
     Public EinsatzTempZiel As New PointF(0, 0)        ' Ziel-GK. des aktuellen Einsatzobjekts, falls noch nicht in Liste
@@ -340,6 +340,9 @@ Module ModGlobals
     Public ImageLogoFile As String = "Logo.gif"
     Public GoogleMapsKey As String = "YOUR_GOOGLE_MAPS_KEY"
     Public GoogleGeoCodeAPIKey As String = "YOUR_GOOGLE_GEOCODE_API_KEY"
+    Public GeoCodeURL As String = "https://maps.googleapis.com/maps/api/geocode/xml"   ' Geocoder (XML)
+    Public WetterURL As String = "https://api.openweathermap.org/data/2.5/weather"     ' aktuelles Wetter (openweathermap.org)
+    Public WetterAPIKey As String = "YOUR_OPENWEATHERMAP_KEY"
     Public MapBoxKey As String = "YOUR_MAPBOX_KEY"
 
     Public EDtempStrOrt As String = ""                        ' temp Speicher des Ortes beim Handbucheintrag (vor der Namensfindung)
@@ -712,7 +715,7 @@ Module ModGlobals
 
         Dim Bnds As String = "&bounds=" & Format(BndCenter.Y - 0.6F, "").Replace(",", ".") & "," & Format(BndCenter.X - 0.7F, "").Replace(",", ".") & "|" & Format(BndCenter.Y + 0.6F, "").Replace(",", ".") & "," & Format(BndCenter.X + 0.7F, "").Replace(",", ".")
         If BndCenter.X = 0 And BndCenter.Y = 0 Then Bnds = ""
-        Dim GeoURL As String = "https://maps.googleapis.com/maps/api/geocode/xml?address=" & FixURL(AddrNach) & "&region=de&sensor=false" & Bnds & "&key=" & GoogleGeoCodeAPIKey
+        Dim GeoURL As String = GeoCodeURL & "?address=" & FixURL(AddrNach) & "&region=de&sensor=false" & Bnds & "&key=" & GoogleGeoCodeAPIKey
         Dim Buffer As String = "ERR: Keine Daten"
         Try
             Dim webClient As New CGWebClient() With {.Timeout = 2000, .Proxy = HTTPProxy, .Encoding = System.Text.Encoding.UTF8}
@@ -735,7 +738,7 @@ Module ModGlobals
     Public Function GeoCodev3(ByVal AddrNach As String, ByVal LL As PointF, ByVal RR As PointF) As String
         ' URL zu aktueller Karte aktuellen Zoom aufbauen
         Dim Bnds As String = "&bounds=" & Format(LL.Y, "").Replace(",", ".") & "," & Format(LL.X, "").Replace(",", ".") & "|" & Format(RR.Y, "").Replace(",", ".") & "," & Format(RR.X, "").Replace(",", ".")  ' "18.62,47.06|19.04,47.30"
-        Dim GeoURL As String = "https://maps.googleapis.com/maps/api/geocode/xml?address=" & FixURL(AddrNach) & "&region=de&sensor=false" & Bnds & "&key=" & GoogleGeoCodeAPIKey
+        Dim GeoURL As String = GeoCodeURL & "?address=" & FixURL(AddrNach) & "&region=de&sensor=false" & Bnds & "&key=" & GoogleGeoCodeAPIKey
         Dim Buffer As String = "ERR: Keine Daten"
         Try
             Dim webClient As New CGWebClient() With {.Timeout = 2000, .Proxy = HTTPProxy, .Encoding = System.Text.Encoding.UTF8}

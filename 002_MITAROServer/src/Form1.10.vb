@@ -359,8 +359,8 @@ Partial Public Class Form1
                     If EListe(i).EID = locEID Then
                         EListe(i) = Nothing
                         Dim Nr As Integer = PaketNr(locEID)
-                        ' This clears slots 0 to 330 of the incident's Paket row.
-                        For z2 As Integer = 0 To 330
+                        ' This clears the whole Paket row, so a reused row keeps no old lines.
+                        For z2 As Integer = 0 To UBound(Paket, 2)
                             Paket(Nr, z2) = Nothing
                         Next
                         ' The "-" marks a removal, unlike the "+" of the live pushes, and the text

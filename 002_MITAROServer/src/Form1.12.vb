@@ -11,7 +11,7 @@ Partial Public Class Form1
 
 #Region "AAF Client"
     Private Sub SetPositionToAll(FMS As String, Location As PointF, Zeit As Date)
-        If Location.Y = 0 Or Location.Y = 0 Then Return
+        If Location.X = 0 Or Location.Y = 0 Then Return
         Try
 
             Dim SendFP As Boolean = False
@@ -137,7 +137,7 @@ Partial Public Class Form1
                                     End If
                                 End If
                                 FMScoll.Add(FP, UID)
-                                If LocalPort > 0 AndAlso sAAF.ClientCount > 0 Then
+                                If AAFLocalPort > 0 AndAlso sAAF.ClientCount > 0 Then
                                     sAAF.SendToAllClients(Encrypt(FP.FahrzeugPos2String(FP, Delimiter) & vbCrLf, AAFServerKey))
                                 End If
                                 If SendeFMS > 0 Then
@@ -174,7 +174,7 @@ Partial Public Class Form1
                 End If
 
                 If DataDecr.StartsWith(":EC:") Then
-                    If LocalPort > 0 AndAlso sAAF.ClientCount > 0 Then
+                    If AAFLocalPort > 0 AndAlso sAAF.ClientCount > 0 Then
                         sAAF.SendToAllClients(Encrypt(DataDecr, AAFServerKey))
                     End If
                     EinsatzAkt = New EinsatzClass

@@ -38,7 +38,7 @@ Partial Public Class Form1
 #Region "AAF (akt.Einsatz):FP:..."
                     If tA(ii).StartsWith(":FP:") Then
                         'Relaying to own Downstream AAF
-                        If LocalPort > 0 AndAlso sAAF.ClientCount > 0 Then
+                        If AAFLocalPort > 0 AndAlso sAAF.ClientCount > 0 Then
                             ' The line is relayed before it is parsed, so downstream clients also
                             ' get positions that are rejected below.
                             sAAF.SendToAllClients(Encrypt(tA(ii) & vbCrLf, AAFServerKey))
@@ -108,7 +108,7 @@ Partial Public Class Form1
                     If tA(ii).StartsWith(":FP:") Then
 
                         'Relaying to own Downstream AAF
-                        If LocalPort > 0 AndAlso sAAF.ClientCount > 0 Then
+                        If AAFLocalPort > 0 AndAlso sAAF.ClientCount > 0 Then
                             sAAF.SendToAllClients(Encrypt(tA(ii) & vbCrLf, AAFServerKey))
                         End If
 
@@ -248,7 +248,7 @@ Partial Public Class Form1
 
             If SendeFMS > 0 Then
                 ' Each downstream client receives the vehicle line filtered by its FMS.
-                If LocalPort > 0 AndAlso sAAF.ClientCount > 0 Then sAAF.SendToAllClientsFiltered(Encrypt(Fz.FahrzeugClass2String(Fz, Delimiter) & vbCrLf, AAFServerKey), Fz.FMS)
+                If AAFLocalPort > 0 AndAlso sAAF.ClientCount > 0 Then sAAF.SendToAllClientsFiltered(Encrypt(Fz.FahrzeugClass2String(Fz, Delimiter) & vbCrLf, AAFServerKey), Fz.FMS)
             End If
 
             If SendeFMS > 0 And SendeZuUpstreamAAF Then

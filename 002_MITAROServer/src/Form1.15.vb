@@ -317,7 +317,7 @@ Partial Public Class Form1
             sr.Close()
 
             Dim cfgarray() As String
-            cfgarray = Split(cfgText, vbCrLf)
+            cfgarray = Split(cfgText.Replace(vbCrLf, vbLf), vbLf)
             If UBound(cfgarray) > 5 Then
                 Dim sw As New StreamWriter(FileNameConfigFull, False, System.Text.Encoding.Default)
                 For t = LBound(cfgarray) To UBound(cfgarray)
@@ -372,7 +372,7 @@ Partial Public Class Form1
             sr.Close()
 
             Dim cfgarray() As String
-            cfgarray = Split(cfgText, vbCrLf)
+            cfgarray = Split(cfgText.Replace(vbCrLf, vbLf), vbLf)
             If UBound(cfgarray) > 5 Then
                 Dim sw As New StreamWriter(FileNameConfigFull, False, System.Text.Encoding.Default)
                 For t = LBound(cfgarray) To UBound(cfgarray)
@@ -474,7 +474,7 @@ Partial Public Class Form1
                 End If
             Next
             ' Send Alarm to Divera
-            Dim Divera_url = "https://www.divera247.com/api/alarm?" & "accesskey=" & DiveraKeyAlarm & "&type=" & URLfromTextDivera(EinsatzAkt.StichwortText) & "&text=" & URLfromTextDivera(EinsatzAkt.Text) & "&address=" & URLfromTextDivera(EinsatzAkt.Ort & ", " & Trim(myEin.Strasse & " " & myEin.Hausnummer))
+            Dim Divera_url = DiveraURL & "/api/alarm?" & "accesskey=" & DiveraKeyAlarm & "&type=" & URLfromTextDivera(myEin.StichwortText.TrimEnd("*"c)) & "&text=" & URLfromTextDivera(myEin.Text) & "&address=" & URLfromTextDivera(myEin.Ort & ", " & Trim(myEin.Strasse & " " & myEin.Hausnummer))
             GetURLAsync(Divera_url)
         Catch ex As Exception
             ErrLogWrite("SendeDiveraAlarm: " & ex.ToString)

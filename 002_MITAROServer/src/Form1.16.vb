@@ -16,22 +16,15 @@ Partial Public Class Form1
 
     Private Sub ProcDiveraEinsatzDataAll(ByVal S As String, ByVal URL As String, ByVal GrPri As String, ByVal GrRW As String, ByVal GrRO As String)
         Try
-            'test
             If S.StartsWith("[") = False Then S = "[" & S & "]"
-            S = "[{""success"":true,""data"":{""items"":{""171731"":{""id"":171731,""author_id"":695,""cluster_id"":170,""alarmcode_id"":0,""message_channel_id"":59078,""foreign_id"":""1234567"",""title"":""F1 Gartenh\u00fcttenbrand"",""text"":""Dies ist ein Test-Text"",""report"":"""",""address"":""Musterstra\u00dfe 1, Musterstadt"",""lat"":50.2052359,""lng"":9.1752005,""priority"":true,""date"":1665551053,""new"":false,""editable"":false,""answerable"":false,""notification_type"":4,""vehicle"":[],""group"":[],""cluster"":[],""user_cluster_relation"":[1801],""hidden"":false,""deleted"":false,""message_channel"":true,""custom_answers"":false,""attachment_count"":0,""closed"":false,""duration"":"""",""ts_response"":0,""response_time"":0,""ucr_addressed"":[1801],""ucr_answered"":[],""ucr_answeredcount"":{},""ucr_read"":[],""ucr_self_addressed"":false,""count_recipients"":1,""count_read"":0,""private_mode"":false,""ts_publish"":1665551053,""ts_create"":1665551053,""ts_update"":1665551054,""ts_close"":0,""notification_filter_vehicle"":false,""notification_filter_status"":false,""notification_filter_shift_plan"":0,""notification_filter_access"":false,""notification_filter_status_access"":false,""ucr_self_status_id"":0,""ucr_self_note"":""""}},""sorting"":[171731]},""ucr"":697}]"
-            'test
-
-            Dim JP As String = XtractFirst(XtractFirst(S, """items"":", ",""sorting""") & "XX", ":", "}XX")
-            ' The extracted item is wrapped in brackets because the deserializer below expects an
-            ' array.
-            JP = "[" & JP & "]"
 
             If URL.Contains("api/v2/alarms") Or (S.Contains("""id""") And S.Contains("""title""")) Then
                 '-- Einsatz
                 Dim jss As New JavaScriptSerializer
-                Dim rec_objArr2() As Divera_EinsatzV2 = jss.Deserialize(Of Divera_EinsatzV2())(JP)
                 Dim rec_objArr() As Divera_EinsatzAll = jss.Deserialize(Of Divera_EinsatzAll())(S)
-
+                For Each E In rec_objArr(0).data.items.Values
+                    ProcDiveraEinsatz(E, GrPri, GrRW, GrRO)
+                Next
             End If
 
         Catch ex As Exception

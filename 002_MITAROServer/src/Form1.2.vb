@@ -221,6 +221,7 @@ Partial Public Class Form1
         Dim ret As Integer
         Try
             If lData.Trim = "" Then Exit Sub
+            If DebugMode Then DebugLogWrite("MasterRec: " & lData)
             If Not lData.Contains(Delimiter) Then Exit Sub
             Dim EID As String = ""
             Dim Format As Integer = 0
@@ -355,7 +356,7 @@ Partial Public Class Form1
                     If Reqb(0).ToLower = "age" Then Zeit = Now.AddSeconds(-Val(Reqb(1)))
                     If Reqb(0).ToLower = "time" Then
                         Dim sampleDate As DateTime = New DateTime(1970, 1, 1, 0, 0, 0, 0)
-                        sampleDate.AddSeconds(Val(Reqb(1)))
+                        Zeit = sampleDate.AddSeconds(Val(Reqb(1))).ToLocalTime
                     End If
                 End If
             Next
@@ -374,7 +375,7 @@ Partial Public Class Form1
                         FMScoll.Remove(FMS)
                     End If
                     Fzg.Position = Loc
-                    Fzg.ZeitPosition = Now
+                    Fzg.ZeitPosition = Zeit
                     FMScoll.Add(Fzg, FMS)
                 End If
             End If

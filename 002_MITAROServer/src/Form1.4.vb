@@ -46,7 +46,7 @@ Partial Public Class Form1
                 ' authenticate, and every other code is silently ignored.
                 If CInt(Val(xSlice(3))) <> 4 And ClIsAuthorized(ClID) < 1 Then
                     If zZugriff = 99 Then
-                        s.SendToClient_byIPPort(ClID, "UNAUTHORIZED" & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & EigeneID & Delimiter & "04" & Delimiter & "-" & Delimiter & "UNAUTHORIZED-PLSAUTH" & vbCrLf)
+                        s.SendToClient_byIPPort(ClID, Encrypt("UNAUTHORIZED" & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & EigeneID & Delimiter & "04" & Delimiter & "-" & Delimiter & "UNAUTHORIZED-PLSAUTH", edServerKey) & vbCrLf)
                     End If
                     Exit Sub
                 End If
@@ -153,7 +153,7 @@ Partial Public Class Form1
                             ' Login needs a valid password in field 5 and a free licensed
                             ' connection, unless the station name in field 2 is already in
                             ' ConnectedClients.
-                            If UBound(xSlice) > 4 AndAlso CheckPassword(xSlice(5)) > 0 AndAlso (ConnectionCount < Lic.MaxConnections Or ConnectedClients.Contains(xSlice(2))) Then
+                            If UBound(xSlice) > 4 AndAlso CheckPassword(xSlice(5)) > 0 AndAlso (ConnectionCount < Lic.MaxConnections Or ConnectedClients.Contains("#" & xSlice(2) & "#")) Then
                                 s.AuthorizeClient(ClID, SplitUserPassword(xSlice(5)))
                                 ClSetAuthorized(ClID, CheckPassword(xSlice(5)), SplitUserPassword(xSlice(5)), xSlice(1))
                                 Dim tBenutzer2 As EDokuUserClass = GetUser(SplitUserPassword(xSlice(5)), True)

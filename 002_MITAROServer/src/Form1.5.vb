@@ -99,11 +99,11 @@ Partial Public Class Form1
                 End
             End If
 
+            FileNameConfigFull = cfgFile
             LoadConfig(cfgFile)
 
-            If My.Computer.FileSystem.FileExists("FMS.csv") Then LoadFMS("FMS.csv") Else LoadFMS("FMS.txt")
-
-            FileNameConfigFull = cfgFile
+            If My.Computer.FileSystem.FileExists("FMS.csv") Then FileNameFMS = "FMS.csv"
+            LoadFMS(FileNameFMS)
 
             ' A first-start stamp of a day 31 in 1999 counts as never set, and the first run
             ' replaces it with now.

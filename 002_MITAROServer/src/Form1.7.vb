@@ -346,8 +346,8 @@ Partial Public Class Form1
                     Next
                 End If
             End If
-            ' An unknown IPPort is added with AuthLevel 0, even when EID is "-".
-            If Not UserFound Then
+            ' An unknown IPPort is added with AuthLevel 0, but not when it is leaving (EID "-").
+            If Not UserFound And EID <> "-" Then
                 'Neu eintragen!
                 Dim C As New ClientClass
                 C.IPPort = IPPort

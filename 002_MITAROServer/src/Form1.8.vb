@@ -383,6 +383,8 @@ Partial Public Class Form1
                         If tmpArr(0).ToUpper = "AKTIONURL2" Then AktionURL2 = c.Substring(11).Trim
 
                         If tmpArr(0).ToUpper = "FEUERSOFTWAREKEY" Then FeuerSoftwareKey = c.Substring(17).Trim
+                        If tmpArr(0).ToUpper = "FEUERSOFTWAREURL" Then FeuerSoftwareURL = c.Substring(17).Trim
+                        If tmpArr(0).ToUpper = "DIVERAURL" Then DiveraURL = c.Substring(10).Trim
 
                         If tmpArr(0).ToUpper = "DIVERAALARMKEY" Then
                             DiveraAlarmKey = c.Substring(15).Trim
@@ -397,6 +399,9 @@ Partial Public Class Form1
                         End If
                         If tmpArr(0).ToUpper = "GETDIVERADATA" Then
                             GetDiveraData = CInt(Val(tmpArr(1)))
+                        End If
+                        If tmpArr(0).ToUpper = "SENDDIVERAALARM" Then
+                            SendDiveraAlarm = CInt(Val(tmpArr(1)))
                         End If
                         If tmpArr(0).ToUpper = "EMONITOR" Then
                             eMonitorURL = c.Substring(9).Trim

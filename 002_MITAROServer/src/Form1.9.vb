@@ -300,7 +300,7 @@ Partial Public Class Form1
                         lvitem.BackColor = Color.OrangeRed
                         eid = "NICHT AUTHORISIERT"
                     End If
-                    If Cl.AuthLevel > 0 And Not ConnectedClients.Contains(Cl.CLID) Then
+                    If Cl.AuthLevel > 0 And Not ConnectedClients.Contains("#" & Cl.CLID & "#") Then
                         ConnectionCount = ConnectionCount + 1
                         ConnectedClients &= Cl.CLID & "#"
                     End If

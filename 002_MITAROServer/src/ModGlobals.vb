@@ -217,8 +217,10 @@ Module ModGlobals
     Public GetDiveraAlarm As Integer = 0
     Public GetDiveraData As Integer = 0
     Public DIVERAKey As String = "<DIVERA_KEY>"
+    Public DiveraURL As String = "https://www.divera247.com"
 
     Public FeuerSoftwareKey As String = ""
+    Public FeuerSoftwareURL As String = "https://connectapi.feuersoftware.com/interfaces/public/operation"
     Public FSNRMeldung As Integer = 1
 
     Public SettingLogHTTP As Integer = 0

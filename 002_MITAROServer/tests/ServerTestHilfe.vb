@@ -12,7 +12,7 @@ Module ServerTestHilfe
 
     ''' <summary>Startet Form1; jede Zeile "KEY=Wert" ersetzt den Schlüssel der Beispielkonfiguration.</summary>
     Public Function StarteServer(ParamArray Aenderungen() As String) As MITARO_Server.Form1
-        Dim Beispiel As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "beispiel")
+        Dim Beispiel As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "002_MITAROServer", "beispiel")
         Dim Verz As String = Path.Combine(Path.GetTempPath(), "MITAROServerTest_" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(Verz)
         For Each Datei In Directory.GetFiles(Beispiel)

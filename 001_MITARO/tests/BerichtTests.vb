@@ -1,0 +1,371 @@
+Imports System.IO
+Imports System.Drawing
+Imports System.Drawing.Printing
+Imports System.Reflection
+Imports MITARO
+
+''' <summary>
+''' Meldungen, Einheiten/Personal/Material/Aufträge/Patienten, Export/Import, Druck, Geocodierung,
+''' Entfernung und Wetter der Einsatzdokumentation (C6-C8, C10, C11). Die zweite Partei ist ein
+''' TestClient B am echten Server im selben Testhost, hinter der Lizenzprüfung freigeschaltet.
+''' </summary>
+Public Class BerichtTests
+
+    Private Const Key As String = "BeispielSchluesselClients"
+    Private Shared ReadOnly D2 As String = ChrW(30)
+
+    ''' <summary>Server (Port &gt; 0), Client mit neuem offenem Einsatz und B; ohne Port nur der Client, offline.</summary>
+    Private Class Umgebung
+        Implements IDisposable
+        Public S As MITARO_Server.Form1, F As MITARO.Form1, B As TestClient, EID As String, Ordner As String
+
+        Public Sub New(Port As Integer)
+            If Port > 0 Then
+                S = StarteServer("SERVERPORT=" & Port, "AAFLOCALPORT=" & (Port + 1))
+            Else
+                Ordner = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "mitaro_bericht_" & Guid.NewGuid.ToString("N"))).FullName
+                Environment.CurrentDirectory = Ordner
+            End If
+            ' Auswahllisten des Beispielordners (Material.txt, Personal.txt ...)
+            For Each Datei In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "001_MITARO", "beispiel"), "*.txt")
+                File.Copy(Datei, Path.GetFileName(Datei), True)
+            Next
+            F = StarteClient(S, If(Port > 0, Port, 13599), "admin", "geheim", Port > 0)
+            If Port > 0 Then
+                B = New TestClient(Port, Key)
+                Freischalten(S, B, "admin" & Chr(30) & "geheim")
+            End If
+            MITARO.My.MyProject.Forms.FrmEDokuEListe.btnNeu.PerformClick()
+            EID = EDAkt.EID
+            If B IsNot Nothing Then Assert.NotNull(B.Lies(EID & "|"))
+        End Sub
+
+        Public Function D() As FrmEDoku
+            Return F.FrmEDoku
+        End Function
+
+        ''' <summary>Zeile von B (Client-ID TESTB) zum offenen Einsatz.</summary>
+        Public Function Zeile(Typ As Integer, Op As String, Daten As String) As String
+            Return EID & "|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|TESTB|" & Typ & "|" & Op & "|" & Daten
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If F IsNot Nothing Then BeendeClient(F)
+            If B IsNot Nothing Then B.Dispose()
+            If S IsNot Nothing Then BeendeServer(S)
+            If Ordner IsNot Nothing Then Directory.Delete(Ordner, True)
+        End Sub
+    End Class
+
+    Private Shared Function Rufe(Obj As Object, Name As String, ParamArray Args() As Object) As Object
+        Dim T As Type = Obj.GetType
+        Do Until T.GetMethod(Name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance) IsNot Nothing
+            T = T.BaseType
+        Loop
+        Return T.GetMethod(Name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(Obj, Args)
+    End Function
+
+    ''' <summary>Meldungstexte der Liste in Anzeigereihenfolge.</summary>
+    Private Shared Function Liste(D As FrmEDoku) As String
+        Return String.Join(",", D.lvwMeldungen.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(5).Text))
+    End Function
+
+    Private Shared Function Spalte(L As ListView, Nr As Integer) As String
+        Return String.Join(",", L.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(Nr).Text).OrderBy(Function(t) t))
+    End Function
+
+    ' C6: Meldung im Client schreiben, eine von B empfangen, diese bearbeiten und die eigene löschen
+    <Fact>
+    Public Sub C6_MeldungenSchreibenBearbeitenLoeschenUeberDenServer()
+        Using U As New Umgebung(13520)
+            Dim D As FrmEDoku = U.D
+            D.cmbMeldungTyp.Text = "Lage" : D.cmbMeldungAbschnitt.Text = "1: " : D.cmbMeldungSender.Text = "LeitSt" : D.cmbMeldungEmpf.Text = "EinsatzL"
+            D.cmbMeldungText.Text = "Feuer aus"
+            D.btnMeldungAdd.PerformClick()
+            Assert.NotNull(U.B.Lies("|51|+|Lage" & D2 & "1:" & D2 & "LeitSt" & D2 & "EinsatzL" & D2 & "Feuer aus" & D2))
+            U.B.Sende(U.Zeile(51, "+", "Info" & D2 & "0:" & D2 & "EinsatzL" & D2 & "LeitSt" & D2 & "Wasser marsch"))
+            Assert.True(Warte(Function() Spalte(D.lvwMeldungen, 5) = "Feuer aus,Wasser marsch", 6000))
+
+            D.lvwMeldungen.Items.Cast(Of ListViewItem).First(Function(i) i.SubItems(5).Text = "Wasser marsch").Selected = True
+            D.mniBearbeiten.PerformClick()
+            Dim E As FrmEDokuMeldungEdit = MITARO.My.MyProject.Forms.FrmEDokuMeldungEdit
+            Assert.Equal("Wasser marsch", E.txtMeldungText.Text)
+            E.txtMeldungText.Text = "Wasser halt"
+            E.btnSpeichern.PerformClick()
+            Assert.NotNull(U.B.Lies("|TESTB|51|-|Info" & D2 & "0:" & D2 & "EinsatzL" & D2 & "LeitSt" & D2 & "Wasser marsch" & D2))
+            Assert.NotNull(U.B.Lies("|51|+|Info" & D2 & "0:" & D2 & "EinsatzL" & D2 & "LeitSt" & D2 & "Wasser halt"))
+            Assert.True(Warte(Function() Spalte(D.lvwMeldungen, 5) = "Feuer aus,Wasser halt", 6000))
+
+            D.lvwMeldungen.Items.Cast(Of ListViewItem).First(Function(i) i.SubItems(5).Text = "Feuer aus").Selected = True
+            Rufe(D, "Loeschen", False)
+            Assert.NotNull(U.B.Lies("|51|-|Lage" & D2 & "1:"))
+            Assert.True(Warte(Function() Liste(D) = "Wasser halt", 6000))
+        End Using
+    End Sub
+
+    ' C6: doppelte Zustellung, Löschschlüssel mit leerem Kreis-Feld, Abschnittsfilter, gelöschte
+    ' Meldungen, Sprache (Stand-in SpeechLib) und Ton (Sound.PlaySound)
+    <Fact>
+    Public Sub C6_FilterGeloeschteDoppelteSpracheUndTon()
+        Dim Ton As String = EDMeldungSound
+        Using U As New Umgebung(0)
+            Dim D As FrmEDoku = U.D
+            Dim M = Function(Zeit As String, Abschnitt As String, Text As String) U.EID & "|01.02.26 10:0" & Zeit & ":00|TESTB|51|+|Lage" & D2 & Abschnitt & D2 & "A/1" & D2 & "B" & D2 & Text
+            D.ProcData(M("0", "0: EL", "Eins"))
+            D.ProcData(M("0", "0: EL", "Eins"))
+            D.ProcData(M("1", "1: Nord", "Zwei"))
+            D.ProcData(M("2", "1: Nord", "Drei"))
+            D.ProcData(M("2", "1: Nord", "Drei").Replace("|+|", "|-|") & D2)
+            Assert.Equal(3, EDAkt.Meldungen.Count(Function(x) x IsNot Nothing))
+            Assert.True(Warte(Function() Liste(D) = "Zwei,Eins"))
+            D.chkAbschnitt1.Checked = False
+            Assert.True(Warte(Function() Liste(D) = "Eins"))
+            D.chkAbschnitt1.Checked = True
+            D.MnuGelöschteMeldungen.PerformClick()
+            Assert.True(Warte(Function() Liste(D) = "Drei,Zwei,Eins"))
+            Assert.Equal(Color.Gray, D.lvwMeldungen.Items(0).ForeColor)
+
+            Assert.Equal("Lage. A 1 an B. Vier", D.MeldungTTS("Lage" & D2 & "0: EL" & D2 & "A/1" & D2 & "B" & D2 & "Vier"))
+            EDZeitUebernommen = Now.AddMinutes(-2)
+            D.mniAnsichtTTS.Checked = True
+            D.ProcData(M("3", "0: EL", "Vier"))
+            D.mniAnsichtTTS.Checked = False
+            EDMeldungSound = Path.GetFullPath("ton.wav")
+            Dim Wav As New MemoryStream
+            Using W As New BinaryWriter(Wav)
+                W.Write(System.Text.Encoding.ASCII.GetBytes("RIFF")) : W.Write(36 + 800) : W.Write(System.Text.Encoding.ASCII.GetBytes("WAVEfmt ")) : W.Write(16) : W.Write(CShort(1)) : W.Write(CShort(1))
+                W.Write(8000) : W.Write(8000) : W.Write(CShort(1)) : W.Write(CShort(8)) : W.Write(System.Text.Encoding.ASCII.GetBytes("data")) : W.Write(800) : W.Write(New Byte(799) {})
+                File.WriteAllBytes(EDMeldungSound, Wav.ToArray)
+            End Using
+            D.ProcData(M("4", "0: EL", "Fünf"))
+            Assert.True(CDate(Wert(D, "TSMeldungSound")) > Now.AddSeconds(-10))
+            Assert.Equal(5, EDAkt.Meldungen.Count(Function(x) x IsNot Nothing))
+        End Using
+        EDMeldungSound = Ton
+    End Sub
+
+    ' C7: Einheit, Person, Material und Auftrag aus ihren Fenstern zu B; Änderung, Löschung und
+    ' Patient von B in die Fenster; Statuszeit einer Einheit und "Zeiten bei Einheiten"
+    <Fact>
+    Public Sub C7_DatensaetzeAusDenFensternUeberDenServer()
+        Using U As New Umgebung(13530)
+            Dim D As FrmEDoku = U.D
+            Dim Fo = MITARO.My.MyProject.Forms
+            D.btnEinheiten.PerformClick()
+            Assert.True(Fo.FrmEDokuEinheiten.Visible)
+            Fo.FrmEDokuEinheiten.txtName.Text = "HLF 20" : Fo.FrmEDokuEinheiten.txtStaerke.Text = "1/8"
+            Fo.FrmEDokuEinheiten.btnUebernehmen.PerformClick()
+            Assert.NotNull(U.B.Lies("|42|+|HLF 20" & D2 & "1/8" & D2 & "0: "))
+
+            D.btnPersonal.PerformClick()
+            Assert.Contains("[101] Müller, Anna", Fo.FrmEDokuPersonal.cmbName.Items.Cast(Of String))
+            Fo.FrmEDokuPersonal.cmbName.Text = "[101] Müller, Anna" : Fo.FrmEDokuPersonal.cmbFahrzeug.Text = "HLF 20" : Fo.FrmEDokuPersonal.cmbAufgabe.Text = "GF"
+            Fo.FrmEDokuPersonal.btnUebernehmen.PerformClick()
+            Assert.NotNull(U.B.Lies("|43|+|[101] Müller, Anna" & D2 & "HLF 20" & D2 & "GF"))
+
+            D.btnMaterial.PerformClick()
+            Assert.Equal("B-Schlauch 20 m|Schläuche", Fo.FrmEDokuMat.cmbMaterial.Items(0))
+            Assert.DoesNotContain(Fo.FrmEDokuMat.cmbMaterial.Items.Cast(Of String), Function(m) m.StartsWith("#"))
+            Fo.FrmEDokuMat.cmbMaterial.SelectedIndex = 0 : Fo.FrmEDokuMat.txtAnzahl.Text = "4"
+            Fo.FrmEDokuMat.btnUebernehmen.PerformClick()
+            Assert.NotNull(U.B.Lies("|44|+|B-Schlauch 20 m" & D2 & "4" & D2))
+
+            D.btnAuftraege.PerformClick()
+            Fo.FrmEDokuAuftraege.btnNeu.PerformClick()
+            Fo.FrmEDokuAuftraege.cmbAn.Text = "HLF 20" : Fo.FrmEDokuAuftraege.txtAuftrag.Text = "Wasserversorgung"
+            Fo.FrmEDokuAuftraege.btnSpeichern.PerformClick()
+            Assert.NotNull(U.B.Lies("HLF 20" & D2 & "Wasserversorgung"))
+
+            U.B.Sende(U.Zeile(42, "&", "HLF 20" & D2 & "1/9" & D2 & "0: " & String.Concat(Enumerable.Repeat(D2, 13))))
+            U.B.Sende(U.Zeile(44, "-", "B-Schlauch 20 m" & D2 & "4" & D2))
+            U.B.Sende(U.Zeile(46, "+", "1" & D2 & "Meier" & D2 & "2" & D2 & "HLF 20" & D2))
+            D.mnuFenPatienten.PerformClick()
+            Assert.True(Warte(Function() Spalte(Fo.FrmEDokuEinheiten.lvwEinheiten, 1) = "1/9" And Fo.FrmEDokuMat.lvwMaterial.Items.Count = 0 And Spalte(Fo.FrmEDokuPatienten.lvwPatienten, 1) = "Meier"))
+            Assert.Equal("Mittel", Fo.FrmEDokuPatienten.lvwPatienten.Items(0).SubItems(2).Text)
+
+            Dim T As Date = Now.AddMinutes(-3)
+            D.EinheitenSetzeStatus("HLF 20", 3, T)
+            Assert.NotNull(U.B.Lies("|42|&|HLF 20" & D2 & "1/9" & D2 & "0: " & D2 & D2 & D2 & D2 & XDate(T) & D2))
+            D.mnuZeitenBeiEinheiten.PerformClick()
+            Assert.Equal(75, Fo.FrmEDokuEinheiten.lvwEinheiten.Columns(6).Width)
+            Assert.Equal(T.ToString("HH:mm"), Fo.FrmEDokuEinheiten.lvwEinheiten.Items(0).SubItems(6).Text)
+            D.mnuZeitenBeiEinheiten.PerformClick()
+            Assert.Equal(0, Fo.FrmEDokuEinheiten.lvwEinheiten.Columns(6).Width)
+
+            ' Volle Liste wächst
+            For i As Integer = 1 To 120
+                D.MaterialUpdate("M" & i & D2 & "1" & D2, False, "+")
+            Next
+            Assert.Equal(120, EDAkt.Material.Count(Function(m) m IsNot Nothing AndAlso m <> ""))
+        End Using
+    End Sub
+
+    ' C8: JSON in die Zwischenablage und in den Exportdialog, XML- und CSV-Datei
+    <Fact>
+    Public Sub C8_ExportJsonXmlCsv()
+        Using U As New Umgebung(0)
+            Dim D As FrmEDoku = U.D
+            EDAkt.EinsatzNr = "E-1" : EDAkt.Ort = "Musterstadt" : EDAkt.Strasse = "Hauptstraße" : EDAkt.Hausnummer = "3"
+            EDAkt.StichwortText = "Brand Wohnung*B3" : EDAkt.Lage = "Rauch <sichtbar>"
+            EDAkt.Einheiten(0) = Join({"HLF 20", "1/8", "0: ", "46123", "", "", XDate(Now.AddMinutes(-20)), "", "", ""}, D2)
+            EDAkt.Personal(0) = Join({"[101] Müller, Anna", "HLF 20", "EL", "0", "0", ""}, D2)
+            EDAkt.Meldungen(0) = Join({"01.02.26 10:00:00", "TESTB", "Auftrag", "0: ", "A", "B", "Sag ""Hallo"""}, D2)
+            EDAkt.Meldungen(1) = Join({"-01.02.26 10:01:00", "TESTB", "Info", "0: ", "A", "B", "weg"}, D2)
+
+            Dim Json As String = Nothing
+            Dim Tm As New Timer With {.Interval = 100}
+            AddHandler Tm.Tick, Sub()
+                                    Dim Ex As FrmEDokuEinsExport = MITARO.My.MyProject.Forms.FrmEDokuEinsExport
+                                    If Ex.Visible Then Json = Ex.txtExport.Text : Ex.Close()
+                                End Sub
+            Tm.Start()
+            D.mnuEinsatzExportieren.PerformClick()
+            Tm.Stop()
+            Assert.Equal(Clipboard.GetText(), Json)
+            Assert.Contains("""EID"":""" & U.EID & """", Json)
+            Assert.Contains("""Ort"":""Musterstadt""", Json)
+            Assert.DoesNotContain(",null", Json)
+
+            Rufe(D, "EinsatzExportXML", Path.GetFullPath("e.xml"))
+            Dim X As New Xml.XmlDocument
+            X.Load("e.xml")
+            Dim N As New Xml.XmlNamespaceManager(X.NameTable)
+            N.AddNamespace("e", "http://mpsoft4u.de/ns/2016/els-mpfeuer")
+            Assert.Equal(U.EID, X.SelectSingleNode("/e:Einsaetze[@version='2016.3']/e:Einsatz/@id", N).Value)
+            Assert.Equal("B3", X.SelectSingleNode("//e:Allgemein/e:Alarmstichwort", N).InnerText)
+            Assert.Equal("Rauch <sichtbar>", X.SelectSingleNode("//e:Allgemein/e:Einsatz_Lage", N).InnerText)
+            Assert.Equal("Hauptstraße 3", X.SelectSingleNode("//e:Einsatzort/e:Strasse", N).InnerText)
+            Assert.Equal(1, X.SelectNodes("//e:Tagebuch/e:Eintrag", N).Count)
+            Assert.Equal("Auftrag", X.SelectSingleNode("//e:Eintrag/e:Kategorie", N).InnerText)
+            Assert.Equal("9", X.SelectSingleNode("//e:Fahrzeug[e:Funkrufname='HLF 20']/e:Besatzung", N).InnerText)
+            Assert.Equal("46123", X.SelectSingleNode("//e:Person/e:Fahrzeug_ID", N).InnerText)
+
+            Rufe(D, "MeldungenExportCSV", Path.GetFullPath("m.csv"))
+            Assert.Equal({"Datum;Uhrzeit;Typ;Abschnitt;Sender;Empfänger;Meldung", "01.02.26;10:00:00;""Auftrag"";""0: "";""A"";""B"";""Sag """"Hallo"""""""}, File.ReadAllLines("m.csv", System.Text.Encoding.Default))
+        End Using
+    End Sub
+
+    ' C8: eine Datei im Leitungsformat (Einsatzexport des Servers) als neuer Einsatz und in den offenen
+    <Fact>
+    Public Sub C8_ImportAlsNeuerEinsatzUndInDenOffenen()
+        Using U As New Umgebung(13540)
+            Dim D As FrmEDoku = U.D
+            File.WriteAllLines("imp.mitaro", {"ALT1|01.02.26 10:00:00|X|11|+|Beispielstadt", "ALT1|01.02.26 10:00:00|X|15|+|Brand klein*B1",
+                                              "ALT1|01.02.26 10:00:00|X|17|+|01.02.26 11:00:00", "ALT1|01.02.26 10:00:00|X|4|+|zu klein", "kurz"})
+            Dim Stempel As New Date(2026, 2, 1, 9, 30, 0)
+            ' Die neue EID ist Zeitstempel & EigeneID wie die des offenen Einsatzes: eine Sekunde später
+            Warte(Function() Now.ToString("yyyyMMddHHmmss") & EigeneID <> U.EID, 1500)
+            Assert.Equal(3, D.EinsatzImport(Path.GetFullPath("imp.mitaro"), 1, Stempel))
+            Dim Z As String = U.B.Lies("|11|+|Beispielstadt")
+            Dim NeuEID As String = Z.Split("|"c)(0)
+            Assert.NotEqual(U.EID, NeuEID)
+            Assert.EndsWith(EigeneID, NeuEID)
+            Assert.StartsWith(NeuEID & "|", U.B.Lies("|16|+|01.02.26 09:30:00"))
+            Assert.True(Warte(Function() MITARO_Server.ModGlobals.EListeNr(NeuEID) >= 0 AndAlso MITARO_Server.ModGlobals.EListe(MITARO_Server.ModGlobals.EListeNr(NeuEID))?.Ort = "Beispielstadt"))
+
+            Assert.Equal(3, D.EinsatzImport(Path.GetFullPath("imp.mitaro"), 2, Stempel))
+            Assert.StartsWith(U.EID & "|", U.B.Lies("|17|+|01.02.26 09:30:00"))
+            Assert.True(Warte(Function() EDAkt.Ort = "Beispielstadt" And EDAkt.ZeitEnde = Stempel))
+            Assert.Equal(-1, D.EinsatzImport("fehlt.mitaro", 1, Stempel))
+        End Using
+    End Sub
+
+    ' C10: der Bericht über PrintDocument1 (BeginPrint/PrintPage) auf Bitmaps: Kopf, Felder, Meldungen, mehrere Seiten
+    <Fact>
+    Public Sub C10_DruckSeitenMitKopfFeldernUndMeldungen()
+        Using U As New Umgebung(0)
+            Dim D As FrmEDoku = U.D
+            EDAkt.StichwortText = "Brand Wohnung" : EDAkt.Ort = "Musterstadt" : EDAkt.Strasse = "Hauptstraße" : EDAkt.Hausnummer = "3" : EDAkt.Lage = "Rauch im 2. OG"
+            For i As Integer = 0 To 79
+                EDAkt.Meldungen(i) = Join({Now.AddMinutes(i - 80).ToString("dd.MM.yy HH:mm:ss"), "TESTB", "Lage", "0: ", "A", "B", "Meldung " & i}, D2)
+            Next
+            EDAkt.Meldungen(80) = "-" & Join({Now.ToString("dd.MM.yy HH:mm:ss"), "TESTB", "Lage", "0: ", "A", "B", "gelöscht"}, D2)
+            Dim PD As PrintDocument = D.PrintDocument1
+            Rufe(PD, "OnBeginPrint", New PrintEventArgs)
+            Dim Zeilen = CType(Wert(D, "DruckZeilen"), List(Of Tuple(Of Font, String, String)))
+            Assert.Contains(Zeilen, Function(z) z.Item2 = "Einsatzort" And z.Item3 = "Hauptstraße 3, Musterstadt")
+            Assert.Contains(Zeilen, Function(z) z.Item2 = "Lage" And z.Item3 = "Rauch im 2. OG")
+            Assert.Equal(Enumerable.Range(0, 80).Select(Function(i) "[Lage] A an B: Meldung " & i), Zeilen.SkipWhile(Function(z) z.Item3 <> "Meldungen").Skip(1).Select(Function(z) z.Item3))
+            Dim Seiten As New List(Of Bitmap)
+            Dim Mehr As Boolean = True
+            Do While Mehr And Seiten.Count < 10
+                Dim Bild As New Bitmap(850, 1100)
+                Using G As Graphics = Graphics.FromImage(Bild)
+                    G.Clear(Color.White)
+                    Dim E As New PrintPageEventArgs(G, New Rectangle(100, 100, 650, 900), New Rectangle(0, 0, 850, 1100), New PageSettings)
+                    Rufe(PD, "OnPrintPage", E)
+                    Mehr = E.HasMorePages
+                End Using
+                Bild.Save(Path.GetFullPath("seite" & Seiten.Count & ".png"))
+                Seiten.Add(Bild)
+            Loop
+            Assert.InRange(Seiten.Count, 2, 9)
+            Assert.Equal(Zeilen.Count, CInt(Wert(D, "DruckPos")))
+            ' Kopf nur auf Seite 1 (Titel in FontSizeDruckHaupt), Text auf jeder Seite
+            Dim Dunkel = Function(Bild As Bitmap, Y0 As Integer, Y1 As Integer) Enumerable.Range(Y0, Y1 - Y0).Sum(Function(y) Enumerable.Range(100, 650).Count(Function(x) Bild.GetPixel(x, y).R < 128))
+            Assert.True(Dunkel(Seiten(0), 100, 140) > 200)
+            Assert.True(Dunkel(Seiten(1), 100, 140) < Dunkel(Seiten(0), 100, 140))
+            Assert.True(Dunkel(Seiten.Last, 100, 120) > 50)
+        End Using
+    End Sub
+
+    ' C11 und Felder ohne eigenen Sender: Geocodierung, Entfernung und Wetter vom Stand-in
+    ' stubs/Geodienst, Ende jetzt; Einsatz-Nr., Lage, Kostenpflicht, Sondersignal, Meldender
+    <Fact>
+    Public Sub C11_GeocodeEntfernungWetterEndeUndFelderUeberDenServer()
+        Dim Alt = {GeoCodeURL, WetterURL, WetterAPIKey, AdrWache}
+        Dim Dienst As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "Geodienst", "bin", "Debug", "net48", "Geodienst.exe") & """ 13552") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Try
+            Dienst.StandardOutput.ReadLine()
+            Using U As New Umgebung(13550)
+                Dim D As FrmEDoku = U.D
+                File.WriteAllLines("geo.cfg", {"GEOCODEURL=http://127.0.0.1:13552/maps/api/geocode/xml", "WETTERURL=http://127.0.0.1:13552/data/2.5/weather", "WETTERAPIKEY=test", "ADRWACHE=Musterstraße 3, 12345 Musterstadt"})
+                U.F.LoadConfig("geo.cfg")
+                D.tabEinsatzbericht.SelectedTab = D.TabPage4
+                D.btnGetWeather.PerformClick()
+                Assert.Equal("Wetter: keine Koordinaten des Einsatzortes", D.lblStatus.Text)
+                EDAkt.Ort = "Musterstadt" : EDAkt.Strasse = "Hauptstraße" : EDAkt.Hausnummer = "3"
+                D.tabEinsatzbericht.SelectedTab = D.TabPage1
+
+                D.btnGeoCode.PerformClick()
+                Assert.Equal(2, EDAkt.ZielPrecision)
+                Assert.InRange(EDAkt.ZielN, HeimatPosition.Y - 0.6, HeimatPosition.Y + 0.6)
+                Assert.NotNull(U.B.Lies("|18|+|" & CInt(EDAkt.ZielN * 1000000) & D2 & CInt(EDAkt.ZielE * 1000000) & D2 & "2"))
+                Dim W = MapAPIClass.DecodeGeoLocResult(GeoCodev3(AdrWache, New PointF(0, 0)))(0)
+                D.btnGetEntfernung.PerformClick()
+                Assert.Equal(GISClass.Entfernung(W.CoordN, W.CoordE, Math.Round(EDAkt.ZielN, 5), Math.Round(EDAkt.ZielE, 5)).ToString("0.0") & " km", D.txtEntfernung.Text)
+                Assert.NotNull(U.B.Lies("|25|+|" & D.txtEntfernung.Text))
+                D.tabEinsatzbericht.SelectedTab = D.TabPage4
+                D.btnGetWeather.PerformClick()
+                Assert.Matches("^-?\d+,\d °C, .+, Wind \d+,\d m/s aus [NESW]+, \d+ % Luftfeuchte, \d+ hPa \(\d\d\.\d\d\.\d\d \d\d:\d\d\)$", D.txtWetter.Text)
+                Assert.NotNull(U.B.Lies("|102|+|" & D.txtWetter.Text))
+                D.tabEinsatzbericht.SelectedTab = D.TabPage1
+                D.btnZeitEndeNow.PerformClick()
+                Assert.NotNull(U.B.Lies("|17|+|" & D.txtZeitEnde.Text & ":00"))
+
+                D.txtEinsatzNr.Text = "E-7"
+                Rufe(D.txtEinsatzNr, "OnLeave", EventArgs.Empty)
+                Assert.NotNull(U.B.Lies("|10|+|E-7"))
+                Rufe(D.txtEinsatzNr, "OnLeave", EventArgs.Empty)
+                D.txtLage.Text = "Rauch" & vbCrLf & "2. OG"
+                Rufe(D.txtLage, "OnLeave", EventArgs.Empty)
+                Assert.NotNull(U.B.Lies("|20|+|Rauch" & ChrW(31) & "2. OG"))
+                D.chkKostenpfl.Checked = True
+                Rufe(D.chkKostenpfl, "OnLeave", EventArgs.Empty)
+                Assert.NotNull(U.B.Lies("|19|+|1"))
+                D.rbnSoSiJa.Checked = True
+                Rufe(D.rbnSoSiJa, "OnLeave", EventArgs.Empty)
+                Assert.NotNull(U.B.Lies("|101|+|2"))
+                D.txtMeldenderName.Text = "Paul|Meier" : D.txtMeldenderTelefon.Text = "0171"
+                Rufe(D.txtMeldenderTelefon, "OnLeave", EventArgs.Empty)
+                Assert.NotNull(U.B.Lies("|103|+|Paul/Meier" & D2 & "0171"))
+                ' Die unveränderte Einsatz-Nr. ging kein zweites Mal
+                Assert.Null(U.B.Lies("|10|+|E-7", 1500))
+            End Using
+        Finally
+            Dienst.Kill()
+            GeoCodeURL = Alt(0) : WetterURL = Alt(1) : WetterAPIKey = Alt(2) : AdrWache = Alt(3)
+        End Try
+    End Sub
+
+End Class
