@@ -1,19 +1,5 @@
 ' Kleine Datenklassen und Hilfen, die nur der Client verwendet.
 
-Public Class EDokuFahrzeugClass
-    Public DateTimeS1 As Date = New Date(2000, 1, 1)
-    Public DateTimeS2 As Date = New Date(2000, 1, 1)
-    Public DateTimeS3 As Date = New Date(2000, 1, 1)
-    Public DateTimeS4 As Date = New Date(2000, 1, 1)
-    Public DateTimeS6 As Date = New Date(2000, 1, 1)
-    Public DateTimeS7 As Date = New Date(2000, 1, 1)
-    Public DateTimeS8 As Date = New Date(2000, 1, 1)
-    Public DateTimeZugeteilt As Date = New Date(2000, 1, 1)
-    Public DateTimeUebermittelt As Date = New Date(2000, 1, 1)
-    Public AGT As String = ""
-    Public Abschnitt As String = ""
-End Class
-
 Public Class EDokuFunktionClass
     Public Name As String = ""
     Public Beschreibung As String = ""

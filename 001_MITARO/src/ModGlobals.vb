@@ -115,8 +115,8 @@ Module ModGlobals
     Public EinsatzMaxAlter As Integer = 7200   ' in sek, normalerweise 7200 sek (2std)
 
     'Status-Farben und -Texte
-    Public Statusfarbe(15) As Color
-    Public StatusKlartext(15) As String
+    Public Statusfarbe() As Color = {Color.Red, Color.LightSkyBlue, Color.LimeGreen, Color.Yellow, Color.OrangeRed, Color.Orange, Color.Gray, Color.Violet, Color.Plum, Color.Orange, Color.White, Color.LightSteelBlue, Color.PaleGreen, Color.White, Color.White, Color.White}
+    Public StatusKlartext() As String = {"Notruf", "Einsatzbereit Funk", "Einsatzbereit Wache", "Einsatz übernommen", "Am Einsatzort", "Sprechwunsch", "Nicht einsatzbereit", "Patient aufgenommen", "Am Zielort", "Fremdanmeldung", "Kein Status", "Zugeteilt", "Übermittelt", "", "", ""}
 
     ' Fahrzeug-Typ-Farben:
     Public FarbeFeuer As Color = Color.Red

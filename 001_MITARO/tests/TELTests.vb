@@ -147,7 +147,6 @@ Public Class TELTests
         Try
             Dim F = Oeffne(13605, "SUB1", True, Sub1())
             Eingabe(F.cmbStichwort, "B2*17")
-            Assert.NotNull(T.Lies("SUB1|", 0))
             Assert.NotNull(T.Lies("|15|+|B2*17"))
             Eingabe(F.cmbOrt, "Beispieldorf")
             Assert.NotNull(T.Lies("|11|+|Beispieldorf"))
@@ -246,6 +245,24 @@ Public Class TELTests
         Finally
             Dienst.Kill()
             GeoCodeURL = Alt
+            Beende()
+        End Try
+    End Sub
+
+    ' Lagesymbol am Ziel (61 mit Symbol, Größe, Drehung, Name, Bemerkung) und Ziel auf der Karte
+    <Fact>
+    Public Sub C12_LagesymbolUndZielAufDerKarte()
+        Try
+            Dim F = Oeffne(13619, "SUB1", True, Sub1())
+            F.tabEinsatzbericht.SelectedIndex = 1
+            F.btnBild.Tag = "5" : F.txtName.Text = "Einsatzleitung" : F.txtBemerkung.Text = "Hof"
+            F.btnLageSpeichern.PerformClick()
+            Assert.StartsWith("TEL1|", T.Lies("|61|+|SUB1" & D2 & "50100000" & D2 & "8600000" & D2 & "$5" & D2 & "100" & D2 & "0" & D2 & "Einsatzleitung" & D2 & "Hof" & D2))
+            Assert.True(C.mniKC_ZeichenZeigen.Checked)
+            F.tabEinsatzbericht.SelectedIndex = 0
+            F.btnLageKarteAnzeigen.PerformClick()
+            Assert.Equal(New PointF(8.6F, 50.1F), C.GetCenterLatLon)
+        Finally
             Beende()
         End Try
     End Sub

@@ -33,34 +33,7 @@ Public Class eMonitorRefClass
     Public Ref As String = "", EID As String = "", SrvID As String = ""
 End Class
 
-''' <summary>
-''' Einsatzdaten beim Import (eMonitor, Divera, Divera-Alarm).
-''' </summary>
-Public Class EDokuClass
-    Public EID As String = "", LstReferenz As String = "", EinsatzNr As String = "", Text As String = ""
-    Public StichwortText As String = "", StichwortText2 As String = "", StichwortID As String = "", StichwortID2 As String = ""
-    Public Ort As String = "", Strasse As String = "", Hausnummer As String = ""
-    Public MeldenderName As String = "", MeldenderTelefon As String = "", Alarmschleifen As String = ""
-    Public ZeitBeginn As Date = Now
-    Public ZielN As Double = 0, ZielE As Double = 0
-    Public ZielPrecision As Integer = 0
-End Class
 
-''' <summary>
-''' Einheit im Einsatz (Datensatz 42); Zeiten 01.01.2000 = keine.
-''' </summary>
-Public Class EDokuFahrzeugClass
-    Public Name As String = "", Staerke As String = "", Abschnitt As String = "", FMS As String = "", Info As String = "", Km As String = "", AGT As String = ""
-    Public DateTimeS1 As Date = #1/1/2000#, DateTimeS2 As Date = #1/1/2000#, DateTimeS3 As Date = #1/1/2000#, DateTimeS4 As Date = #1/1/2000#
-    Public DateTimeS6 As Date = #1/1/2000#, DateTimeS7 As Date = #1/1/2000#, DateTimeS8 As Date = #1/1/2000#
-    Public DateTimeZugeteilt As Date = #1/1/2000#, DateTimeUebermittelt As Date = #1/1/2000#
-
-    Public Overrides Function ToString() As String
-        Return Name & Delimiter2 & Staerke & Delimiter2 & Abschnitt & Delimiter2 & FMS & Delimiter2 & Info & Delimiter2 & Km & Delimiter2 & XDate(DateTimeS3) & Delimiter2 & XDate(DateTimeS4) & Delimiter2 _
-            & XDate(DateTimeS1) & Delimiter2 & XDate(DateTimeS2) & Delimiter2 & XDate(DateTimeS7) & Delimiter2 & XDate(DateTimeS8) & Delimiter2 & XDate(DateTimeZugeteilt) & Delimiter2 _
-            & XDate(DateTimeUebermittelt) & Delimiter2 & AGT & Delimiter2 & XDate(DateTimeS6)
-    End Function
-End Class
 
 ''' <summary>
 ''' eMonitor Meldung; ZeitText setzt ZeitDT. Sortiert nach ZeitDT.

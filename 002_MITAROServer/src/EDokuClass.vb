@@ -1,5 +1,5 @@
 ''' <summary>
-''' Daten eines Einsatzes der Einsatzdokumentation (EDAkt, EinsatzColl). Nur öffentliche
+''' Daten eines Einsatzes der Einsatzdokumentation (Client: EDAkt, EinsatzColl; Server: Import). Nur öffentliche
 ''' Eigenschaften und ein parameterloser Konstruktor, damit der JavaScriptSerializer sie
 ''' verarbeiten kann. Datum 01.01.2000 = nicht gesetzt.
 ''' </summary>
@@ -12,6 +12,8 @@ Public Class EDokuClass
     Public Property Text As String = ""
     Public Property StichwortText As String = ""
     Public Property StichwortID As String = ""
+    Public Property StichwortText2 As String = ""
+    Public Property StichwortID2 As String = ""
     Public Property Lage As String = ""
     Public Property Massnahmen As String = ""
     Public Property AdrEigentuemer As String = ""
@@ -98,4 +100,20 @@ Public Class EDokuClass
             Next
         End Set
     End Property
+End Class
+
+''' <summary>
+''' Einheit im Einsatz (Datensatz 42); Zeiten 01.01.2000 = keine.
+''' </summary>
+Public Class EDokuFahrzeugClass
+    Public Name As String = "", Staerke As String = "", Abschnitt As String = "", FMS As String = "", Info As String = "", Km As String = "", AGT As String = ""
+    Public DateTimeS1 As Date = #1/1/2000#, DateTimeS2 As Date = #1/1/2000#, DateTimeS3 As Date = #1/1/2000#, DateTimeS4 As Date = #1/1/2000#
+    Public DateTimeS6 As Date = #1/1/2000#, DateTimeS7 As Date = #1/1/2000#, DateTimeS8 As Date = #1/1/2000#
+    Public DateTimeZugeteilt As Date = #1/1/2000#, DateTimeUebermittelt As Date = #1/1/2000#
+
+    Public Overrides Function ToString() As String
+        Return Name & Delimiter2 & Staerke & Delimiter2 & Abschnitt & Delimiter2 & FMS & Delimiter2 & Info & Delimiter2 & Km & Delimiter2 & XDate(DateTimeS3) & Delimiter2 & XDate(DateTimeS4) & Delimiter2 _
+            & XDate(DateTimeS1) & Delimiter2 & XDate(DateTimeS2) & Delimiter2 & XDate(DateTimeS7) & Delimiter2 & XDate(DateTimeS8) & Delimiter2 & XDate(DateTimeZugeteilt) & Delimiter2 _
+            & XDate(DateTimeUebermittelt) & Delimiter2 & AGT & Delimiter2 & XDate(DateTimeS6)
+    End Function
 End Class
