@@ -36,11 +36,10 @@ End Class
 
 
 ''' <summary>
-''' eMonitor Meldung; ZeitText setzt ZeitDT. Sortiert nach ZeitDT.
+''' eMonitor-Eintrag mit Zeit; ZeitText setzt ZeitDT. Sortiert nach ZeitDT.
 ''' </summary>
-Public Class eMonitorMeldungClass
+Public Class eMonitorZeitClass
     Implements IComparable
-    Public Meldung As String = "", Einsatzmittel As String = "", Empfaenger As String = ""
     Public ZeitDT As Date = Now
     Private mZeitText As String = ""
 
@@ -56,33 +55,20 @@ Public Class eMonitorMeldungClass
 
     Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
         If obj Is Nothing Then Return 1
-        Return ZeitDT.CompareTo(CType(obj, eMonitorMeldungClass).ZeitDT)
+        Return ZeitDT.CompareTo(CType(obj, eMonitorZeitClass).ZeitDT)
     End Function
 End Class
 
-''' <summary>
-''' eMonitor Maßnahme mit Alarmierungs-Codierungen; ZeitText setzt ZeitDT. Sortiert nach ZeitDT.
-''' </summary>
+''' <summary>eMonitor Meldung.</summary>
+Public Class eMonitorMeldungClass
+    Inherits eMonitorZeitClass
+    Public Meldung As String = "", Einsatzmittel As String = "", Empfaenger As String = ""
+End Class
+
+''' <summary>eMonitor Maßnahme mit Alarmierungs-Codierungen.</summary>
 Public Class eMonitorMassAlarmClass
-    Implements IComparable
+    Inherits eMonitorZeitClass
     Public Massnahme As String = "", Codierung As String = ""
-    Public ZeitDT As Date = Now
-    Private mZeitText As String = ""
-
-    Public Property ZeitText As String
-        Get
-            Return mZeitText
-        End Get
-        Set(ByVal value As String)
-            mZeitText = value
-            ZeitDT = XDate(value)
-        End Set
-    End Property
-
-    Public Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
-        If obj Is Nothing Then Return 1
-        Return ZeitDT.CompareTo(CType(obj, eMonitorMassAlarmClass).ZeitDT)
-    End Function
 End Class
 
 ' JSON von TETRAcontrol (live.json)
