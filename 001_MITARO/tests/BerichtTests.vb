@@ -1,68 +1,31 @@
 Imports System.IO
 Imports System.Drawing
 Imports System.Drawing.Printing
-Imports System.Reflection
 Imports MITARO
 
 ''' <summary>
 ''' Meldungen, Einheiten/Personal/Material/Aufträge/Patienten, Export/Import, Druck, Geocodierung,
-''' Entfernung und Wetter der Einsatzdokumentation (C6-C8, C10, C11). Die zweite Partei ist ein
-''' TestClient B am echten Server im selben Testhost, hinter der Lizenzprüfung freigeschaltet.
+''' Entfernung und Wetter der Einsatzdokumentation (C6-C8, C10, C11). Die zweite Partei ist der
+''' TestClient T der Umgebung (Station TESTB) am echten Server im selben Testhost.
 ''' </summary>
 Public Class BerichtTests
 
-    Private Const Key As String = "BeispielSchluesselClients"
     Private Shared ReadOnly D2 As String = ChrW(30)
 
-    ''' <summary>Server (Port &gt; 0), Client mit neuem offenem Einsatz und B; ohne Port nur der Client, offline.</summary>
-    Private Class Umgebung
-        Implements IDisposable
-        Public S As MITARO_Server.Form1, F As MITARO.Form1, B As TestClient, EID As String, Ordner As String
-
-        Public Sub New(Port As Integer)
-            If Port > 0 Then
-                S = StarteServer("SERVERPORT=" & Port, "AAFLOCALPORT=" & (Port + 1))
-            Else
-                Ordner = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "mitaro_bericht_" & Guid.NewGuid.ToString("N"))).FullName
-                Environment.CurrentDirectory = Ordner
-            End If
-            ' Auswahllisten des Beispielordners (Material.txt, Personal.txt ...)
-            For Each Datei In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "001_MITARO", "beispiel"), "*.txt")
-                File.Copy(Datei, Path.GetFileName(Datei), True)
-            Next
-            F = StarteClient(S, If(Port > 0, Port, 13599), "admin", "geheim", Port > 0)
-            If Port > 0 Then
-                B = New TestClient(Port, Key)
-                Freischalten(S, B, "admin" & Chr(30) & "geheim")
-            End If
-            MITARO.My.MyProject.Forms.FrmEDokuEListe.btnNeu.PerformClick()
-            EID = EDAkt.EID
-            If B IsNot Nothing Then Assert.NotNull(B.Lies(EID & "|"))
-        End Sub
-
-        Public Function D() As FrmEDoku
-            Return F.FrmEDoku
-        End Function
-
-        ''' <summary>Zeile von B (Client-ID TESTB) zum offenen Einsatz.</summary>
-        Public Function Zeile(Typ As Integer, Op As String, Daten As String) As String
-            Return EID & "|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|TESTB|" & Typ & "|" & Op & "|" & Daten
-        End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If F IsNot Nothing Then BeendeClient(F)
-            If B IsNot Nothing Then B.Dispose()
-            If S IsNot Nothing Then BeendeServer(S)
-            If Ordner IsNot Nothing Then Directory.Delete(Ordner, True)
-        End Sub
-    End Class
-
-    Private Shared Function Rufe(Obj As Object, Name As String, ParamArray Args() As Object) As Object
-        Dim T As Type = Obj.GetType
-        Do Until T.GetMethod(Name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance) IsNot Nothing
-            T = T.BaseType
-        Loop
-        Return T.GetMethod(Name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(Obj, Args)
+    ''' <summary>
+    ''' Umgebung (Server ab Port > 0, sonst offline) mit den Auswahllisten des Beispielordners
+    ''' (Material.txt, Personal.txt ...) und dem Client mit einem neuen offenen Einsatz U.EID.
+    ''' </summary>
+    Private Shared Function NeuerEinsatz(Port As Integer) As Umgebung
+        Dim U As New Umgebung(Port)
+        For Each Datei In Directory.GetFiles(Projektpfad("001_MITARO", "beispiel"), "*.txt")
+            File.Copy(Datei, Path.GetFileName(Datei), True)
+        Next
+        U.Starte()
+        MITARO.My.MyProject.Forms.FrmEDokuEListe.btnNeu.PerformClick()
+        U.EID = EDAkt.EID
+        If U.T IsNot Nothing Then Assert.NotNull(U.T.Lies(U.EID & "|"))
+        Return U
     End Function
 
     ''' <summary>Meldungstexte der Liste in Anzeigereihenfolge.</summary>
@@ -74,16 +37,16 @@ Public Class BerichtTests
         Return String.Join(",", L.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(Nr).Text).OrderBy(Function(t) t))
     End Function
 
-    ' C6: Meldung im Client schreiben, eine von B empfangen, diese bearbeiten und die eigene löschen
+    ' C6: Meldung im Client schreiben, eine von T empfangen, diese bearbeiten und die eigene löschen
     <Fact>
     Public Sub C6_MeldungenSchreibenBearbeitenLoeschenUeberDenServer()
-        Using U As New Umgebung(13520)
-            Dim D As FrmEDoku = U.D
+        Using U = NeuerEinsatz(13520)
+            Dim D As FrmEDoku = U.F.FrmEDoku
             D.cmbMeldungTyp.Text = "Lage" : D.cmbMeldungAbschnitt.Text = "1: " : D.cmbMeldungSender.Text = "LeitSt" : D.cmbMeldungEmpf.Text = "EinsatzL"
             D.cmbMeldungText.Text = "Feuer aus"
             D.btnMeldungAdd.PerformClick()
-            Assert.NotNull(U.B.Lies("|51|+|Lage" & D2 & "1:" & D2 & "LeitSt" & D2 & "EinsatzL" & D2 & "Feuer aus" & D2))
-            U.B.Sende(U.Zeile(51, "+", "Info" & D2 & "0:" & D2 & "EinsatzL" & D2 & "LeitSt" & D2 & "Wasser marsch"))
+            Assert.NotNull(U.T.Lies("|51|+|Lage" & D2 & "1:" & D2 & "LeitSt" & D2 & "EinsatzL" & D2 & "Feuer aus" & D2))
+            U.T.Sende(Zeile(U.EID, "TESTB", 51, "Info" & D2 & "0:" & D2 & "EinsatzL" & D2 & "LeitSt" & D2 & "Wasser marsch"))
             Assert.True(Warte(Function() Spalte(D.lvwMeldungen, 5) = "Feuer aus,Wasser marsch", 6000))
 
             D.lvwMeldungen.Items.Cast(Of ListViewItem).First(Function(i) i.SubItems(5).Text = "Wasser marsch").Selected = True
@@ -92,13 +55,13 @@ Public Class BerichtTests
             Assert.Equal("Wasser marsch", E.txtMeldungText.Text)
             E.txtMeldungText.Text = "Wasser halt"
             E.btnSpeichern.PerformClick()
-            Assert.NotNull(U.B.Lies("|TESTB|51|-|Info" & D2 & "0:" & D2 & "EinsatzL" & D2 & "LeitSt" & D2 & "Wasser marsch" & D2))
-            Assert.NotNull(U.B.Lies("|51|+|Info" & D2 & "0:" & D2 & "EinsatzL" & D2 & "LeitSt" & D2 & "Wasser halt"))
+            Assert.NotNull(U.T.Lies("|TESTB|51|-|Info" & D2 & "0:" & D2 & "EinsatzL" & D2 & "LeitSt" & D2 & "Wasser marsch" & D2))
+            Assert.NotNull(U.T.Lies("|51|+|Info" & D2 & "0:" & D2 & "EinsatzL" & D2 & "LeitSt" & D2 & "Wasser halt"))
             Assert.True(Warte(Function() Spalte(D.lvwMeldungen, 5) = "Feuer aus,Wasser halt", 6000))
 
             D.lvwMeldungen.Items.Cast(Of ListViewItem).First(Function(i) i.SubItems(5).Text = "Feuer aus").Selected = True
             Rufe(D, "Loeschen", False)
-            Assert.NotNull(U.B.Lies("|51|-|Lage" & D2 & "1:"))
+            Assert.NotNull(U.T.Lies("|51|-|Lage" & D2 & "1:"))
             Assert.True(Warte(Function() Liste(D) = "Wasser halt", 6000))
         End Using
     End Sub
@@ -108,8 +71,8 @@ Public Class BerichtTests
     <Fact>
     Public Sub C6_FilterGeloeschteDoppelteSpracheUndTon()
         Dim Ton As String = EDMeldungSound
-        Using U As New Umgebung(0)
-            Dim D As FrmEDoku = U.D
+        Using U = NeuerEinsatz(0)
+            Dim D As FrmEDoku = U.F.FrmEDoku
             Dim M = Function(Zeit As String, Abschnitt As String, Text As String) U.EID & "|01.02.26 10:0" & Zeit & ":00|TESTB|51|+|Lage" & D2 & Abschnitt & D2 & "A/1" & D2 & "B" & D2 & Text
             D.ProcData(M("0", "0: EL", "Eins"))
             D.ProcData(M("0", "0: EL", "Eins"))
@@ -144,48 +107,48 @@ Public Class BerichtTests
         EDMeldungSound = Ton
     End Sub
 
-    ' C7: Einheit, Person, Material und Auftrag aus ihren Fenstern zu B; Änderung, Löschung und
-    ' Patient von B in die Fenster; Statuszeit einer Einheit und "Zeiten bei Einheiten"
+    ' C7: Einheit, Person, Material und Auftrag aus ihren Fenstern zu T; Änderung, Löschung und
+    ' Patient von T in die Fenster; Statuszeit einer Einheit und "Zeiten bei Einheiten"
     <Fact>
     Public Sub C7_DatensaetzeAusDenFensternUeberDenServer()
-        Using U As New Umgebung(13530)
-            Dim D As FrmEDoku = U.D
+        Using U = NeuerEinsatz(13530)
+            Dim D As FrmEDoku = U.F.FrmEDoku
             Dim Fo = MITARO.My.MyProject.Forms
             D.btnEinheiten.PerformClick()
             Assert.True(Fo.FrmEDokuEinheiten.Visible)
             Fo.FrmEDokuEinheiten.txtName.Text = "HLF 20" : Fo.FrmEDokuEinheiten.txtStaerke.Text = "1/8"
             Fo.FrmEDokuEinheiten.btnUebernehmen.PerformClick()
-            Assert.NotNull(U.B.Lies("|42|+|HLF 20" & D2 & "1/8" & D2 & "0: "))
+            Assert.NotNull(U.T.Lies("|42|+|HLF 20" & D2 & "1/8" & D2 & "0: "))
 
             D.btnPersonal.PerformClick()
             Assert.Contains("[101] Müller, Anna", Fo.FrmEDokuPersonal.cmbName.Items.Cast(Of String))
             Fo.FrmEDokuPersonal.cmbName.Text = "[101] Müller, Anna" : Fo.FrmEDokuPersonal.cmbFahrzeug.Text = "HLF 20" : Fo.FrmEDokuPersonal.cmbAufgabe.Text = "GF"
             Fo.FrmEDokuPersonal.btnUebernehmen.PerformClick()
-            Assert.NotNull(U.B.Lies("|43|+|[101] Müller, Anna" & D2 & "HLF 20" & D2 & "GF"))
+            Assert.NotNull(U.T.Lies("|43|+|[101] Müller, Anna" & D2 & "HLF 20" & D2 & "GF"))
 
             D.btnMaterial.PerformClick()
             Assert.Equal("B-Schlauch 20 m|Schläuche", Fo.FrmEDokuMat.cmbMaterial.Items(0))
             Assert.DoesNotContain(Fo.FrmEDokuMat.cmbMaterial.Items.Cast(Of String), Function(m) m.StartsWith("#"))
             Fo.FrmEDokuMat.cmbMaterial.SelectedIndex = 0 : Fo.FrmEDokuMat.txtAnzahl.Text = "4"
             Fo.FrmEDokuMat.btnUebernehmen.PerformClick()
-            Assert.NotNull(U.B.Lies("|44|+|B-Schlauch 20 m" & D2 & "4" & D2))
+            Assert.NotNull(U.T.Lies("|44|+|B-Schlauch 20 m" & D2 & "4" & D2))
 
             D.btnAuftraege.PerformClick()
             Fo.FrmEDokuAuftraege.btnNeu.PerformClick()
             Fo.FrmEDokuAuftraege.cmbAn.Text = "HLF 20" : Fo.FrmEDokuAuftraege.txtAuftrag.Text = "Wasserversorgung"
             Fo.FrmEDokuAuftraege.btnSpeichern.PerformClick()
-            Assert.NotNull(U.B.Lies("HLF 20" & D2 & "Wasserversorgung"))
+            Assert.NotNull(U.T.Lies("HLF 20" & D2 & "Wasserversorgung"))
 
-            U.B.Sende(U.Zeile(42, "&", "HLF 20" & D2 & "1/9" & D2 & "0: " & String.Concat(Enumerable.Repeat(D2, 13))))
-            U.B.Sende(U.Zeile(44, "-", "B-Schlauch 20 m" & D2 & "4" & D2))
-            U.B.Sende(U.Zeile(46, "+", "1" & D2 & "Meier" & D2 & "2" & D2 & "HLF 20" & D2))
+            U.T.Sende(Zeile(U.EID, "TESTB", 42, "HLF 20" & D2 & "1/9" & D2 & "0: " & String.Concat(Enumerable.Repeat(D2, 13)), "&"))
+            U.T.Sende(Zeile(U.EID, "TESTB", 44, "B-Schlauch 20 m" & D2 & "4" & D2, "-"))
+            U.T.Sende(Zeile(U.EID, "TESTB", 46, "1" & D2 & "Meier" & D2 & "2" & D2 & "HLF 20" & D2))
             D.mnuFenPatienten.PerformClick()
             Assert.True(Warte(Function() Spalte(Fo.FrmEDokuEinheiten.lvwEinheiten, 1) = "1/9" And Fo.FrmEDokuMat.lvwMaterial.Items.Count = 0 And Spalte(Fo.FrmEDokuPatienten.lvwPatienten, 1) = "Meier"))
             Assert.Equal("Mittel", Fo.FrmEDokuPatienten.lvwPatienten.Items(0).SubItems(2).Text)
 
             Dim T As Date = Now.AddMinutes(-3)
             D.EinheitenSetzeStatus("HLF 20", 3, T)
-            Assert.NotNull(U.B.Lies("|42|&|HLF 20" & D2 & "1/9" & D2 & "0: " & D2 & D2 & D2 & D2 & XDate(T) & D2))
+            Assert.NotNull(U.T.Lies("|42|&|HLF 20" & D2 & "1/9" & D2 & "0: " & D2 & D2 & D2 & D2 & XDate(T) & D2))
             D.mnuZeitenBeiEinheiten.PerformClick()
             Assert.Equal(75, Fo.FrmEDokuEinheiten.lvwEinheiten.Columns(6).Width)
             Assert.Equal(T.ToString("HH:mm"), Fo.FrmEDokuEinheiten.lvwEinheiten.Items(0).SubItems(6).Text)
@@ -203,8 +166,8 @@ Public Class BerichtTests
     ' C8: JSON in die Zwischenablage und in den Exportdialog, XML- und CSV-Datei
     <Fact>
     Public Sub C8_ExportJsonXmlCsv()
-        Using U As New Umgebung(0)
-            Dim D As FrmEDoku = U.D
+        Using U = NeuerEinsatz(0)
+            Dim D As FrmEDoku = U.F.FrmEDoku
             EDAkt.EinsatzNr = "E-1" : EDAkt.Ort = "Musterstadt" : EDAkt.Strasse = "Hauptstraße" : EDAkt.Hausnummer = "3"
             EDAkt.StichwortText = "Brand Wohnung*B3" : EDAkt.Lage = "Rauch <sichtbar>"
             EDAkt.Einheiten(0) = Join({"HLF 20", "1/8", "0: ", "46123", "", "", XDate(Now.AddMinutes(-20)), "", "", ""}, D2)
@@ -213,14 +176,11 @@ Public Class BerichtTests
             EDAkt.Meldungen(1) = Join({"-01.02.26 10:01:00", "TESTB", "Info", "0: ", "A", "B", "weg"}, D2)
 
             Dim Json As String = Nothing
-            Dim Tm As New Timer With {.Interval = 100}
-            AddHandler Tm.Tick, Sub()
-                                    Dim Ex As FrmEDokuEinsExport = MITARO.My.MyProject.Forms.FrmEDokuEinsExport
-                                    If Ex.Visible Then Json = Ex.txtExport.Text : Ex.Close()
-                                End Sub
-            Tm.Start()
+            Antworte(Sub(Ex)
+                         Json = CType(Ex, FrmEDokuEinsExport).txtExport.Text
+                         Ex.Close()
+                     End Sub)
             D.mnuEinsatzExportieren.PerformClick()
-            Tm.Stop()
             Assert.Equal(Clipboard.GetText(), Json)
             Assert.Contains("""EID"":""" & U.EID & """", Json)
             Assert.Contains("""Ort"":""Musterstadt""", Json)
@@ -248,23 +208,23 @@ Public Class BerichtTests
     ' C8: eine Datei im Leitungsformat (Einsatzexport des Servers) als neuer Einsatz und in den offenen
     <Fact>
     Public Sub C8_ImportAlsNeuerEinsatzUndInDenOffenen()
-        Using U As New Umgebung(13540)
-            Dim D As FrmEDoku = U.D
+        Using U = NeuerEinsatz(13540)
+            Dim D As FrmEDoku = U.F.FrmEDoku
             File.WriteAllLines("imp.mitaro", {"ALT1|01.02.26 10:00:00|X|11|+|Beispielstadt", "ALT1|01.02.26 10:00:00|X|15|+|Brand klein*B1",
                                               "ALT1|01.02.26 10:00:00|X|17|+|01.02.26 11:00:00", "ALT1|01.02.26 10:00:00|X|4|+|zu klein", "kurz"})
             Dim Stempel As New Date(2026, 2, 1, 9, 30, 0)
             ' Die neue EID ist Zeitstempel & EigeneID wie die des offenen Einsatzes: eine Sekunde später
             Warte(Function() Now.ToString("yyyyMMddHHmmss") & EigeneID <> U.EID, 1500)
             Assert.Equal(3, D.EinsatzImport(Path.GetFullPath("imp.mitaro"), 1, Stempel))
-            Dim Z As String = U.B.Lies("|11|+|Beispielstadt")
+            Dim Z As String = U.T.Lies("|11|+|Beispielstadt")
             Dim NeuEID As String = Z.Split("|"c)(0)
             Assert.NotEqual(U.EID, NeuEID)
             Assert.EndsWith(EigeneID, NeuEID)
-            Assert.StartsWith(NeuEID & "|", U.B.Lies("|16|+|01.02.26 09:30:00"))
+            Assert.StartsWith(NeuEID & "|", U.T.Lies("|16|+|01.02.26 09:30:00"))
             Assert.True(Warte(Function() MITARO_Server.ModGlobals.EListeNr(NeuEID) >= 0 AndAlso MITARO_Server.ModGlobals.EListe(MITARO_Server.ModGlobals.EListeNr(NeuEID))?.Ort = "Beispielstadt"))
 
             Assert.Equal(3, D.EinsatzImport(Path.GetFullPath("imp.mitaro"), 2, Stempel))
-            Assert.StartsWith(U.EID & "|", U.B.Lies("|17|+|01.02.26 09:30:00"))
+            Assert.StartsWith(U.EID & "|", U.T.Lies("|17|+|01.02.26 09:30:00"))
             Assert.True(Warte(Function() EDAkt.Ort = "Beispielstadt" And EDAkt.ZeitEnde = Stempel))
             Assert.Equal(-1, D.EinsatzImport("fehlt.mitaro", 1, Stempel))
         End Using
@@ -273,8 +233,8 @@ Public Class BerichtTests
     ' C10: der Bericht über PrintDocument1 (BeginPrint/PrintPage) auf Bitmaps: Kopf, Felder, Meldungen, mehrere Seiten
     <Fact>
     Public Sub C10_DruckSeitenMitKopfFeldernUndMeldungen()
-        Using U As New Umgebung(0)
-            Dim D As FrmEDoku = U.D
+        Using U = NeuerEinsatz(0)
+            Dim D As FrmEDoku = U.F.FrmEDoku
             EDAkt.StichwortText = "Brand Wohnung" : EDAkt.Ort = "Musterstadt" : EDAkt.Strasse = "Hauptstraße" : EDAkt.Hausnummer = "3" : EDAkt.Lage = "Rauch im 2. OG"
             For i As Integer = 0 To 79
                 EDAkt.Meldungen(i) = Join({Now.AddMinutes(i - 80).ToString("dd.MM.yy HH:mm:ss"), "TESTB", "Lage", "0: ", "A", "B", "Meldung " & i}, D2)
@@ -314,11 +274,11 @@ Public Class BerichtTests
     <Fact>
     Public Sub C11_GeocodeEntfernungWetterEndeUndFelderUeberDenServer()
         Dim Alt = {GeoCodeURL, WetterURL, WetterAPIKey, AdrWache}
-        Dim Dienst As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "Geodienst", "bin", "Debug", "net48", "Geodienst.exe") & """ 13552") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim Dienst As Process = StarteStandIn("Geodienst", "13552")
         Try
             Dienst.StandardOutput.ReadLine()
-            Using U As New Umgebung(13550)
-                Dim D As FrmEDoku = U.D
+            Using U = NeuerEinsatz(13550)
+                Dim D As FrmEDoku = U.F.FrmEDoku
                 File.WriteAllLines("geo.cfg", {"GEOCODEURL=http://127.0.0.1:13552/maps/api/geocode/xml", "WETTERURL=http://127.0.0.1:13552/data/2.5/weather", "WETTERAPIKEY=test", "ADRWACHE=Musterstraße 3, 12345 Musterstadt"})
                 U.F.LoadConfig("geo.cfg")
                 D.tabEinsatzbericht.SelectedTab = D.TabPage4
@@ -330,37 +290,35 @@ Public Class BerichtTests
                 D.btnGeoCode.PerformClick()
                 Assert.Equal(2, EDAkt.ZielPrecision)
                 Assert.InRange(EDAkt.ZielN, HeimatPosition.Y - 0.6, HeimatPosition.Y + 0.6)
-                Assert.NotNull(U.B.Lies("|18|+|" & CInt(EDAkt.ZielN * 1000000) & D2 & CInt(EDAkt.ZielE * 1000000) & D2 & "2"))
+                Assert.NotNull(U.T.Lies("|18|+|" & CInt(EDAkt.ZielN * 1000000) & D2 & CInt(EDAkt.ZielE * 1000000) & D2 & "2"))
                 Dim W = MapAPIClass.DecodeGeoLocResult(GeoCodev3(AdrWache, New PointF(0, 0)))(0)
                 D.btnGetEntfernung.PerformClick()
                 Assert.Equal(GISClass.Entfernung(W.CoordN, W.CoordE, Math.Round(EDAkt.ZielN, 5), Math.Round(EDAkt.ZielE, 5)).ToString("0.0") & " km", D.txtEntfernung.Text)
-                Assert.NotNull(U.B.Lies("|25|+|" & D.txtEntfernung.Text))
+                Assert.NotNull(U.T.Lies("|25|+|" & D.txtEntfernung.Text))
                 D.tabEinsatzbericht.SelectedTab = D.TabPage4
                 D.btnGetWeather.PerformClick()
                 Assert.Matches("^-?\d+,\d °C, .+, Wind \d+,\d m/s aus [NESW]+, \d+ % Luftfeuchte, \d+ hPa \(\d\d\.\d\d\.\d\d \d\d:\d\d\)$", D.txtWetter.Text)
-                Assert.NotNull(U.B.Lies("|102|+|" & D.txtWetter.Text))
+                Assert.NotNull(U.T.Lies("|102|+|" & D.txtWetter.Text))
                 D.tabEinsatzbericht.SelectedTab = D.TabPage1
                 D.btnZeitEndeNow.PerformClick()
-                Assert.NotNull(U.B.Lies("|17|+|" & D.txtZeitEnde.Text & ":00"))
+                Assert.NotNull(U.T.Lies("|17|+|" & D.txtZeitEnde.Text & ":00"))
 
-                D.txtEinsatzNr.Text = "E-7"
+                Eingabe(D.txtEinsatzNr, "E-7")
+                Assert.NotNull(U.T.Lies("|10|+|E-7"))
                 Rufe(D.txtEinsatzNr, "OnLeave", EventArgs.Empty)
-                Assert.NotNull(U.B.Lies("|10|+|E-7"))
-                Rufe(D.txtEinsatzNr, "OnLeave", EventArgs.Empty)
-                D.txtLage.Text = "Rauch" & vbCrLf & "2. OG"
-                Rufe(D.txtLage, "OnLeave", EventArgs.Empty)
-                Assert.NotNull(U.B.Lies("|20|+|Rauch" & ChrW(31) & "2. OG"))
+                Eingabe(D.txtLage, "Rauch" & vbCrLf & "2. OG")
+                Assert.NotNull(U.T.Lies("|20|+|Rauch" & ChrW(31) & "2. OG"))
                 D.chkKostenpfl.Checked = True
                 Rufe(D.chkKostenpfl, "OnLeave", EventArgs.Empty)
-                Assert.NotNull(U.B.Lies("|19|+|1"))
+                Assert.NotNull(U.T.Lies("|19|+|1"))
                 D.rbnSoSiJa.Checked = True
                 Rufe(D.rbnSoSiJa, "OnLeave", EventArgs.Empty)
-                Assert.NotNull(U.B.Lies("|101|+|2"))
-                D.txtMeldenderName.Text = "Paul|Meier" : D.txtMeldenderTelefon.Text = "0171"
-                Rufe(D.txtMeldenderTelefon, "OnLeave", EventArgs.Empty)
-                Assert.NotNull(U.B.Lies("|103|+|Paul/Meier" & D2 & "0171"))
+                Assert.NotNull(U.T.Lies("|101|+|2"))
+                D.txtMeldenderName.Text = "Paul|Meier"
+                Eingabe(D.txtMeldenderTelefon, "0171")
+                Assert.NotNull(U.T.Lies("|103|+|Paul/Meier" & D2 & "0171"))
                 ' Die unveränderte Einsatz-Nr. ging kein zweites Mal
-                Assert.Null(U.B.Lies("|10|+|E-7", 1500))
+                Assert.Null(U.T.Lies("|10|+|E-7", 1500))
             End Using
         Finally
             Dienst.Kill()

@@ -7,7 +7,7 @@ Public Class StartTests
     ' Start (C1): Hauptfenster liest die Konfiguration aus dem Arbeitsordner und öffnet die
     ' Einsatzdokumentation mit Einsatzliste; ohne Server zeigt der Status OFFLINE.
     <Fact>
-    Public Sub HauptfensterOeffnetEinsatzdokumentationOffline()
+    Public Sub C1_HauptfensterOeffnetEinsatzdokumentationOffline()
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
         Dim Port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
@@ -17,22 +17,17 @@ Public Class StartTests
         File.WriteAllLines(Path.Combine(Ordner, "dravaZa.cfg"), {"EDSERVER1ADR=127.0.0.1", "EDSERVER1PORT=" & Port, "KRYPT=TestSchluessel", "EDDRUCKNAME=Testwache"})
         Dim AlterOrdner As String = Environment.CurrentDirectory
         Environment.CurrentDirectory = Ordner
+        Dim f As New MITARO.Form1
         Try
-            Dim f As New MITARO.Form1
             f.Show()
             Dim Status As Control = f.FrmEDoku.Controls.Find("lblClientStatus", True)(0)
-            Dim Ende As Date = Now.AddSeconds(20)
-            Do While Status.Text <> "OFFLINE" And Now < Ende
-                Application.DoEvents()
-                Threading.Thread.Sleep(20)
-            Loop
+            Assert.True(Warte(Function() Status.Text = "OFFLINE", 20000))
             Assert.True(f.FrmEDoku.Visible)
             Assert.Equal(1.0, f.FrmEDoku.Opacity)
             Assert.Equal("Einsatzdokumentation - Testwache", f.FrmEDoku.Text)
             Assert.Contains(Application.OpenForms.Cast(Of Form), Function(x) TypeOf x Is MITARO.FrmEDokuEListe AndAlso x.Visible)
-            Assert.Equal("OFFLINE", Status.Text)
-            f.Close()
         Finally
+            f.Close()
             Environment.CurrentDirectory = AlterOrdner
             Try : Directory.Delete(Ordner, True) : Catch : End Try
         End Try

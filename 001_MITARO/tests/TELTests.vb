@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Drawing
 Imports System.Drawing.Printing
-Imports System.Reflection
 
 ''' <summary>
 ''' TEL-Modul (C12) hinter der Lizenzprüfung: FrmTEL_MDI wird direkt geöffnet. Der offene Einsatz
@@ -10,13 +9,8 @@ Imports System.Reflection
 ''' </summary>
 Public Class TELTests
 
-    Private Const Key As String = "BeispielSchluesselClients"
     Private Shared ReadOnly D2 As String = ChrW(30)
-    Private S As MITARO_Server.Form1, C As MITARO.Form1, T As TestClient, MDI As FrmTEL_MDI
-
-    Private Shared Function Zeile(EID As String, Typ As Integer, Daten As String, Optional Op As String = "+") As String
-        Return EID & "|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|TEST02|" & Typ & "|" & Op & "|" & Daten
-    End Function
+    Private U As Umgebung, C As MITARO.Form1, T As TestClient, MDI As FrmTEL_MDI
 
     ' Einheit Name|Stärke|Abschnitt|FMS|Info|Km|S3|S4|S1|S2|S7|S8|ZG|UE|AGT|S6 mit Status St seit Zeit
     Private Shared Function Einheit(Name As String, St As Integer, Zeit As Date, Optional FMS As String = "4711") As String
@@ -35,27 +29,12 @@ Public Class TELTests
         Return String.Join(",", L.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).OrderBy(Function(n) n))
     End Function
 
-    Private Shared Sub Rufe(O As Object, Ereignis As String, e As EventArgs)
-        O.GetType.GetMethod("On" & Ereignis, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(O, {e})
-    End Sub
-
     ' Ziehen aus der Quellliste (GiveFeedback setzt die Kennung der Liste) und Ablegen auf dem Ziel
     Private Shared Sub Ziehe(Quelle As ListView, Name As String, Ziel As ListView)
-        Rufe(Quelle, "GiveFeedback", New GiveFeedbackEventArgs(DragDropEffects.Copy, False))
+        Rufe(Quelle, "OnGiveFeedback", New GiveFeedbackEventArgs(DragDropEffects.Copy, False))
         Dim e As New DragEventArgs(New DataObject(Quelle.Items(Name)), 0, 0, 0, DragDropEffects.All, DragDropEffects.Copy)
-        Rufe(Ziel, "DragEnter", e)
-        Rufe(Ziel, "DragDrop", e)
-    End Sub
-
-    ' Wie ein Benutzer: Registerseite wählen, ins Feld, Text eingeben, weiter zum nächsten Feld
-    Private Shared Sub Eingabe(Feld As Control, Text As String)
-        Dim Seite As Control = Feld
-        Do Until TypeOf Seite Is TabPage : Seite = Seite.Parent : Loop
-        CType(Seite.Parent, TabControl).SelectedTab = Seite
-        Feld.Focus()
-        Feld.Text = Text
-        Feld.FindForm.SelectNextControl(Feld, True, True, True, True)
-        Application.DoEvents()
+        Rufe(Ziel, "OnDragEnter", e)
+        Rufe(Ziel, "OnDragDrop", e)
     End Sub
 
     ''' <summary>
@@ -64,13 +43,12 @@ Public Class TELTests
     ''' ("SUB1$SUB2"). Mit MDI öffnet sich FrmTEL_MDI; das Ergebnis ist das Fenster von SUB1.
     ''' </summary>
     Private Function Oeffne(Port As Integer, Teile As String, MitMDI As Boolean, ParamArray Zeilen() As String) As FrmTEL_Einsatz
-        S = StarteServer("SERVERPORT=" & Port, "AAFLOCALPORT=" & (Port + 1))
-        C = StarteClient(S, Port, "admin", "geheim", True)
-        T = New TestClient(Port, Key)
-        Freischalten(S, T, "admin" & Chr(30) & "geheim")
+        U = New Umgebung(Port)
+        T = U.T
+        C = U.Starte()
         EDAkt = New EDokuClass With {.EID = "TEL1", .Aktiv = 1}
         EDAkt.Abschnitte(0) = "EL" & D2
-        For Each Z In Zeilen.Concat({Zeile("TEL1", 28, "1" & D2 & Teile)})
+        For Each Z In Zeilen.Concat({Zeile("TEL1", "TEST02", 28, "1" & D2 & Teile)})
             T.Sende(Z)
         Next
         Assert.True(Warte(Function() EDAkt.TELeinsaetze = Teile))
@@ -83,20 +61,15 @@ Public Class TELTests
 
     ' Teileinsatz SUB1: TH1, Musterstadt, Hauptstraße 3, Ziel, Priorität 2, Einheiten
     Private Shared Function Sub1(ParamArray Einheiten() As String) As String()
-        Return {Zeile("SUB1", 16, Now.AddMinutes(-30).ToString("dd.MM.yy HH:mm:ss")), Zeile("SUB1", 15, "TH1"), Zeile("SUB1", 11, "Musterstadt"),
-                Zeile("SUB1", 12, "Hauptstraße"), Zeile("SUB1", 13, "3"), Zeile("SUB1", 18, "50100000" & D2 & "8600000" & D2 & "1"),
-                Zeile("SUB1", 29, "1" & D2 & "2")}.Concat(Einheiten.Select(Function(E) Zeile("SUB1", 42, E))).ToArray
+        Dim Z = Function(Typ As Integer, Daten As String) Zeile("SUB1", "TEST02", Typ, Daten)
+        Return {Z(16, Now.AddMinutes(-30).ToString("dd.MM.yy HH:mm:ss")), Z(15, "TH1"), Z(11, "Musterstadt"), Z(12, "Hauptstraße"), Z(13, "3"),
+                Z(18, "50100000" & D2 & "8600000" & D2 & "1"), Z(29, "1" & D2 & "2")}.Concat(Einheiten.Select(Function(E) Z(42, E))).ToArray
     End Function
 
     Private Sub Beende()
         If MDI IsNot Nothing Then MDI.Close()
         For Each F In Application.OpenForms.OfType(Of FrmTEL_Meldung).ToList : F.Close() : Next
-        If C IsNot Nothing Then BeendeClient(C)
-        If T IsNot Nothing Then T.Dispose()
-        If S IsNot Nothing Then BeendeServer(S)
-        Array.Clear(MITARO_Server.ModGlobals.Paket, 0, MITARO_Server.ModGlobals.Paket.Length)
-        Array.Clear(MITARO_Server.ModGlobals.EListe, 0, MITARO_Server.ModGlobals.EListe.Length)
-        MITARO_Server.ModGlobals.ClColl.Clear()
+        If U IsNot Nothing Then U.Dispose()
         EDAkt = New EDokuClass
     End Sub
 
@@ -106,14 +79,14 @@ Public Class TELTests
     Public Sub C12_MDIZeigtTeileinsaetzeMitEinheitenNachStatus()
         Try
             Dim Alt = Now.AddMinutes(-5)
-            Dim F = Oeffne(13601, "SUB1$SUB2", True, Sub1(Einheit("A3", 3, Alt), Einheit("G11", 11, Alt)).Concat({Zeile("SUB2", 15, "B2")}).ToArray)
+            Dim F = Oeffne(13601, "SUB1$SUB2", True, Sub1(Einheit("A3", 3, Alt), Einheit("G11", 11, Alt)).Concat({Zeile("SUB2", "TEST02", 15, "B2")}).ToArray)
             Assert.Equal({"SUB1", "SUB2"}, MDI.MdiChildren.Select(Function(x) x.Tag.ToString).OrderBy(Function(x) x))
             Assert.Equal("TH1: Musterstadt, Hauptstraße 3", F.Text)
             Assert.Equal("50,1000°N 8,6000°O", F.lblZiel.Text)
             Assert.Equal("A3", Namen(F.lvwEinheitenEinsatz))
             Assert.Equal("G11", Namen(F.lvwEinheitenDispo))
-            T.Sende(Zeile("SUB1", 42, Einheit("A3", 11, Now), "&"))
-            T.Sende(Zeile("SUB1", 51, "Lage" & D2 & "0" & D2 & "HLF" & D2 & "TEL" & D2 & "Wasser marsch" & D2))
+            T.Sende(Zeile("SUB1", "TEST02", 42, Einheit("A3", 11, Now), "&"))
+            T.Sende(Zeile("SUB1", "TEST02", 51, "Lage" & D2 & "0" & D2 & "HLF" & D2 & "TEL" & D2 & "Wasser marsch" & D2))
             Assert.True(Warte(Function() Namen(F.lvwEinheitenDispo) = "A3,G11" And F.lvwEinheitenEinsatz.Items.Count = 0 And F.lvwMeldungen.Items.Count = 1))
             Assert.Equal({"Lage", "HLF", "TEL", "Wasser marsch"}, F.lvwMeldungen.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem).Skip(1).Select(Function(x) x.Text))
         Finally
@@ -173,17 +146,11 @@ Public Class TELTests
     ' Teileinsatz und im offenen Einsatz auf Status 1 zur Endezeit
     <Fact>
     Public Sub C12_EndeJetztMeldetUndGibtAktiveEinheitenFrei()
-        Dim Meldungen As Timer = GetType(ClientTestHilfe).GetField("_Meldungen", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
-        Dim Ja As New Timer With {.Interval = 50}
-        AddHandler Ja.Tick, Sub()
-                                For Each B In Application.OpenForms.Cast(Of Form).Where(Function(x) x.GetType.Name.Contains("MessageBox")).SelectMany(Function(x) x.Controls.OfType(Of Button)).ToList
-                                    If B.Text.Replace("&", "") = "Yes" Then B.PerformClick()
-                                Next
-                            End Sub
         Try
             Dim F = Oeffne(13607, "SUB1", True, Sub1(Einheit("HLF", 3, Now.AddMinutes(-5), "40123456")))
             EDAkt.Einheiten(0) = Einheit("HLF", 3, Now.AddMinutes(-5), "40123456")
-            Meldungen.Stop() : Ja.Start()
+            Meldungen.Stop()
+            Antworte(Sub(M) Klicke(M, "Yes"))
             F.btnZeitEndeNow.PerformClick()
             Dim Ende As Date = CType(EinsatzColl("SUB1"), EDokuClass).ZeitEnde
             Assert.StartsWith("SUB1|", T.Lies("|17|+|" & Ende.ToString("dd.MM.yy HH:mm:ss")))
@@ -193,7 +160,7 @@ Public Class TELTests
             Assert.StartsWith("TEL1|", T.Lies("|42|&|" & EDAkt.Einheiten(0)))
             Assert.Equal(XDate(Ende), EDAkt.Einheiten(0).Split(D2)(8))
         Finally
-            Ja.Stop() : Meldungen.Start()
+            Meldungen.Start()
             Beende()
         End Try
     End Sub
@@ -225,11 +192,11 @@ Public Class TELTests
     <Fact>
     Public Sub C12_GeocodierenUndZielVonHand()
         Dim Alt As String = GeoCodeURL
-        Dim Dienst As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "Geodienst", "bin", "Debug", "net48", "Geodienst.exe") & """ 13699") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim Dienst As Process = StarteStandIn("Geodienst", "13699")
         Try
             Dienst.StandardOutput.ReadLine()
             GeoCodeURL = "http://127.0.0.1:13699/maps/api/geocode/xml"
-            Dim F = Oeffne(13611, "SUB1$SUB2", True, Sub1().Concat({Zeile("SUB2", 11, "Beispieldorf")}).ToArray)
+            Dim F = Oeffne(13611, "SUB1$SUB2", True, Sub1().Concat({Zeile("SUB2", "TEST02", 11, "Beispieldorf")}).ToArray)
             F.btnGeoCode.PerformClick()
             Dim E As EDokuClass = EinsatzColl("SUB1")
             Assert.True(Warte(Function() E.ZielPrecision = 2))
@@ -287,7 +254,7 @@ Public Class TELTests
             Seite.SetResolution(100, 100)
             Using G As Graphics = Graphics.FromImage(Seite)
                 G.Clear(Color.White)
-                Rufe(PD, "PrintPage", New PrintPageEventArgs(G, New Rectangle(39, 39, 748, 1091), New Rectangle(0, 0, 827, 1169), Nothing))
+                Rufe(PD, "OnPrintPage", New PrintPageEventArgs(G, New Rectangle(39, 39, 748, 1091), New Rectangle(0, 0, 827, 1169), Nothing))
             End Using
             Seite.Save(Path.Combine(Path.GetTempPath(), "TEL_Einsatzauftrag.png"))
             ' Kartenrahmen 122-197 mm x 10-65 mm, Ziel in der Mitte rot markiert
@@ -330,7 +297,7 @@ Public Class TELTests
     Public Sub FreigabeImAltenTeileinsatz61SekundenZurueck()
         Try
             Dim Z = Now.AddMinutes(-5)
-            Dim F = Oeffne(13615, "SUB1$SUB2", True, Sub1().Concat({Zeile("SUB2", 42, Einheit("X", 3, Z)), Zeile("SUB2", 42, Einheit("Y", 1, Z))}).ToArray)
+            Dim F = Oeffne(13615, "SUB1$SUB2", True, Sub1().Concat({Zeile("SUB2", "TEST02", 42, Einheit("X", 3, Z)), Zeile("SUB2", "TEST02", 42, Einheit("Y", 1, Z))}).ToArray)
             EDAkt.Einheiten(0) = Einheit("X", 3, Z) : EDAkt.Einheiten(1) = Einheit("Y", 1, Z)
             Dim F2 As FrmTEL_Einsatz = MDI.MdiChildren.First(Function(x) x.Tag.ToString = "SUB2")
             Dim Y2 As String = Rec("SUB2", "Y")

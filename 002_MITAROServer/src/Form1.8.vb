@@ -216,11 +216,11 @@ Partial Public Class Form1
                             If SMTPPass.Length > 0 Then smtppwerror = True
                         End If
                         If tmpArr(0).ToUpper = "SMTPUSERKRYPT" Then
-                            tmpSMTPu = c.Substring(14).Trim
+                            tmpSMTPu = c.Substring(14)
                         End If
 
                         If tmpArr(0).ToUpper = "SMTPPASSKRYPT" Then
-                            tmpSMTPp = c.Substring(14).Trim
+                            tmpSMTPp = c.Substring(14)
                         End If
 
                         If tmpArr(0).ToUpper = "SMTPWAIT" Then MailWaitTime = CInt(Val(tmpArr(1).Trim))
@@ -393,7 +393,7 @@ Partial Public Class Form1
                             If DiveraAlarmKey.Length > 0 Then DiveraAlarmError = True
                         End If
 
-                        If tmpArr(0).ToUpper = "DIVERAALARMKEYKRYPT" Then tmpDKS = c.Substring(20).Trim
+                        If tmpArr(0).ToUpper = "DIVERAALARMKEYKRYPT" Then tmpDKS = c.Substring(20)
                         If tmpArr(0).ToUpper = "GETDIVERAALARM" Then
                             GetDiveraAlarm = CInt(Val(tmpArr(1)))
                         End If

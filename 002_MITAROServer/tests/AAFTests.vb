@@ -33,7 +33,6 @@ Public Class AAFTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 
@@ -57,7 +56,6 @@ Public Class AAFTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 
@@ -82,11 +80,10 @@ Public Class AAFTests
                 BeendeServer(Frm)
             End Try
             ' Neustart: der Stand kommt aus FzgStatus.mitaro
-            FMScoll.Clear()
             LoadFzgStatus()
             Assert.Equal(3, CType(FMScoll("12345678"), FahrzeugClass).Status)
             Assert.Equal(4, CType(FMScoll("92345678"), FahrzeugClass).Status)
-            Zuruecksetzen()
+            FMScoll.Clear()
         End Using
     End Sub
 
@@ -108,7 +105,6 @@ Public Class AAFTests
         Finally
             BeendeServer(Frm)
             ZweiterServer.Beende(Oben)
-            Zuruecksetzen()
         End Try
     End Sub
 
@@ -128,7 +124,6 @@ Public Class AAFTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 

@@ -15,8 +15,7 @@ Public Class AlarmTests
         Private ReadOnly Zeilen As New List(Of String)
 
         Public Sub New(Port As Integer, Optional SocketPort As Integer = 0)
-            Dim Exe As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "WebDienste", "bin", "Debug", "net48", "WebDienste.exe"))
-            P = Process.Start(New ProcessStartInfo("mono", """" & Exe & """ " & Port & " """ & Datei & """ " & If(SocketPort > 0, SocketPort.ToString, "")) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            P = StarteStandIn("WebDienste", Port & " """ & Datei & """ " & If(SocketPort > 0, SocketPort.ToString, ""))
             AddHandler P.OutputDataReceived, Sub(s, e)
                                                  SyncLock Zeilen
                                                      If e.Data IsNot Nothing Then Zeilen.Add(e.Data)
@@ -51,10 +50,6 @@ Public Class AlarmTests
         End Function
     End Class
 
-    Private Shared Sub Rufe(Frm As Form1, Methode As String, ParamArray Args() As Object)
-        Frm.GetType.GetMethod(Methode, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).Invoke(Frm, Args)
-    End Sub
-
     Private Shared Function Liste(Frm As Form1) As String
         Return String.Join(";", CType(Wert(Frm, "lvwEListe"), ListView).Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
     End Function
@@ -63,24 +58,13 @@ Public Class AlarmTests
         Return EListe.FirstOrDefault(Function(x) x IsNot Nothing AndAlso x.EID = EID)
     End Function
 
-    Private Shared Sub Zuruecksetzen()
-        DokuTests.Zuruecksetzen()
-        EinsatzAkt = New EinsatzClass
-        EIDRefColl.Clear()
-        Array.Clear(FME, 0, FME.Length)
-        eMonitorURL = "" : eMonitorGrPri(1) = "" : EinsatzExportFile = "" : AktionURL1 = "" : eDokuXMLDir = "" : eDokuAutoFile = ""
-        DiveraURL = "https://www.divera247.com" : GetDiveraAlarm = 0 : GetDiveraData = 0 : SendDiveraAlarm = 0
-        SSLCLURL = "" : SSLCLJWTURL = "" : SSLCLJWT = "" : FeuerSoftwareKey = ""
-    End Sub
-
     <Fact>
     Public Sub S16_eMonitorAlarmWirdEinsatzInListeLogClientUndAAF()
-        EinsatzAkt = New EinsatzClass
         Using W As New WebDienste(13310)
             Dim Frm = StarteServer("SERVERPORT=13301", "AAFLOCALPORT=13302", "EMONITOR=1|||http://127.0.0.1:13310/eMonitor/", "EINSATZEXPORTFILE=Export.xml",
                                    "NBXURL1=http://127.0.0.1:13310/nbx?box=1", "AKTIONURL1=http://127.0.0.1:13310/aktion?ort=$ORT$")
             Try
-                Using C = DokuTests.Angemeldet(Frm, 13301), AAF As New TestClient(13302, "BeispielSchluesselAAF")
+                Using C = Angemeldet(Frm, 13301), AAF As New TestClient(13302, AAFKey)
                     Assert.True(Warte(Function() CType(Wert(Frm, "sAAF"), TCPsck.NetServer).ClientCount = 1))
                     ' Der Alarm (Zeit in ganzen Sekunden) muss nach dem Laden der Konfiguration liegen, sonst kein NBX
                     Warte(Function() False, 1000)
@@ -96,7 +80,6 @@ Public Class AlarmTests
                 End Using
             Finally
                 BeendeServer(Frm)
-                Zuruecksetzen()
             End Try
         End Using
     End Sub
@@ -112,7 +95,7 @@ Public Class AlarmTests
                 "<Zeit_Von>2026-12-15T19:00:00</Zeit_Von><Leitstellen_Nr>4711</Leitstellen_Nr><Alarmstichwort>TH1</Alarmstichwort><Einsatzort><Strasse>Bahnhofstrasse 12a</Strasse>" &
                 "<Ort>Beispieldorf</Ort><Ort_Zusatz>Baum &amp; Ast</Ort_Zusatz></Einsatzort><Einsatz_Art>Baum auf Strasse</Einsatz_Art></Allgemein><Tagebuch><Eintrag><Kategorie>Information</Kategorie>" &
                 "<Zeit>2026-12-15T19:05:00</Zeit><Empfaenger>ELW</Empfaenger><Absender>HLF 1</Absender><Meldung>Strasse gesperrt</Meldung></Eintrag></Tagebuch></Einsatz></Einsaetze>")
-            File.WriteAllLines(Auto, {DokuTests.Zeile("AutoEinsatz17", "EXT", "15", "Auto*A1"), DokuTests.Zeile("AutoEinsatz17", "EXT", "11", "Autostadt")})
+            File.WriteAllLines(Auto, {Zeile("AutoEinsatz17", "EXT", "15", "Auto*A1"), Zeile("AutoEinsatz17", "EXT", "11", "Autostadt")})
             Rufe(Frm, "TimerAutoFileCheck_Tick", Nothing, EventArgs.Empty)
             Assert.False(File.Exists(Xml))
             Assert.False(File.Exists(Auto))
@@ -123,7 +106,6 @@ Public Class AlarmTests
             Assert.Contains("Baum auf Strasse*TH1", Liste(Frm))
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
             Directory.Delete(Verz, True)
         End Try
     End Sub
@@ -140,9 +122,9 @@ Public Class AlarmTests
                 Assert.True(Warte(Function() GetKennungName("101") = "LF Musterstadt"))
                 Assert.True(Now.Subtract(CDate(Wert(Frm, "DiveraEinsatzCheckTS"))).TotalSeconds < 10 And Now.Subtract(CDate(Wert(Frm, "DiveraDataCheckTS"))).TotalSeconds < 10)
                 ' Ein neuer vollständiger Einsatz der Gruppe 1 (von einem Client) alarmiert Divera genau einmal, mit seinen eigenen Daten
-                Using C = DokuTests.Angemeldet(Frm, 13321)
+                Using C = Angemeldet(Frm, 13321)
                     For Each Z In {"15|Baum auf Strasse*", "11|Beispieldorf", "13|3", "12|Ringweg"}
-                        C.Sende(DokuTests.Zeile("DiveraAus18", "TEST01", Z.Split("|"c)(0), Z.Split("|"c)(1)))
+                        C.Sende(Zeile("DiveraAus18", "TEST01", Z.Split("|"c)(0), Z.Split("|"c)(1)))
                     Next
                     Assert.True(Warte(Function() W.Anzahl("/api/alarm?accesskey=" & DiveraKey & "&type=Baum%20auf%20Strasse&text=&address=Beispieldorf%2C%20Ringweg%203") = 1, 10000))
                     Rufe(Frm, "UpdateListView")
@@ -150,7 +132,6 @@ Public Class AlarmTests
                 End Using
             Finally
                 BeendeServer(Frm)
-                Zuruecksetzen()
             End Try
         End Using
     End Sub
@@ -169,10 +150,8 @@ Public Class AlarmTests
                 Assert.True(Warte(Function() PingTimer.Enabled And PingTimer.Interval = 25000))
                 Rufe(Frm, "TimerSSLclient_Tick", Nothing, EventArgs.Empty)
                 Assert.True(Warte(Function() W.Anzahl("socket.io: 2") = 1))
-                Frm.SSLCl.Disconnect()
             Finally
                 BeendeServer(Frm)
-                Zuruecksetzen()
             End Try
         End Using
     End Sub
@@ -187,18 +166,15 @@ Public Class AlarmTests
                 Assert.True(Now.Subtract(CDate(Wert(Frm, "FeuerSoftwareCheckTS"))).TotalSeconds < 10)
             Finally
                 BeendeServer(Frm)
-                Zuruecksetzen()
-                FeuerSoftwareURL = "https://connectapi.feuersoftware.com/interfaces/public/operation"
             End Try
         End Using
     End Sub
 
     <Fact>
     Public Sub Regel_eMonitorAntwortWirdInEinsaetzeZerlegtUndWiederholungenNichtErneutGesendet()
-        EinsatzAkt = New EinsatzClass
         Dim Frm = StarteServer("SERVERPORT=13361", "AAFLOCALPORT=13362")
         Try
-            Using C = DokuTests.Angemeldet(Frm, 13361)
+            Using C = Angemeldet(Frm, 13361)
                 Dim T As String = Now.ToString("dd.MM.yyyy HH:mm:ss")
                 Dim XML As String = "<eMonitor><Wartung>false</Wartung><Einsatz><Referenz>R1</Referenz><Zeit>" & T & "</Zeit><Stichwort>Brand Gross</Stichwort><Einsatzmittelliste><Einsatzmittel><Name>LF 1</Name></Einsatzmittel></Einsatzmittelliste></Einsatz>" &
                                     "<Einsatz><Referenz>R2</Referenz><Zeit>" & T & "</Zeit><Stichwort>Hilfe Klein</Stichwort></Einsatz></eMonitor>"
@@ -216,7 +192,6 @@ Public Class AlarmTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 
@@ -243,7 +218,6 @@ Public Class AlarmTests
                 Assert.True(Warte(Function() Lbl.Text.EndsWith(" - Fehler!")))
             Finally
                 BeendeServer(Frm)
-                Zuruecksetzen()
             End Try
         End Using
     End Sub

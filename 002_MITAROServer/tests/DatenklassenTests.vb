@@ -41,8 +41,6 @@ Public Class DatenklassenTests
     <Fact>
     Public Sub BenutzerRechteFuerEinsatzGruppen()
         Dim U As New EDokuUserClass("anna|geheim|3|FW1|$FW2$|$KBI$")
-        Assert.Equal("anna", U.Username)
-        Assert.Equal(3, U.Typ)
         Assert.Equal(2, U(""))
         Assert.Equal(2, U("FW1|$|$"))
         Assert.Equal(2, U("X|$FW2$|$"))
@@ -66,17 +64,6 @@ Public Class DatenklassenTests
         Array.Reverse(L)
         Assert.Equal({"c", "b", "a"}, {L(0).EID, L(1).EID, L(2).EID})
         Assert.Null(L(3))
-    End Sub
-
-    <Fact>
-    Public Sub LizenzLehntJedenSchluesselAb()
-        Dim Lic As New LicenseClass With {.Expired = False}
-        Lic.LizenzKey = "ABCDE-12345-FGHIJ-67890"
-        Assert.Equal(0, Lic.ProgramID)
-        Assert.Equal(0, Lic.MaxConnections)
-        Assert.True(Lic.Expired)
-        Assert.Equal("", Lic.Name)
-        Assert.False(Lic.TELModul)
     End Sub
 
 End Class

@@ -4,32 +4,6 @@ Imports MITARO_Server.ModGlobals
 ''' <summary>Einsatzdokumentation zwischen Clients und Server (S2, S3, S5, S6).</summary>
 Public Class DokuTests
 
-    Const Key As String = "BeispielSchluesselClients"
-
-    Friend Shared Function Zeile(EID As String, Station As String, Typ As String, Daten As String) As String
-        Return EID & "|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|" & Station & "|" & Typ & "|+|" & Daten
-    End Function
-
-    Friend Shared Function NeueEID() As String
-        Return Now.ToString("yyyyMMddHHmmssfff") & "T"
-    End Function
-
-    ''' <summary>Verbindung hinter der Lizenzprüfung freigeschaltet (Standard: admin, Gruppe 1).</summary>
-    Friend Shared Function Angemeldet(Frm As MITARO_Server.Form1, Port As Integer, Optional UserPass As String = "admin" & ChrW(30) & "geheim") As TestClient
-        Dim C As New TestClient(Port, Key)
-        Freischalten(Frm, C, UserPass)
-        Return C
-    End Function
-
-    ''' <summary>Setzt die statischen Listen zurück, die ein Test gefüllt hat.</summary>
-    Friend Shared Sub Zuruecksetzen()
-        Array.Clear(Paket, 0, Paket.Length)
-        Array.Clear(EListe, 0, EListe.Length)
-        ClColl.Clear()
-        GeloeschteEinsaetze = "$"
-        SMTPServer = ""
-    End Sub
-
     Private Shared Function LogZeilen(EID As String) As String()
         Dim Datei As String = Path.Combine("Einsätze", EID & LogExtension)
         If Not File.Exists(Datei) Then Return {}
@@ -40,8 +14,8 @@ Public Class DokuTests
     Public Sub S2_LoginWirdVonDerLizenzMitMaxconnBeantwortet()
         Dim Frm = StarteServer("SERVERPORT=13001", "AAFLOCALPORT=13002")
         Try
-            Using C As New TestClient(13001, Key)
-                C.Sende("LOGIN|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|TEST01|4|+|admin" & Chr(30) & "geheim" & Chr(30) & Chr(30) & "24")
+            Using C As New TestClient(13001, EDKey)
+                C.Sende(Zeile("LOGIN", "TEST01", "4", "admin" & Chr(30) & "geheim" & Chr(30) & Chr(30) & "24"))
                 Assert.NotNull(C.Lies("MAXCONN"))
             End Using
         Finally
@@ -69,7 +43,6 @@ Public Class DokuTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 
@@ -77,7 +50,7 @@ Public Class DokuTests
     Public Sub S2_VorDemLoginPlsauthUndStationNurGanzGezaehlt()
         Dim Frm = StarteServer("SERVERPORT=13005", "AAFLOCALPORT=13006")
         Try
-            Using C As New TestClient(13005, Key), A = Angemeldet(Frm, 13005)
+            Using C As New TestClient(13005, EDKey), A = Angemeldet(Frm, 13005)
                 ' Verschlüsselt wie jede Antwort, sonst kann der Client es nicht lesen.
                 C.Sende(Zeile(Now.ToString("yyyyMMddHHmmss") & "KA", "TEST09", "99", "KEEPALIVE"))
                 Assert.NotNull(C.Lies("|04|-|UNAUTHORIZED-PLSAUTH"))
@@ -90,7 +63,6 @@ Public Class DokuTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 
@@ -111,7 +83,6 @@ Public Class DokuTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 
@@ -135,7 +106,6 @@ Public Class DokuTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 
@@ -160,7 +130,6 @@ Public Class DokuTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 
@@ -184,7 +153,6 @@ Public Class DokuTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 
@@ -212,7 +180,6 @@ Public Class DokuTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 
@@ -220,7 +187,7 @@ Public Class DokuTests
     Public Sub S5_ClientlisteUndKeepalive()
         Dim Frm = StarteServer("SERVERPORT=13017", "AAFLOCALPORT=13018")
         Try
-            Using A = Angemeldet(Frm, 13017), U As New TestClient(13017, Key)
+            Using A = Angemeldet(Frm, 13017), U As New TestClient(13017, EDKey)
                 Dim EID = NeueEID()
                 Warte(Function() Frm.ClListeIndex(U.IPPort) >= 0)
                 ' Die Liste wird mit jeder Zeile neu aufgebaut; die zweite zeigt das Stichwort der ersten.
@@ -238,7 +205,6 @@ Public Class DokuTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 
@@ -246,7 +212,7 @@ Public Class DokuTests
     Public Sub S5_ZeitUeberschreitungUndNeuLadenVonKonfigurationUndFMS()
         Dim Frm = StarteServer("SERVERPORT=13019", "AAFLOCALPORT=13020")
         Try
-            Using A = Angemeldet(Frm, 13019), U As New TestClient(13019, Key)
+            Using A = Angemeldet(Frm, 13019), U As New TestClient(13019, EDKey)
                 Warte(Function() Frm.ClListeIndex(U.IPPort) >= 0)
                 ' Nicht angemeldet: nach 180 s ohne Zeile, angemeldet erst nach 900 s.
                 ClColl(Frm.ClListeIndex(U.IPPort)).TimeUpdate = Now.AddSeconds(-200)
@@ -264,14 +230,12 @@ Public Class DokuTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 
     <Fact>
     Public Sub S6_EinsatzNachNeustartAusDemLog()
         Dim Frm = StarteServer("SERVERPORT=13021", "AAFLOCALPORT=13022")
-        Dim Verz As String = Environment.CurrentDirectory
         Dim EID = NeueEID()
         Try
             Using A = Angemeldet(Frm, 13021)
@@ -281,17 +245,9 @@ Public Class DokuTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
         ' Neustart im selben Ordner: Form1_Load liest Einsätze\ über LadeEMSdaten und LogRead.
-        Environment.CurrentDirectory = Verz
-        Frm = New MITARO_Server.Form1
-        Feld(Frm, "Command2").SetValue(Frm, "")
-        Dim T As New Timer With {.Interval = 300}
-        AddHandler T.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(F) F IsNot Frm).ToList.ForEach(Sub(F) F.Close())
-        T.Start()
-        Frm.Show()
-        T.Stop()
+        Frm = StarteServerImOrdner()
         Try
             Assert.Equal("Musterstadt", EListe(EListeNr(EID)).Ort)
             Assert.Equal("1", EListe(EListeNr(EID)).GruppePri)
@@ -302,7 +258,6 @@ Public Class DokuTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 

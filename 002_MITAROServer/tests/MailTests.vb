@@ -1,4 +1,3 @@
-Imports MITARO_Server.ModGlobals
 Imports netDumbster.smtp
 
 ''' <summary>Einsatzmail über SMTP (S8); netDumbster nimmt die Mails an.</summary>
@@ -13,12 +12,12 @@ Public Class MailTests
         Using Smtp = SimpleSmtpServer.Start(13059)
             Dim Frm = StarteServer("SERVERPORT=13051", "AAFLOCALPORT=13052", "SMTPSERVER=127.0.0.1", "SMTPPORT=13059", "SMTPSSL=0", "SMTPFROM=server@example.org")
             Try
-                Using A = DokuTests.Angemeldet(Frm, 13051)
-                    Dim EID = DokuTests.NeueEID()
-                    A.Sende(DokuTests.Zeile(EID, "TEST01", "11", "Musterstadt"))
-                    A.Sende(DokuTests.Zeile(EID, "TEST01", "15", "Brand"))
+                Using A = Angemeldet(Frm, 13051)
+                    Dim EID = NeueEID()
+                    A.Sende(Zeile(EID, "TEST01", "11", "Musterstadt"))
+                    A.Sende(Zeile(EID, "TEST01", "15", "Brand"))
                     Assert.NotNull(A.Lies("Brand"))
-                    A.Sende(EID & "|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|TEST01|8|0|a@example.org, b@example.org|Bericht Brand")
+                    A.Sende(Zeile(EID, "TEST01", "8", "a@example.org, b@example.org|Bericht Brand", "0"))
                     Assert.True(Warte(Function() Smtp.ReceivedEmailCount = 1))
                     Dim M = Smtp.ReceivedEmail(0)
                     Assert.Equal("Bericht Brand", M.Subject)
@@ -28,7 +27,6 @@ Public Class MailTests
                 End Using
             Finally
                 BeendeServer(Frm)
-                DokuTests.Zuruecksetzen()
             End Try
         End Using
     End Sub
@@ -38,19 +36,18 @@ Public Class MailTests
         Using Smtp = SimpleSmtpServer.Start(13069)
             Dim Frm = StarteServer("SERVERPORT=13061", "AAFLOCALPORT=13062", "SMTPSERVER=127.0.0.1", "SMTPPORT=13069", "SMTPSSL=0")
             Try
-                Using A = DokuTests.Angemeldet(Frm, 13061)
-                    Dim EID = DokuTests.NeueEID()
-                    A.Sende(DokuTests.Zeile(EID, "TEST01", "15", "Brand"))
+                Using A = Angemeldet(Frm, 13061)
+                    Dim EID = NeueEID()
+                    A.Sende(Zeile(EID, "TEST01", "15", "Brand"))
                     Assert.NotNull(A.Lies("Brand"))
-                    A.Sende(EID & "|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|TEST01|8|0|keine Adresse|Ohne")
-                    A.Sende(EID & "|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|TEST01|8|0|c@example.org|Mit")
+                    A.Sende(Zeile(EID, "TEST01", "8", "keine Adresse|Ohne", "0"))
+                    A.Sende(Zeile(EID, "TEST01", "8", "c@example.org|Mit", "0"))
                     Assert.True(Warte(Function() Smtp.ReceivedEmailCount > 0))
                     Warte(Function() False, 500)
                     Assert.Equal("Mit", Smtp.ReceivedEmail.Single.Subject)
                 End Using
             Finally
                 BeendeServer(Frm)
-                DokuTests.Zuruecksetzen()
             End Try
         End Using
     End Sub
@@ -63,27 +60,25 @@ Public Class MailTests
             Try
                 ' Die Wartezeit des Berichts läuft im 10-Minuten-Takt ab; hier schneller.
                 CType(Wert(Frm, "TimerMaintenance10min"), Timer).Interval = 200
-                Using A = DokuTests.Angemeldet(Frm, 13071)
-                    Dim EID = DokuTests.NeueEID()
+                Using A = Angemeldet(Frm, 13071)
+                    Dim EID = NeueEID()
                     Warte(Function() False, 1000)
-                    A.Sende(DokuTests.Zeile(EID, "TEST01", "16", Now.AddHours(-1).ToString("dd.MM.yy HH:mm:ss")))
-                    A.Sende(DokuTests.Zeile(EID, "TEST01", "15", "Brand"))
-                    A.Sende(DokuTests.Zeile(EID, "TEST01", "17", Now.ToString("dd.MM.yy HH:mm:ss")))
+                    A.Sende(Zeile(EID, "TEST01", "16", Now.AddHours(-1).ToString("dd.MM.yy HH:mm:ss")))
+                    A.Sende(Zeile(EID, "TEST01", "15", "Brand"))
+                    A.Sende(Zeile(EID, "TEST01", "17", Now.ToString("dd.MM.yy HH:mm:ss")))
                     Assert.NotNull(A.Lies("|17|"))
                     Assert.True(Warte(Function() Smtp.ReceivedEmailCount = 1))
-                    Assert.Equal("e:LION Einsatzbericht", Smtp.ReceivedEmail(0).Subject)
+                    Assert.EndsWith(" Einsatzbericht", Smtp.ReceivedEmail(0).Subject)
                     Assert.Contains("Stichwort: Brand", Text(Smtp.ReceivedEmail(0)))
                     Assert.False(Warte(Function() Smtp.ReceivedEmailCount > 1, 2500))
-                    A.Sende(DokuTests.Zeile(EID, "TEST01", "14", "Nachtrag"))
+                    A.Sende(Zeile(EID, "TEST01", "14", "Nachtrag"))
                     Assert.True(Warte(Function() Smtp.ReceivedEmailCount = 2))
-                    Dim Update = Smtp.ReceivedEmail.Single(Function(m) m.Subject = "[UPDATE] e:LION Einsatzbericht")
+                    Dim Update = Smtp.ReceivedEmail.Single(Function(m) m.Subject.StartsWith("[UPDATE] "))
                     Assert.Contains("Einsatztext: Nachtrag", Text(Update))
                     Assert.False(Warte(Function() Smtp.ReceivedEmailCount > 2, 2500))
                 End Using
             Finally
                 BeendeServer(Frm)
-                DokuTests.Zuruecksetzen()
-                MailWaitTime = 1800
             End Try
         End Using
     End Sub

@@ -1,6 +1,5 @@
 Imports System.Drawing
 Imports System.IO
-Imports System.Reflection
 Imports MITARO_Server
 Imports MITARO_Server.ModGlobals
 
@@ -9,43 +8,6 @@ Imports MITARO_Server.ModGlobals
 ''' (S4, S7, S20, S21, S22). Ports 13100-13199.
 ''' </summary>
 Public Class ServerFensterTests
-
-    Private Const Key As String = "BeispielSchluesselClients"
-
-    ''' <summary>Führt die Aktion im nächsten modalen Fenster aus (Meldung, Dateidialog, Passwort).</summary>
-    Private Shared Sub Antworte(Aktion As Action(Of Form))
-        Dim T As New Timer With {.Interval = 200}
-        AddHandler T.Tick, Sub()
-                               Dim F = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Modal)
-                               If F Is Nothing Then Return
-                               T.Stop()
-                               Aktion(F)
-                           End Sub
-        T.Start()
-    End Sub
-
-    Private Shared Function Suche(Of T As Control)(C As Control, Passt As Func(Of T, Boolean)) As T
-        For Each K As Control In C.Controls
-            If TypeOf K Is T AndAlso Passt(CType(K, T)) Then Return CType(K, T)
-            Dim U As T = Suche(K, Passt)
-            If U IsNot Nothing Then Return U
-        Next
-        Return Nothing
-    End Function
-
-    Private Shared Sub Klicke(F As Form, ParamArray Texte() As String)
-        Suche(Of Button)(F, Function(b) Texte.Contains(b.Text.Replace("&", ""))).PerformClick()
-    End Sub
-
-    Private Shared Function Zeile(EID As String, Code As String, Text As String) As String
-        Return EID & "|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|T1|" & Code & "|+|" & Text
-    End Function
-
-    Private Shared Sub Loesche(Frm As Form1, ParamArray EIDs() As String)
-        For Each EID In EIDs
-            Frm.GetType.GetMethod("EinsatzLoeschen", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Frm, {EID})
-        Next
-    End Sub
 
     Private Shared Sub Waehle(Liste As ListView, EID As String)
         Liste.Items.Cast(Of ListViewItem).First(Function(i) i.Tag.ToString = EID).Selected = True
@@ -56,10 +18,9 @@ Public Class ServerFensterTests
         Dim Frm = StarteServer("SERVERPORT=13101", "AAFLOCALPORT=13102")
         Dim EID As String = "20S4NEU", Alt As String = "20S4ALT"
         Try
-            Using C As New TestClient(13101, Key)
-                Freischalten(Frm, C, "admin" & Chr(30) & "geheim")
-                C.Sende(Zeile(EID, "15", "Brand"))
-                C.Sende(Zeile(Alt, "16", Now.AddDays(-3).ToString("dd.MM.yy HH:mm:ss")))
+            Using C = Angemeldet(Frm, 13101)
+                C.Sende(Zeile(EID, "T1", "15", "Brand"))
+                C.Sende(Zeile(Alt, "T1", "16", Now.AddDays(-3).ToString("dd.MM.yy HH:mm:ss")))
                 Dim Liste = CType(Wert(Frm, "lvwEListe"), ListView)
                 Assert.True(Warte(Function() Liste.Items.Count = 2))
                 Assert.Equal({"Brand", ""}, Liste.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
@@ -81,7 +42,6 @@ Public Class ServerFensterTests
                 Assert.Contains(Export, Function(z) z.EndsWith("|15|+|Brand"))
             End Using
         Finally
-            Loesche(Frm, EID, Alt)
             BeendeServer(Frm)
         End Try
     End Sub
@@ -91,9 +51,8 @@ Public Class ServerFensterTests
         Dim Frm = StarteServer("SERVERPORT=13111", "AAFLOCALPORT=13112")
         Dim EID As String = "20S4LOESCH"
         Try
-            Using C As New TestClient(13111, Key)
-                Freischalten(Frm, C, "admin" & Chr(30) & "geheim")
-                C.Sende(Zeile(EID, "15", "Loeschen"))
+            Using C = Angemeldet(Frm, 13111)
+                C.Sende(Zeile(EID, "T1", "15", "Loeschen"))
                 Dim Liste = CType(Wert(Frm, "lvwEListe"), ListView)
                 Assert.True(Warte(Function() Liste.Items.Count = 1))
                 Dim Log As String = Path.Combine(Environment.CurrentDirectory, "Einsätze", EID & LogExtension)
@@ -118,7 +77,6 @@ Public Class ServerFensterTests
                 Assert.Contains("$" & EID & "$", GeloeschteEinsaetze)
             End Using
         Finally
-            Loesche(Frm, EID)
             BeendeServer(Frm)
         End Try
     End Sub
@@ -141,7 +99,7 @@ Public Class ServerFensterTests
             Antworte(Sub(F) Klicke(F, "Cancel", "Abbrechen"))
             Frm.Close()
             Assert.True(Frm.Visible)
-            Using C As New TestClient(13121, Key)
+            Using C As New TestClient(13121, EDKey)
                 Assert.True(Warte(Function() Frm.ClListeIndex(C.IPPort) >= 0))
             End Using
 
@@ -150,7 +108,7 @@ Public Class ServerFensterTests
             Using P As New FrmEndePW
                 Antworte(Sub(F)
                              CType(Wert(F, "txtPasswort"), TextBox).Text = "ende"
-                             F.GetType.GetMethod("txtPasswort_KeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(F, {F, New KeyEventArgs(Keys.Enter)})
+                             Rufe(F, "txtPasswort_KeyDown", F, New KeyEventArgs(Keys.Enter))
                          End Sub)
                 Assert.Equal(DialogResult.OK, P.ShowDialog())
                 Assert.Equal("", EndPW)
@@ -180,7 +138,7 @@ Public Class ServerFensterTests
         Dim Frm = StarteServer("SERVERPORT=13141", "AAFLOCALPORT=13142", "SMTPUSER=mailer", "SMTPPASS=pass wort", "DIVERAALARMKEY=diverakey1")
         Try
             Dim Cfg() As String = File.ReadAllLines(FileNameConfigFull)
-            Dim Beispiel() As String = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "beispiel", "Server.cfg"), System.Text.Encoding.Default)
+            Dim Beispiel() As String = File.ReadAllLines(Projektpfad("002_MITAROServer", "beispiel", "Server.cfg"), System.Text.Encoding.Default)
             For Each K In {"SMTPUser=", "SMTPPass=", "DiveraAlarmKey="}
                 Assert.Contains(K, Cfg)
             Next
@@ -196,7 +154,6 @@ Public Class ServerFensterTests
             Assert.Equal({"mailer", "pass wort", "diverakey1"}, {SMTPUser, SMTPPass, DiveraAlarmKey})
             Assert.Equal(Cfg, File.ReadAllLines(FileNameConfigFull))
         Finally
-            SMTPUser = "" : SMTPPass = "" : DiveraAlarmKey = ""
             BeendeServer(Frm)
         End Try
     End Sub
@@ -206,8 +163,7 @@ Public Class ServerFensterTests
         Dim Frm = StarteServer("SERVERPORT=13151", "AAFLOCALPORT=13152")
         Dim EID As String = "20S22WEB"
         Try
-            Using C As New TestClient(13151, Key)
-                Freischalten(Frm, C, "admin" & Chr(30) & "geheim")
+            Using C = Angemeldet(Frm, 13151)
                 ' Wie eine Web-Schnittstelle: aus einem eigenen Thread.
                 Dim Antwort As New List(Of String)
                 Dim Aufruf = Threading.Tasks.Task.Run(
@@ -232,7 +188,6 @@ Public Class ServerFensterTests
                 Assert.Equal("Web" & DelimiterR & "Brand", EListe(EListeNr(EID)).StichwortText)
             End Using
         Finally
-            Loesche(Frm, EID)
             BeendeServer(Frm)
         End Try
     End Sub

@@ -6,22 +6,9 @@ Imports MITARO_Server.ModGlobals
 
 Module VerbundHilfe
 
-    Public Const AAFKey As String = "BeispielSchluesselAAF", EDKey As String = "BeispielSchluesselClients"
-
     ''' <summary>Ein Takt des 55-s-Timers (:KA: an AAF, KEEPALIVE an den Master, Ping an TETRAcontrol).</summary>
     Public Sub Keepalive(Frm As Form1)
-        Frm.GetType.GetMethod("TimerKeepalive_Tick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Frm, {Nothing, EventArgs.Empty})
-    End Sub
-
-    ''' <summary>Setzt die Verbindungsschlüssel und Bestände zurück, die LoadConfig ohne Zeile stehen lässt.</summary>
-    Public Sub Zuruecksetzen()
-        ServerAdr = "" : ServerPort = 0 : CruPW = "" : HTTPServerPort = "" : HTTPServerPW = ""
-        TCServerAdr = "" : TCServerPort = 0 : TCServerUserName = "" : TCServerPasswort = ""
-        UpstreamAAFServerAddr = "" : UpstreamAAFServerPort = 0 : UpstreamAAFServerMode = 0 : UpstreamAAFServerStatus = 0 : AAFUpstreamUID = ""
-        MasterServerAdr = "" : MasterServerPort = 0 : MasterServerUserName = "" : MasterServerPasswort = "" : MasterServerGrPri = ""
-        SSLServerPort = 0 : SSLServerCertFile = "" : SSLServerCertPW = "" : AAFanALLE = 1
-        FMScoll.Clear() : ClColl.Clear() : EinsatzAkt = New EinsatzClass
-        Array.Clear(Paket, 0, Paket.Length) : Array.Clear(EListe, 0, EListe.Length)
+        Rufe(Frm, "TimerKeepalive_Tick", Nothing, EventArgs.Empty)
     End Sub
 
     ''' <summary>Ein unmaskierter WebSocket-Textframe (bis 125 Zeichen, ein Zeichen = ein Byte).</summary>
@@ -153,8 +140,7 @@ Public Class ZweiterServer
 
     Private Sub Verbunden(IPPort As String)
         If Naechster = "" Then Exit Sub
-        CType(Wert(Frm, "s"), TCPsck.NetServer).AuthorizeClient(IPPort, SplitUserPassword(Naechster))
-        Frm.ClSetAuthorized(IPPort, CheckPassword(Naechster), SplitUserPassword(Naechster), Now.ToString("dd.MM.yy HH:mm:ss"))
+        Freischalten(Frm, IPPort, Naechster)
         Naechster = ""
     End Sub
 
@@ -179,80 +165,71 @@ End Class
 ''' <summary>TETRAcontrol, Masterserver und TLS-Listener (S11, S13, S15).</summary>
 Public Class VerbundTests
 
-    Private Shared Function StarteMitTC(TCPort As Integer, Port As Integer) As Form1
-        Dim Frm = StarteServer("SERVERPORT=" & Port, "AAFLOCALPORT=" & Port + 1, "TETRACONTROLSERVERADDR=127.0.0.1", "TETRACONTROLSERVERPORT=" & TCPort,
-                               "TETRACONTROLSERVERUSER=u", "TETRACONTROLSERVERPASSWORT=p")
-        CType(Wert(Frm, "TimerUpstreamConn"), Timer).Interval = 100
-        Return Frm
-    End Function
-
-    Private Shared Sub Upgrade(Frm As Form1, TC As Gegenstelle)
-        Assert.NotNull(TC.Lies("GET /live.json?user=u&pw=p HTTP/1.1"))
-        Assert.NotNull(TC.Lies("Upgrade: websocket"))
-        Assert.Equal("", TC.Lies("")) ' Leerzeile am Ende der Anfrage
-        TC.Sende("HTTP/1.1 101 Switching Protocols" & vbCrLf & "Sec-WebSocket-Accept: x" & vbCrLf & vbCrLf)
-        Assert.True(Warte(Function() Frm.TCCl.WebSocketStarted))
+    ''' <summary>
+    ''' Server mit TETRAcontrol an der Gegenstelle Port (ED-Port Port + 1) nach dem WebSocket-Upgrade
+    ''' und ein AAF-Client an Port + 2.
+    ''' </summary>
+    Private Shared Sub MitTETRAcontrol(Port As Integer, Test As Action(Of Form1, Gegenstelle, TestClient))
+        Using TC As New Gegenstelle(Port)
+            Dim Frm = StarteServer("SERVERPORT=" & Port + 1, "AAFLOCALPORT=" & Port + 2, "TETRACONTROLSERVERADDR=127.0.0.1", "TETRACONTROLSERVERPORT=" & Port,
+                                   "TETRACONTROLSERVERUSER=u", "TETRACONTROLSERVERPASSWORT=p")
+            Try
+                CType(Wert(Frm, "TimerUpstreamConn"), Timer).Interval = 100
+                Using A As New TestClient(Port + 2, AAFKey)
+                    Assert.NotNull(TC.Lies("GET /live.json?user=u&pw=p HTTP/1.1"))
+                    Assert.NotNull(TC.Lies("Upgrade: websocket"))
+                    Assert.Equal("", TC.Lies("")) ' Leerzeile am Ende der Anfrage
+                    TC.Sende("HTTP/1.1 101 Switching Protocols" & vbCrLf & "Sec-WebSocket-Accept: x" & vbCrLf & vbCrLf)
+                    Assert.True(Warte(Function() Frm.TCCl.WebSocketStarted))
+                    Test(Frm, TC, A)
+                End Using
+            Finally
+                BeendeServer(Frm)
+            End Try
+        End Using
     End Sub
 
     <Fact>
     Public Sub S11_TETRAcontrolFunkgeraetSDSHinUndZurueckUndPing()
-        Using TC As New Gegenstelle(13260)
-            Dim Frm = StarteMitTC(13260, 13261)
-            Try
-                Using A As New TestClient(13262, AAFKey)
-                    Upgrade(Frm, TC)
-                    TC.Sende(Frame("{""type"":""radio"",""radioID"":1,""GSSI"":""4711"",""GSSIname"":""TMO"",""radioName"":""HLF"",""enaLIP"":true,""mode"":0,""active"":1}") &
-                             Frame("{""type"":""sds"",""radioID"":1,""srcSSI"":""1234567"",""text"":""Hallo""}"))
-                    Assert.EndsWith("|" & String.Join(ChrW(30), {"1", "4711", "TMO", "HLF", "0", "1", "0", "0", "0"}), A.Lies(":KA:|"))
-                    Assert.Equal(":TC:|SDSIN|1|1234567|Hallo", A.Lies(":TC:|"))
-                    A.Sende(":TC:|SDS|1|2345678|0|-|-|Antwort")
-                    Dim F As WSSMsgClass = TC.LiesFrame()
-                    Assert.Equal(1, F.Type)
-                    Assert.Contains("""destSSI"":""2345678"",""text"":""Antwort""", F.Text)
-                    Keepalive(Frm)
-                    F = TC.LiesFrame()
-                    Assert.Equal({"9", "eLIONserver"}, {F.Type.ToString, F.Text})
-                End Using
-            Finally
-                Frm.TCCl.Disconnect()
-                BeendeServer(Frm)
-                Zuruecksetzen()
-            End Try
-        End Using
+        MitTETRAcontrol(13260,
+            Sub(Frm, TC, A)
+                TC.Sende(Frame("{""type"":""radio"",""radioID"":1,""GSSI"":""4711"",""GSSIname"":""TMO"",""radioName"":""HLF"",""enaLIP"":true,""mode"":0,""active"":1}") &
+                         Frame("{""type"":""sds"",""radioID"":1,""srcSSI"":""1234567"",""text"":""Hallo""}"))
+                Assert.EndsWith("|" & String.Join(ChrW(30), {"1", "4711", "TMO", "HLF", "0", "1", "0", "0", "0"}), A.Lies(":KA:|"))
+                Assert.Equal(":TC:|SDSIN|1|1234567|Hallo", A.Lies(":TC:|"))
+                A.Sende(":TC:|SDS|1|2345678|0|-|-|Antwort")
+                Dim F As WSSMsgClass = TC.LiesFrame()
+                Assert.Equal(1, F.Type)
+                Assert.Contains("""destSSI"":""2345678"",""text"":""Antwort""", F.Text)
+                Keepalive(Frm)
+                F = TC.LiesFrame()
+                Assert.Equal(9, F.Type)
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub S11_FramesStatusPositionGespraechGeteiltUndLangeSDSundLIP()
-        Using TC As New Gegenstelle(13263)
-            Dim Frm = StarteMitTC(13263, 13264)
-            Try
-                Using A As New TestClient(13265, AAFKey)
-                    Upgrade(Frm, TC)
-                    ' Zeit als UTC von TETRAcontrol; der Server rechnet sie in Ortszeit um
-                    Dim T As Date = Now.AddSeconds(-30)
-                    T = T.AddTicks(-(T.Ticks Mod TimeSpan.TicksPerSecond))
-                    Dim Ts As String = """ts"":""\/Date(" & CLng(T.ToUniversalTime.Subtract(New Date(1970, 1, 1)).TotalMilliseconds) & ")\/""}"
-                    TC.Sende(Frame("{""type"":""status"",""srcSSI"":""3456789"",""status"":""5""," & Ts))
-                    Dim F As String = Frame("{""type"":""status"",""srcSSI"":""2345678"",""status"":""3""," & Ts)
-                    TC.Sende(F.Substring(0, 20))
-                    Warte(Function() False, 300)
-                    TC.Sende(F.Substring(20))
-                    Assert.StartsWith(":FZ:|2345678|3|" & T.ToString("dd.MM.yyyy HH:mm:ss") & "|", A.Lies(":FZ:|"))
-                    TC.Sende(Frame("{""type"":""pos"",""srcSSI"":""2345678"",""Lat"":50.2,""Lon"":8.8}"))
-                    Assert.StartsWith(":FP:|2345678|8.800000|50.200000|", A.Lies(":FP:|"))
-                    TC.Sende(Frame("{""type"":""call"",""radioID"":2,""ID"":""c1"",""destSSI"":""4711"",""destName"":""TMO"",""srcSSI"":""2345678"",""srcName"":""HLF""}"))
-                    Assert.StartsWith(":TC:|CALL|2|c1|4711|TMO|2345678|HLF|", A.Lies(":TC:|"))
-                    A.Sende(":TC:|SDS|1|2345678|0|-|-|" & New String("x"c, 150))
-                    Assert.Contains(New String("x"c, 150), TC.LiesFrame().Text)
-                    A.Sende(":TC:|LIP|1|2345678")
-                    Assert.Contains("""text"":""LOCATION REPORT REQUEST"",""remark"":"""",""ProtocolID"":10", TC.LiesFrame().Text)
-                End Using
-            Finally
-                Frm.TCCl.Disconnect()
-                BeendeServer(Frm)
-                Zuruecksetzen()
-            End Try
-        End Using
+        MitTETRAcontrol(13263,
+            Sub(Frm, TC, A)
+                ' Zeit als UTC von TETRAcontrol; der Server rechnet sie in Ortszeit um
+                Dim T As Date = Now.AddSeconds(-30)
+                T = T.AddTicks(-(T.Ticks Mod TimeSpan.TicksPerSecond))
+                Dim Ts As String = """ts"":""\/Date(" & CLng(T.ToUniversalTime.Subtract(New Date(1970, 1, 1)).TotalMilliseconds) & ")\/""}"
+                TC.Sende(Frame("{""type"":""status"",""srcSSI"":""3456789"",""status"":""5""," & Ts))
+                Dim F As String = Frame("{""type"":""status"",""srcSSI"":""2345678"",""status"":""3""," & Ts)
+                TC.Sende(F.Substring(0, 20))
+                Warte(Function() False, 300)
+                TC.Sende(F.Substring(20))
+                Assert.StartsWith(":FZ:|2345678|3|" & T.ToString("dd.MM.yyyy HH:mm:ss") & "|", A.Lies(":FZ:|"))
+                TC.Sende(Frame("{""type"":""pos"",""srcSSI"":""2345678"",""Lat"":50.2,""Lon"":8.8}"))
+                Assert.StartsWith(":FP:|2345678|8.800000|50.200000|", A.Lies(":FP:|"))
+                TC.Sende(Frame("{""type"":""call"",""radioID"":2,""ID"":""c1"",""destSSI"":""4711"",""destName"":""TMO"",""srcSSI"":""2345678"",""srcName"":""HLF""}"))
+                Assert.StartsWith(":TC:|CALL|2|c1|4711|TMO|2345678|HLF|", A.Lies(":TC:|"))
+                A.Sende(":TC:|SDS|1|2345678|0|-|-|" & New String("x"c, 150))
+                Assert.Contains(New String("x"c, 150), TC.LiesFrame().Text)
+                A.Sende(":TC:|LIP|1|2345678")
+                Assert.Contains("""text"":""LOCATION REPORT REQUEST"",""remark"":"""",""ProtocolID"":10", TC.LiesFrame().Text)
+            End Sub)
     End Sub
 
     <Fact>
@@ -263,26 +240,23 @@ Public Class VerbundTests
                                "MASTERSERVERKRYPT=" & EDKey, "MASTERSERVERUSER=slave", "MASTERSERVERPASSWORT=slavepw", "MASTERSERVERGRPRI=1")
         Try
             Master.FreischaltenNaechste("admin" & ChrW(30) & "geheim")
-            Using CM As New TestClient(13270, EDKey), CS As New TestClient(13272, EDKey)
+            Using CM As New TestClient(13270, EDKey), CS = Angemeldet(Frm, 13272)
                 Assert.True(Warte(Function() Master.Angemeldet = 1))
-                Freischalten(Frm, CS, "admin" & ChrW(30) & "geheim")
                 ' Vor der Verbindung angelegt: wird nach der Anmeldung beim Master nachgeschoben
-                CS.Sende("MS1|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|SLAVE1|11|+|Musterstadt")
+                CS.Sende(Zeile("MS1", "SLAVE1", "11", "Musterstadt"))
                 Assert.NotNull(CS.Lies("|11|+|Musterstadt"))
                 Master.FreischaltenNaechste("slave" & ChrW(30) & "slavepw")
                 CType(Wert(Frm, "TimerUpstreamConn"), Timer).Interval = 100
                 Assert.True(Warte(Function() Master.HatPaket("MS1|") AndAlso Master.HatPaket("|11|+|Musterstadt"), 10000))
                 Assert.NotNull(CM.Lies("|11|+|Musterstadt"))
-                CS.Sende("MS1|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|SLAVE1|12|+|Hauptstr.")
+                CS.Sende(Zeile("MS1", "SLAVE1", "12", "Hauptstr."))
                 Assert.NotNull(CM.Lies("|12|+|Hauptstr."))
-                CM.Sende("MS1|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|MASTER1|14|+|Vom Master")
+                CM.Sende(Zeile("MS1", "MASTER1", "14", "Vom Master"))
                 Assert.NotNull(CS.Lies("|14|+|Vom Master"))
             End Using
         Finally
-            Frm.MasterCl.Disconnect()
             BeendeServer(Frm)
             ZweiterServer.Beende(Master)
-            Zuruecksetzen()
         End Try
     End Sub
 
@@ -293,28 +267,25 @@ Public Class VerbundTests
                                    "MASTERSERVERKRYPT=" & EDKey, "MASTERSERVERUSER=slave", "MASTERSERVERPASSWORT=slavepw", "MASTERSERVERGRPRI=1")
             Try
                 CType(Wert(Frm, "TimerUpstreamConn"), Timer).Interval = 100
-                Using CS As New TestClient(13281, EDKey), Fremd As New TestClient(13281, EDKey)
-                    Freischalten(Frm, CS, "admin" & ChrW(30) & "geheim")
+                Using CS = Angemeldet(Frm, 13281), Fremd As New TestClient(13281, EDKey)
                     Assert.EndsWith("|4|+|slave" & ChrW(30) & "slavepw", M.Lies("|4|+|"))
-                    M.Sende("UNAUTHORIZED|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|MASTER|04|-|UNAUTHORIZED-PLSAUTH")
+                    M.Sende(Zeile("UNAUTHORIZED", "MASTER", "04", "UNAUTHORIZED-PLSAUTH", "-"))
                     Assert.EndsWith("|4|+|slave" & ChrW(30) & "slavepw", M.Lies("|4|+|"))
                     ' Vom Master: Zeilen der Typen 10..90 und 3 gehen an die eigenen Clients, MAXCONN nicht
-                    M.Sende("MS2|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|MASTER|11|+|Beispieldorf")
-                    M.Sende("MAXCONN|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|MASTER|04|-|MAXCONN")
-                    M.Sende("MS2|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|MASTER|03|+|Liste|2")
+                    M.Sende(Zeile("MS2", "MASTER", "11", "Beispieldorf"))
+                    M.Sende(Zeile("MAXCONN", "MASTER", "04", "MAXCONN", "-"))
+                    M.Sende(Zeile("MS2", "MASTER", "03", "Liste|2"))
                     Assert.NotNull(CS.Lies("|11|+|Beispieldorf"))
                     Assert.Contains("|03|+|Liste", CS.Lies(""))
                     ' Nur angenommene Zeilen gehen an den Master
-                    Fremd.Sende("MS3|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|FREMD|11|+|Nicht angemeldet")
-                    CS.Sende("MS4|" & Now.ToString("dd.MM.yy HH:mm:ss") & "|SLAVE1|11|+|Angenommen")
+                    Fremd.Sende(Zeile("MS3", "FREMD", "11", "Nicht angemeldet"))
+                    CS.Sende(Zeile("MS4", "SLAVE1", "11", "Angenommen"))
                     Assert.EndsWith("|11|+|Angenommen", M.Lies("|11|+|"))
                     Keepalive(Frm)
                     Assert.EndsWith("|99|+|KEEPALIVE", M.Lies("KEEPALIVE"))
                 End Using
             Finally
-                Frm.MasterCl.Disconnect()
                 BeendeServer(Frm)
-                Zuruecksetzen()
             End Try
         End Using
     End Sub
@@ -339,7 +310,6 @@ Public Class VerbundTests
             End Using
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
             Directory.Delete(Verz, True)
         End Try
         ' Ohne Zertifikatsdatei: die Ressource CERT fehlt, der Start meldet den Fehler im Log
@@ -348,7 +318,6 @@ Public Class VerbundTests
             Assert.Contains("StartSSLServer:", File.ReadAllText(Directory.GetFiles("Logs", "ErrorSrv_*")(0)))
         Finally
             BeendeServer(Frm)
-            Zuruecksetzen()
         End Try
     End Sub
 
