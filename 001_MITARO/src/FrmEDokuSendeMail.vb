@@ -19,10 +19,10 @@ Public Class FrmEDokuSendeMail
 
     ''' <summary>
     ''' Typ 8: Feld 4 = Modus (0 = alle Daten), 5 = Empfänger, 6 = Betreff. Der Server schickt kein
-    ''' Echo; SendeUpdate hält Typ 8 daher nicht in der Sendeschlange, also nur online senden.
+    ''' Echo; SendeUpdate hält Typ 8 daher nicht in der Sendeschlange, also nur online senden. Ohne "@"
+    ''' in den Empfängern sendet der Server nichts.
     ''' </summary>
     Private Sub btnSenden_Click(sender As Object, e As EventArgs) Handles btnSenden.Click
-        If Not txtEmpfaenger.Text.Contains("@") Then Exit Sub
         If Not ((FrmEDoku.cl IsNot Nothing AndAlso FrmEDoku.cl.IsConnected) Or (FrmEDoku.cl2 IsNot Nothing AndAlso FrmEDoku.cl2.IsConnected)) Then
             MsgBox("Keine Verbindung zum Server. Die Mail wurde nicht gesendet.", MsgBoxStyle.Exclamation, "Mail senden")
             Exit Sub
