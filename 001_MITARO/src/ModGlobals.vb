@@ -1452,7 +1452,7 @@ Module ModGlobals
         Dim Esc As String = Chr(zKey)
         For n As Integer = 0 To Text.Length - 1
             Dim Zeich As Integer = Asc(Text.Substring(n, 1))
-            If Zeich >= Bereich1 And Zeich <= Bereich2 Then
+            If Zeich >= Bereich1 And Zeich < Bereich2 Then
                 Zeich -= Bereich1
                 Esc &= Chr(((Zeich) + aKey(n Mod aKey.Length) + zKey) Mod bBereich + Bereich1)
             Else
@@ -1472,7 +1472,7 @@ Module ModGlobals
         Dim Esc As String = ""
         For n As Integer = 0 To Text.Length - 1
             Dim Zeich As Integer = Asc(Text.Substring(n, 1))
-            If Zeich >= Bereich1 And Zeich <= Bereich2 Then
+            If Zeich >= Bereich1 And Zeich < Bereich2 Then
                 Zeich = Zeich - Bereich1 + (5 * bBereich)
                 Esc &= Chr(((Zeich) - aKey(n Mod aKey.Length) - zKey) Mod bBereich + Bereich1)
             Else

@@ -991,7 +991,7 @@ Module ModGlobals
         Dim C As String = Chr(R)
         For i As Integer = 0 To Text.Length - 1
             Dim A As Integer = Asc(Text.Substring(i, 1))
-            If A >= bMin And A <= bMax Then
+            If A >= bMin And A < bMax Then
                 A -= bMin
                 C += Chr(((A + KBytes(i Mod KBytes.Length) + R) Mod bMod) + bMin)
             Else
@@ -1018,7 +1018,7 @@ Module ModGlobals
         Dim C As String = ""
         For i As Integer = 0 To Text.Length - 1
             Dim A As Integer = Asc(Text.Substring(i, 1))
-            If A >= bMin And A <= bMax Then
+            If A >= bMin And A < bMax Then
                 A -= bMin
                 A += 5 * bMod 'Error when A < KBytes(i Mod KBytes.Length)+R
                 C += Chr(((A - KBytes(i Mod KBytes.Length) - R) Mod bMod) + bMin)

@@ -66,4 +66,15 @@ Public Class DatenklassenTests
         Assert.Null(L(3))
     End Sub
 
+    <Fact>
+    Public Sub VerschluesselungHinUndZurueck()
+        Dim Text As String = ""
+        For A As Integer = 28 To 126
+            Text &= Chr(A)
+        Next
+        Dim Zeile As String = Encrypt(Text, "Schluessel1")
+        Assert.NotEqual(Text, Zeile.Substring(1))
+        Assert.Equal(Text, Decrypt(Zeile, "Schluessel1"))
+    End Sub
+
 End Class
