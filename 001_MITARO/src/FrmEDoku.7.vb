@@ -41,7 +41,7 @@ Partial Public Class FrmEDoku
         TSMeldungRefresh = Now
         Dim chk() As CheckBox = {chkAbschnitt0, chkAbschnitt1, chkAbschnitt2, chkAbschnitt3, chkAbschnitt4}
         Dim Liste As New List(Of ListViewItem)
-        Dim FontGeloescht As New Font(lvwMeldungen.Font, FontStyle.Strikeout)
+        Static FontGeloescht As New Font(lvwMeldungen.Font, FontStyle.Strikeout)
         For k As Integer = UBound(EDAkt.Meldungen) To 0 Step -1
             If EDAkt.Meldungen(k) Is Nothing OrElse EDAkt.Meldungen(k).Trim = "" Then Continue For
             Dim ML As String() = Split(EDAkt.Meldungen(k), Delimiter2)

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Benutzer. Konfigurationszeile USER=Name|Passwort|Typ|GruppePri|GruppenRW|GruppenRO
-''' (Typ 4 Admin, 3 Schreiben/Sync, 2 Lesen; Gruppenlisten $-getrennt).
+''' (Typ > 0 darf sich anmelden, 3 = Sync-Benutzer des Masters; Rechte nur aus den Gruppen, $-getrennt).
 ''' </summary>
 Public Class EDokuUserClass
     Public Username As String = "", Password As String = ""

@@ -91,7 +91,7 @@ Module ServerTestHilfe
 
     ''' <summary>Ein Pfad im Hauptordner des Projekts (über dem Ausgabeordner des Testprojekts).</summary>
     Public Function Projektpfad(ParamArray Teile() As String) As String
-        Return Path.GetFullPath(Path.Combine({AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", ".."}.Concat(Teile).ToArray))
+        Return Path.GetFullPath(Path.Combine({Path.GetDirectoryName(Assembly.GetExecutingAssembly.Location), "..", "..", "..", "..", ".."}.Concat(Teile).ToArray))
     End Function
 
     ''' <summary>Startet den gebauten Stand-in stubs/Name mit den Argumenten; seine Ausgabe ist umgeleitet.</summary>

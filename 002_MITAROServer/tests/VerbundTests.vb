@@ -105,7 +105,8 @@ Public Class ZweiterServer
     Private Frm As Form1, Naechster As String = ""
 
     Public Shared Function Starte(ParamArray Cfg() As String) As ZweiterServer
-        Domaene = AppDomain.CreateDomain("Zweiter", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Dim Ort As String = GetType(ZweiterServer).Assembly.Location
+        Domaene = AppDomain.CreateDomain("Zweiter", Nothing, New AppDomainSetup With {.ApplicationBase = Path.GetDirectoryName(Ort), .ConfigurationFile = Ort & ".config"})
         Dim Z As ZweiterServer = CType(Domaene.CreateInstanceAndUnwrap(GetType(ZweiterServer).Assembly.FullName, GetType(ZweiterServer).FullName), ZweiterServer)
         Z.Lade(Cfg)
         Pumpe = New Timer With {.Interval = 20}
