@@ -293,28 +293,32 @@ Partial Public Class FrmEDoku
     ''' </summary>
     Private Sub PrintDocument1_PrintPage(sender As Object, e As PrintPageEventArgs) _
         Handles PrintDocument1.PrintPage
+        ' In Punkten zeichnen (Ränder in 1/100 Zoll umgerechnet): libgdiplus setzt Text in Geräteeinheiten, auf
+        ' der Druckfläche Punkte, Linien in der Seiteneinheit; so teilen beide eine Einheit
         Dim g As Graphics = e.Graphics
-        Dim R As Rectangle = e.MarginBounds
+        g.PageUnit = GraphicsUnit.Point
+        Dim Faktor As Single = 72 / 100
+        Dim R As New RectangleF(e.MarginBounds.Left * Faktor, e.MarginBounds.Top * Faktor, e.MarginBounds.Width * Faktor, e.MarginBounds.Height * Faktor)
         Dim Kl As New Font("Arial", FontSizeDruckKl)
         Dim y As Single = R.Top
         DruckSeite += 1
         If DruckSeite = 1 Then
             If IO.File.Exists(ImageLogoFile) Then
                 Dim Logo As Image = Image.FromFile(ImageLogoFile)
-                g.DrawImage(Logo, R.Right - CSng(Logo.Width * 80 / Logo.Height), R.Top, CSng(Logo.Width * 80 / Logo.Height), 80)
+                g.DrawImage(Logo, R.Right - CSng(Logo.Width * 80 * Faktor / Logo.Height), R.Top, CSng(Logo.Width * 80 * Faktor / Logo.Height), 80 * Faktor)
             End If
             For Each K As Tuple(Of Single, String) In {Tuple.Create(FontSizeDruckHaupt, EDDruckTitel), Tuple.Create(FontSizeDruckGr, EDDruckName), Tuple.Create(FontSizeDruckKl, EDDruckAdresse)}
                 Dim F As New Font("Arial", K.Item1, If(K.Item1 = FontSizeDruckHaupt, FontStyle.Bold, FontStyle.Regular))
                 g.DrawString(K.Item2, F, Brushes.Black, R.Left, y)
                 y += F.GetHeight(g)
             Next
-            g.DrawLine(Pens.Black, R.Left, y + 4, R.Right, y + 4)
-            y += 12
+            g.DrawLine(Pens.Black, R.Left, y + 4 * Faktor, R.Right, y + 4 * Faktor)
+            y += 12 * Faktor
         End If
         Do While DruckPos < DruckZeilen.Count
             Dim Z As Tuple(Of Font, String, String) = DruckZeilen(DruckPos)
-            Dim Breite As Integer = If(Z.Item2 = "", R.Width, R.Width - 160)
-            Dim Abstand As Single = If(Z.Item2 = "", 10, 2)
+            Dim Breite As Integer = CInt(If(Z.Item2 = "", R.Width, R.Width - 160 * Faktor))
+            Dim Abstand As Single = If(Z.Item2 = "", 10, 2) * Faktor
             Dim h As Single = g.MeasureString(Z.Item3, Z.Item1, Breite).Height
             If y + Abstand + h > R.Bottom - 2 * Kl.GetHeight(g) And y > R.Top Then Exit Do
             y += Abstand

@@ -249,7 +249,9 @@ Public Class BerichtTests
             Dim Seiten As New List(Of Bitmap)
             Dim Mehr As Boolean = True
             Do While Mehr And Seiten.Count < 10
+                ' 72 dpi wie die Druckfläche unter Mono, auf der libgdiplus Text in Geräteeinheiten (Punkten) setzt
                 Dim Bild As New Bitmap(850, 1100)
+                Bild.SetResolution(72, 72)
                 Using G As Graphics = Graphics.FromImage(Bild)
                     G.Clear(Color.White)
                     Dim E As New PrintPageEventArgs(G, New Rectangle(100, 100, 650, 900), New Rectangle(0, 0, 850, 1100), New PageSettings)
