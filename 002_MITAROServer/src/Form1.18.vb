@@ -155,8 +155,8 @@ Partial Public Class Form1
     End Function
 
     ''' <summary>
-    ''' Antworten von GetURLAsync/GetURLAsyncFS: Divera-Alarme und -Gruppen verarbeiten, FeuerSoftware
-    ''' im Status zeigen; Antworten auf Aktions- und Alarm-URLs werden nicht ausgewertet.
+    ''' Antworten von GetURLAsync/GetURLAsyncFS: Divera-Alarme und -Gruppen und FeuerSoftware-Operationen
+    ''' verarbeiten; Antworten auf Aktions- und Alarm-URLs werden nicht ausgewertet.
     ''' </summary>
     Private Sub wbCompletedURL(ByVal sender As Object, ByVal e As DownloadStringCompletedEventArgs)
         Dim wb As CGWebClient = sender
@@ -171,6 +171,11 @@ Partial Public Class Form1
             ElseIf wb.ULRorg.Contains("/api/v2/pull/all") Then
                 ProcDiveraUnitData(e.Result)
             ElseIf Abfrage Then
+                ' FeuerSoftware: jede Operation wie ein Divera-Alarm; Referenz ist ihr Beginn (ms), bekannte kommen nicht neu
+                For Each O In New Web.Script.Serialization.JavaScriptSerializer().Deserialize(Of FeuerSoftware_Einsatz())(e.Result)
+                    Dim T As Long = CLng((O.Start.ToUniversalTime - #1/1/1970#).TotalMilliseconds)
+                    ProcDiveraEinsatz(New Divera_EinsatzV2 With {.id = T, .title = O.Keyword, .text = O.Facts, .address = O.Address, .ts_create = T \ 1000}, "", "", "")
+                Next
                 StatuseMonitor(Now.ToString("HH:mm:ss") & " - OK")
             End If
         Catch ex As Exception

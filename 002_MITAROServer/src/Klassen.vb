@@ -166,6 +166,14 @@ Public Class Divera_JWT_Payload
     Public Property exp As Long
 End Class
 
+' JSON von FeuerSoftware Connect (eine Operation)
+Public Class FeuerSoftware_Einsatz
+    Public Property Start As Date
+    Public Property Keyword As String
+    Public Property Facts As String
+    Public Property Address As String
+End Class
+
 ' JSON der Web-Schnittstelle (PersonalJSONToEinsatz, EinheitenJSONToEinsatz)
 Public Class PersonalWSclass
     Public Property Name As String = ""

@@ -157,13 +157,29 @@ Public Class AlarmTests
     End Sub
 
     <Fact>
-    Public Sub S19_FeuerSoftwareWirdMitSchluesselAbgefragt()
+    Public Sub S19_FeuerSoftwareOperationWirdEinsatzInListeLogClientUndAAFUndNurEinmal()
         Using W As New WebDienste(13350)
             Dim Frm = StarteServer("SERVERPORT=13351", "AAFLOCALPORT=13352", "FEUERSOFTWAREKEY=fs-0123456789abcdefghij", "FEUERSOFTWAREURL=http://127.0.0.1:13350/interfaces/public/operation")
             Try
                 Assert.True(Warte(Function() W.Anzahl("GET /interfaces/public/operation (Bearer fs-0123456789abcdefghij)") = 1))
-                Assert.True(Warte(Function() CType(Wert(Frm, "lblEMonitorStatus"), Label).Text.EndsWith(" - OK")))
-                Assert.True(Now.Subtract(CDate(Wert(Frm, "FeuerSoftwareCheckTS"))).TotalSeconds < 10)
+                Using C = Angemeldet(Frm, 13351), AAF As New TestClient(13352, AAFKey)
+                    Assert.True(Warte(Function() CType(Wert(Frm, "sAAF"), TCPsck.NetServer).ClientCount = 1))
+                    W.Alarm("Brand PKW;PKW brennt;Ringweg 3, Beispieldorf")
+                    Frm.GetFeuerSoftwareEinsatz()
+                    Assert.NotNull(C.Lies("|15|+|Brand PKW"))
+                    Dim Log As String = Path.Combine("Einsätze", C.Lies("|104|+|").Split("|"c)(0) & LogExtension)
+                    Dim EC As String = AAF.Lies(":EC:")
+                    Assert.Contains("|Brand PKW|PKW brennt|Beispieldorf|Ringweg|3|", EC)
+                    Assert.True(Math.Abs(Now.Subtract(CDate(EC.Split("|"c)(1))).TotalSeconds) < 10)
+                    Assert.True(Warte(Function() Liste(Frm).Contains("Brand PKW")))
+                    Dim Zeilen As Integer = File.ReadAllLines(Log).Length
+                    ' Die nächste Abfrage liefert dieselbe Operation: nichts kommt neu dazu
+                    Frm.GetFeuerSoftwareEinsatz()
+                    Assert.True(Warte(Function() W.Anzahl("GET /interfaces/public/operation") = 3))
+                    Assert.Null(C.Lies("|+|", 1500))
+                    Assert.Null(AAF.Lies(":EC:", 500))
+                    Assert.Equal(Zeilen, File.ReadAllLines(Log).Length)
+                End Using
             Finally
                 BeendeServer(Frm)
             End Try
