@@ -28,6 +28,12 @@ Public Class Form1
     Public CenterZiel As Boolean = False            ' Karte folgt dem Einsatzziel
     Private MapCenter As PointF = HeimatPosition    ' Kartenmitte, X = Länge, Y = Breite
 
+    ' Statusverbindung zum AAF-Port des Servers (Server1, Ausweichserver Server2)
+    Public WithEvents clStatus As New TCPClientAHK
+    Friend WithEvents TimerStatus As New Timer With {.Interval = 1000}
+    Private RecDataOffenStatus As String = ""
+    Private VerbindeServer As Integer = 0
+
     Public Sub New()
         Text = AppName
         Size = New Size(1000, 650)
@@ -51,6 +57,7 @@ Public Class Form1
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles Me.Load
         LoadConfig(FileNameConfig)
+        TimerStatus.Start()
         FzgTagUpdate()
         SetzeKontextMenuKarte()
         EDokuZeigen()
@@ -58,7 +65,67 @@ Public Class Form1
 
     Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         If FrmEDoku.Visible Then FrmEDoku.Close()
+        TimerStatus.Stop()
+        clStatus.Disconnect()
     End Sub
+
+#Region "Statusverbindung"
+
+    ''' <summary>
+    ''' Baut die fehlende Statusverbindung auf: zu Server 1, nach zwei vergeblichen Versuchen einmal
+    ''' zu Server 2. Ohne eingetragenen Server keine Verbindung.
+    ''' </summary>
+    Private Sub TimerStatus_Tick(sender As Object, e As EventArgs) Handles TimerStatus.Tick
+        TimerStatus.Interval = 5000
+        If clStatus.IsConnected Then Exit Sub
+        DisconnectCount += 1
+        If DisconnectCount > 2 And Server2Adr <> "" And Server2Port > 0 Then
+            DisconnectCount = 0
+            VerbindeServer = 2
+            clStatus.Connect(Server2Adr, Server2Port)
+        ElseIf Server1Adr <> "" And Server1Port > 0 Then
+            VerbindeServer = 1
+            clStatus.Connect(Server1Adr, Server1Port)
+        End If
+    End Sub
+
+    Private Sub clStatus_Connected(IP As String, Port As Integer) Handles clStatus.Connected
+        RecDataOffenStatus = ""
+        DisconnectCount = 0
+        ConnectedServer = VerbindeServer
+    End Sub
+
+    Private Sub clStatus_Disconnected(Why As String) Handles clStatus.Disconnected
+        ConnectedServer = 0
+    End Sub
+
+    ''' <summary>Zerlegt an CRLF, entschlüsselt jede Zeile mit AAFServerKey; verarbeitet werden nur :FZ: Zeilen.</summary>
+    Private Sub clStatus_ReceivedData(Data As String) Handles clStatus.ReceivedData
+        Dim Zeilen() As String = Split(RecDataOffenStatus & Data, vbCrLf)
+        RecDataOffenStatus = Zeilen(UBound(Zeilen))
+        For i As Integer = 0 To UBound(Zeilen) - 1
+            Dim Zeile As String = Decrypt(Zeilen(i), AAFServerKey)
+            If Zeile.StartsWith(":FZ:") Then ProcDataStatus(Zeile)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Eine :FZ: Zeile: führt das Fahrzeug in FMScoll nach (neu mit seinem Funkrufnamen) und setzt
+    ''' seine Statuszeit im offenen Einsatz.
+    ''' </summary>
+    Public Sub ProcDataStatus(ByVal T As String)
+        If Me.InvokeRequired Then
+            Me.Invoke(New Action(Of String)(AddressOf ProcDataStatus), T)
+            Exit Sub
+        End If
+        Dim FMS As String = GetElem(T, 1, Delimiter).Trim
+        If FMS = "" Then Exit Sub
+        If Not FMScoll.Contains(FMS) Then FMScoll.Add(New FahrzeugClass With {.Funkrufname = FzgFunkrufName(FMS)}, FMS)
+        Dim Fz As FahrzeugClass = CType(FMScoll(FMS), FahrzeugClass).String2FahrzeugClass(T, Delimiter)
+        FrmEDoku.EinheitenSetzeStatus(FMS, Fz.Status, Fz.ZeitStatus)
+    End Sub
+
+#End Region
 
     ''' <summary>
     ''' Liest die Konfiguration: Zeilen KEY=Wert, "#" am Zeilenanfang ist Kommentar. Der Wert ist der
@@ -97,6 +164,11 @@ Public Class Form1
                         Case "WETTERURL" : WetterURL = Wert
                         Case "WETTERAPIKEY" : WetterAPIKey = Wert
                         Case "ADRWACHE" : AdrWache = Wert
+                        Case "SERVER1ADR" : Server1Adr = Wert
+                        Case "SERVER1PORT" : Server1Port = CInt(Val(Wert))
+                        Case "SERVER2ADR" : Server2Adr = Wert
+                        Case "SERVER2PORT" : Server2Port = CInt(Val(Wert))
+                        Case "KRYPTSTATUS" : AAFServerKey = Wert
                     End Select
                 End If
             Next

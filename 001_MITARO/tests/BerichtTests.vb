@@ -163,6 +163,20 @@ Public Class BerichtTests
         End Using
     End Sub
 
+    ' C7: Status 3 eines Fahrzeugs von einer AAF-Gegenstelle des Servers kommt über die
+    ' Statusverbindung von Form1 in FMScoll und setzt die S3-Zeit der Einheit im offenen Einsatz
+    <Fact>
+    Public Sub C7_FahrzeugstatusUeberDieStatusverbindung()
+        Using U = NeuerEinsatz(13540), A As New TestClient(13541, AAFKey)
+            U.T.Sende(Zeile(U.EID, "TESTB", 42, "LF 1" & D2 & "1/8" & D2 & "0: " & D2 & "61110111" & String.Concat(Enumerable.Repeat(D2, 12))))
+            Assert.True(Warte(Function() ConnectedServer = 1 AndAlso EDAkt.Einheiten.Any(Function(x) x IsNot Nothing AndAlso x.StartsWith("LF 1"))))
+            Dim T As Date = Now.AddMinutes(-3)
+            A.Sende(":FZ:|61110111|3|" & T.ToString("dd.MM.yyyy HH:mm:ss") & "|")
+            Assert.NotNull(U.T.Lies("|42|&|LF 1" & D2 & "1/8" & D2 & "0: " & D2 & "61110111" & D2 & D2 & D2 & XDate(T) & D2))
+            Assert.Equal(3, CType(FMScoll("61110111"), FahrzeugClass).Status)
+        End Using
+    End Sub
+
     ' C8: JSON in die Zwischenablage und in den Exportdialog, XML- und CSV-Datei
     <Fact>
     Public Sub C8_ExportJsonXmlCsv()

@@ -13,13 +13,13 @@ Module ClientTestHilfe
     Friend WithEvents Meldungen As New Timer With {.Interval = 300}
 
     ''' <summary>
-    ''' Startet Form1 mit dravaZa.cfg (Server 127.0.0.1:Port, Benutzer und Passwort). Freigabe:
-    ''' hinter der Lizenzprüfung übernimmt FrmEDoku eine schon verbundene Verbindung, die wie in
-    ''' Freischalten mit den Aufrufen eines gewährten Logins freigeschaltet ist (ein falsches
-    ''' Passwort ergibt dabei AuthLevel 0).
+    ''' Startet Form1 mit dravaZa.cfg (Server 127.0.0.1:Port, Statusverbindung Port + 1, Benutzer
+    ''' und Passwort). Freigabe: hinter der Lizenzprüfung übernimmt FrmEDoku eine schon verbundene
+    ''' Verbindung, die wie in Freischalten mit den Aufrufen eines gewährten Logins freigeschaltet
+    ''' ist (ein falsches Passwort ergibt dabei AuthLevel 0).
     ''' </summary>
     Public Function StarteClient(S As MITARO_Server.Form1, Port As Integer, User As String, Pass As String, Freigabe As Boolean) As MITARO.Form1
-        File.WriteAllLines("dravaZa.cfg", {"EDSERVER1ADR=127.0.0.1", "EDSERVER1PORT=" & Port, "KRYPT=" & EDKey, "EDUSERNAME=" & User, "EDPASSWORT=" & Pass, "CHATUSERNAME=Client 1"})
+        File.WriteAllLines("dravaZa.cfg", {"EDSERVER1ADR=127.0.0.1", "EDSERVER1PORT=" & Port, "KRYPT=" & EDKey, "EDUSERNAME=" & User, "EDPASSWORT=" & Pass, "CHATUSERNAME=Client 1", "SERVER1ADR=127.0.0.1", "SERVER1PORT=" & Port + 1, "KRYPTSTATUS=" & AAFKey})
         Dim C As New MITARO.TCPClientAHK
         If Freigabe Then
             C.Connect("127.0.0.1", Port)
@@ -44,6 +44,7 @@ Module ClientTestHilfe
         Array.Clear(MITARO.ModGlobals.EListe, 0, MITARO.ModGlobals.EListe.Length)
         MITARO.ModGlobals.ChatClientListe.Clear()
         MITARO.ModGlobals.EinsatzColl.Clear()
+        MITARO.ModGlobals.FMScoll.Clear()
         MITARO.ModGlobals.MailServerAvailable = 0
     End Sub
 
