@@ -185,6 +185,9 @@ Partial Public Class FrmEDoku
             Fzg(i2).Status = 2
             Fzg(i2).ZeitStatus = Now
         Next
+        ' The TEL module belongs to the incident left here.
+        If FrmTEL_MDI.Visible Then FrmTEL_MDI.Close()
+        btnTEL.Visible = False
         ' The new EDokuClass gets the default sections before the fields are cleared.
         EDAkt = New EDokuClass
         EDAkt.Abschnitte(0) = EDVorgabenAbschnitt(0)

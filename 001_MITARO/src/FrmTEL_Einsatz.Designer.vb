@@ -38,7 +38,7 @@ Partial Public Class FrmTEL_Einsatz
         txtName = New TextBox With {.Width = 200}
         txtBemerkung = New TextBox With {.Width = 300}
         btnLageSpeichern = New Button With {.Text = "Auf Karte setzen", .AutoSize = True}
-        grpLage = New GroupBox With {.Text = "Lagesymbol", .Height = 60, .Dock = DockStyle.Bottom}
+        grpLage = New GroupBox With {.Text = "Lagesymbol", .Height = 90, .Dock = DockStyle.Bottom}
         Dim pnlLage As New FlowLayoutPanel With {.Dock = DockStyle.Fill}
         pnlLage.Controls.AddRange({btnBild, txtName, txtBemerkung, btnLageSpeichern})
         grpLage.Controls.Add(pnlLage)

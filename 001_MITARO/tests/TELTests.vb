@@ -73,15 +73,23 @@ Public Class TELTests
         EDAkt = New EDokuClass
     End Sub
 
-    ' FrmTEL_MDI zeigt je Teileinsatz ein Fenster mit Feldern und Einheiten nach Status; spätere
-    ' Zeilen von T verschieben die Einheit und bringen eine Meldung des Teileinsatzes
+    ' FrmTEL_MDI zeigt je Teileinsatz ein Fenster mit Feldern und Einheiten nach Status; ohne
+    ' Daten wie nach einem Neustart holt es die Teileinsätze mit 1 im offenen Einsatz TEL1. Spätere
+    ' Zeilen von T verschieben die Einheit und bringen eine Meldung des Teileinsatzes; ein anderer
+    ' Einsatz aus der Einsatzliste schließt FrmTEL_MDI und verbirgt btnTEL
     <Fact>
     Public Sub C12_MDIZeigtTeileinsaetzeMitEinheitenNachStatus()
         Try
             Dim Alt = Now.AddMinutes(-5)
-            Dim F = Oeffne(13601, "SUB1$SUB2", True, Sub1(Einheit("A3", 3, Alt), Einheit("G11", 11, Alt)).Concat({Zeile("SUB2", "TEST02", 15, "B2")}).ToArray)
-            Assert.Equal({"SUB1", "SUB2"}, MDI.MdiChildren.Select(Function(x) x.Tag.ToString).OrderBy(Function(x) x))
-            Assert.Equal("TH1: Musterstadt, Hauptstraße 3", F.Text)
+            Oeffne(13601, "SUB1$SUB2", False, Sub1(Einheit("A3", 3, Alt), Einheit("G11", 11, Alt)).Concat({Zeile("SUB2", "TEST02", 15, "B2")}).ToArray)
+            EinsatzColl.Clear()
+            C.FrmEDoku.btnTEL.Visible = True ' wie mit dem TEL-Modul in der Lizenz
+            C.FrmEDoku.btnTEL.PerformClick()
+            MDI = MITARO.My.MyProject.Forms.FrmTEL_MDI
+            Assert.True(Warte(Function() MDI.MdiChildren.Length = 2))
+            Assert.StartsWith("TEL1|", T.Lies("|1|+|SUB2" & D2 & "Client 1"))
+            Dim F As FrmTEL_Einsatz = MDI.MdiChildren.First(Function(x) x.Tag.ToString = "SUB1")
+            Assert.True(Warte(Function() F.Text = "TH1: Musterstadt, Hauptstraße 3"))
             Assert.Equal("50,1000°N 8,6000°O", F.lblZiel.Text)
             Assert.Equal("A3", Namen(F.lvwEinheitenEinsatz))
             Assert.Equal("G11", Namen(F.lvwEinheitenDispo))
@@ -89,6 +97,13 @@ Public Class TELTests
             T.Sende(Zeile("SUB1", "TEST02", 51, "Lage" & D2 & "0" & D2 & "HLF" & D2 & "TEL" & D2 & "Wasser marsch" & D2))
             Assert.True(Warte(Function() Namen(F.lvwEinheitenDispo) = "A3,G11" And F.lvwEinheitenEinsatz.Items.Count = 0 And F.lvwMeldungen.Items.Count = 1))
             Assert.Equal({"Lage", "HLF", "TEL", "Wasser marsch"}, F.lvwMeldungen.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem).Skip(1).Select(Function(x) x.Text))
+            C.FrmEDoku.SendeUpdate(4)
+            Dim L As ListView = MITARO.My.MyProject.Forms.FrmEDokuEListe.lvwEListe
+            Assert.True(Warte(Function() L.Items.Cast(Of ListViewItem).Any(Function(i) i.Tag.ToString = "SUB1")))
+            L.Items.Cast(Of ListViewItem).First(Function(i) i.Tag.ToString = "SUB1").Selected = True
+            MITARO.My.MyProject.Forms.FrmEDokuEListe.btnOeffnen.PerformClick()
+            Assert.True(MDI.IsDisposed)
+            Assert.False(C.FrmEDoku.btnTEL.Visible)
         Finally
             Beende()
         End Try
