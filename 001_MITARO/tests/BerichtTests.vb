@@ -277,11 +277,11 @@ Public Class BerichtTests
             Loop
             Assert.InRange(Seiten.Count, 2, 9)
             Assert.Equal(Zeilen.Count, CInt(Wert(D, "DruckPos")))
-            ' Kopf nur auf Seite 1 (Titel in FontSizeDruckHaupt), Text auf jeder Seite
+            ' Kopf nur auf Seite 1 (Titel in FontSizeDruckHaupt), Text auf jeder Seite; der Rand oben liegt bei 72 px
             Dim Dunkel = Function(Bild As Bitmap, Y0 As Integer, Y1 As Integer) Enumerable.Range(Y0, Y1 - Y0).Sum(Function(y) Enumerable.Range(100, 650).Count(Function(x) Bild.GetPixel(x, y).R < 128))
-            Assert.True(Dunkel(Seiten(0), 100, 140) > 200)
-            Assert.True(Dunkel(Seiten(1), 100, 140) < Dunkel(Seiten(0), 100, 140))
-            Assert.True(Dunkel(Seiten.Last, 100, 120) > 50)
+            Assert.True(Dunkel(Seiten(0), 72, 100) > 200)
+            Assert.True(Dunkel(Seiten(1), 72, 100) < Dunkel(Seiten(0), 72, 100))
+            Assert.True(Dunkel(Seiten.Last, 72, 86) > 50)
         End Using
     End Sub
 
