@@ -74,20 +74,24 @@ Public Class TELTests
     End Sub
 
     ' FrmTEL_MDI zeigt je Teileinsatz ein Fenster mit Feldern und Einheiten nach Status; ohne
-    ' Daten wie nach einem Neustart holt es die Teileinsätze mit 1 im offenen Einsatz TEL1. Spätere
-    ' Zeilen von T verschieben die Einheit und bringen eine Meldung des Teileinsatzes; ein anderer
+    ' Daten wie nach einem Neustart holt es die Teileinsätze mit 1 im offenen Einsatz TEL1, auch SUB2,
+    ' zu dem vorher schon eine Zeile kam. Spätere Zeilen von T verschieben die Einheit und bringen eine Meldung des Teileinsatzes; ein anderer
     ' Einsatz aus der Einsatzliste schließt FrmTEL_MDI und verbirgt btnTEL
     <Fact>
     Public Sub C12_MDIZeigtTeileinsaetzeMitEinheitenNachStatus()
         Try
             Dim Alt = Now.AddMinutes(-5)
-            Oeffne(13601, "SUB1$SUB2", False, Sub1(Einheit("A3", 3, Alt), Einheit("G11", 11, Alt)).Concat({Zeile("SUB2", "TEST02", 15, "B2")}).ToArray)
+            Oeffne(13601, "SUB1$SUB2", False, Sub1(Einheit("A3", 3, Alt), Einheit("G11", 11, Alt)).Concat({Zeile("SUB2", "TEST02", 15, "B2"), Zeile("SUB2", "TEST02", 42, Einheit("B5", 3, Alt))}).ToArray)
             EinsatzColl.Clear()
+            T.Sende(Zeile("SUB2", "TEST02", 14, "Keller unter Wasser"))
+            Assert.True(Warte(Function() EinsatzColl.Contains("SUB2")))
             C.FrmEDoku.btnTEL.Visible = True ' wie mit dem TEL-Modul in der Lizenz
             C.FrmEDoku.btnTEL.PerformClick()
             MDI = MITARO.My.MyProject.Forms.FrmTEL_MDI
             Assert.True(Warte(Function() MDI.MdiChildren.Length = 2))
             Assert.StartsWith("TEL1|", T.Lies("|1|+|SUB2" & D2 & "Client 1"))
+            Dim F2 As FrmTEL_Einsatz = MDI.MdiChildren.First(Function(x) x.Tag.ToString = "SUB2")
+            Assert.True(Warte(Function() F2.Text.StartsWith("B2: ") And Namen(F2.lvwEinheitenEinsatz) = "B5"))
             Dim F As FrmTEL_Einsatz = MDI.MdiChildren.First(Function(x) x.Tag.ToString = "SUB1")
             Assert.True(Warte(Function() F.Text = "TH1: Musterstadt, Hauptstraße 3"))
             Assert.Equal("50,1000°N 8,6000°O", F.lblZiel.Text)
