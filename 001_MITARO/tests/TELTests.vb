@@ -75,8 +75,9 @@ Public Class TELTests
 
     ' FrmTEL_MDI zeigt je Teileinsatz ein Fenster mit Feldern und Einheiten nach Status; ohne
     ' Daten wie nach einem Neustart holt es die Teileinsätze mit 1 im offenen Einsatz TEL1, auch SUB2,
-    ' zu dem vorher schon eine Zeile kam. Spätere Zeilen von T verschieben die Einheit und bringen eine Meldung des Teileinsatzes; ein anderer
-    ' Einsatz aus der Einsatzliste schließt FrmTEL_MDI und verbirgt btnTEL
+    ' zu dem vorher schon eine Zeile kam. Spätere Zeilen von T verschieben die Einheit und bringen
+    ' eine Meldung des Teileinsatzes; ein anderer Einsatz aus der Einsatzliste schließt FrmTEL_MDI
+    ' und verbirgt btnTEL
     <Fact>
     Public Sub C12_MDIZeigtTeileinsaetzeMitEinheitenNachStatus()
         Try
