@@ -82,15 +82,15 @@ Partial Public Class Form1
 					Dim WSSMsg As WSSMsgClass
 					Dim Length as Integer = data.Length
                     ' Each pass parses one WebSocket frame from the front of the buffer. A frame
-                    ' that is not type -1 or 2 is cut off and its text is handed to
+                    ' that is not type -1 is cut off, and unless it is type 2 its text is handed to
                     ' ProcDataTETRAcontrol. The loop stops once the parsed frame covers the whole
                     ' remaining buffer.
                     Do
                         WSSMsg = New WSSMsgClass(Data)
                         Length = Data.Length
-                        If (WSSMsg.Type <> -1) And (WSSMsg.Type <> 2) Then
+                        If WSSMsg.Type <> -1 Then
                             Data = Data.Substring(WSSMsg.PacketLen)
-                            Call ProcDataTETRAcontrol(WSSMsg.Text)
+                            If WSSMsg.Type <> 2 Then Call ProcDataTETRAcontrol(WSSMsg.Text)
                         End If
                     Loop Until WSSMsg.PacketLen >= Length
                     ' Whatever is left is an incomplete frame. It is kept and prepended to the
@@ -189,9 +189,9 @@ Partial Public Class Form1
                     Do
                         WSSMsg = New WSSMsgClass(Data)
                         Length = Data.Length
-                        If (WSSMsg.Type <> -1) And (WSSMsg.Type <> 2) Then
+                        If WSSMsg.Type <> -1 Then
                             Data = Data.Substring(WSSMsg.PacketLen)
-                            Call ProcDataTETRAcontrol(WSSMsg.Text)
+                            If WSSMsg.Type <> 2 Then Call ProcDataTETRAcontrol(WSSMsg.Text)
                         End If
                     Loop Until WSSMsg.PacketLen >= Length
 
