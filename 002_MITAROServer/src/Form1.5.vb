@@ -225,7 +225,7 @@ Partial Public Class Form1
             End If
 
         Catch ex As Exception
-
+            ErrLogWrite("Form1_Load: " & ex.ToString)
         End Try
 
     End Sub

@@ -21,6 +21,14 @@ Public Class StartTests
         Finally
             BeendeServer(Frm)
         End Try
+        ' Neustart mit einem AAF-Port außerhalb des Bereichs: der Fehler beim Start steht im Fehlerlog.
+        File.WriteAllLines("Server.cfg", File.ReadAllLines("Server.cfg").Select(Function(z) If(z.ToUpper.StartsWith("AAFLOCALPORT="), "AAFLOCALPORT=70000", z)))
+        Frm = StarteServerImOrdner()
+        Try
+            Assert.Contains(Directory.GetFiles("Logs", "ErrorSrv_*.log"), Function(f) File.ReadAllText(f).Contains("Form1_Load: System.ArgumentOutOfRangeException"))
+        Finally
+            BeendeServer(Frm)
+        End Try
     End Sub
 
 End Class
