@@ -280,7 +280,7 @@ Partial Public Class Form1
                     ' becomes "$*$" and lists every group.
                     Dim UntergruppenString As String = "$" & GR.Untergruppen & "$"
                     For i As Integer = 0 To GruppenListe.Count - 1
-                        If UntergruppenString.Contains(GruppenListe(i).ID) Or UntergruppenString.Contains("$*$") Then msg = msg & Delimiter & GruppenListe(i).ID & Delimiter2 & GruppenListe(i).Name
+                        If UntergruppenString.Contains("$" & GruppenListe(i).ID & "$") Or UntergruppenString.Contains("$*$") Then msg = msg & Delimiter & GruppenListe(i).ID & Delimiter2 & GruppenListe(i).Name
                     Next
 
                     s.SendToClient_byIPPort(ClID, Encrypt(msg, edServerKey) & vbCrLf, True)

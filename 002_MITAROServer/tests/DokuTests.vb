@@ -40,6 +40,11 @@ Public Class DokuTests
                 Assert.StartsWith(EID & "|", Liste)
                 Assert.Contains(Chr(30) & "Brand" & Chr(30), Liste)
                 Assert.EndsWith("|2", Liste)
+                ' Untergruppen werden nach ganzer ID verglichen: "$12$" nennt weder 1 noch 2.
+                GruppenListe(0).Untergruppen = "$12$"
+                GruppenListe.Add(New EDokuGruppenListeClass("12", "Zug 12"))
+                A.Sende(Zeile(EID, "TEST01", "4", "admin" & Chr(30) & "geheim" & Chr(30) & Chr(30) & "24"))
+                Assert.EndsWith("|07|+|1" & Chr(30) & "Feuerwehr Musterstadt|12" & Chr(30) & "Zug 12", A.Lies("GRUPPEN"))
             End Using
         Finally
             BeendeServer(Frm)
