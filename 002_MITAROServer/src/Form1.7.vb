@@ -163,8 +163,8 @@ Partial Public Class Form1
                                     F.DateTimeS2 = XDate(ChN(9))
                                     F.DateTimeS3 = XDate(ChN(6))
                                     F.DateTimeS4 = XDate(ChN(7))
-                                    F.DateTimeS7 = XDate(ChN(10))
-                                    F.DateTimeS8 = XDate(ChN(11))
+                                    If UBound(ChN) >= 10 Then F.DateTimeS7 = XDate(ChN(10))
+                                    If UBound(ChN) >= 11 Then F.DateTimeS8 = XDate(ChN(11))
                                     If UBound(ChN) >= 13 Then
                                         F.DateTimeZugeteilt = XDate(ChN(12))
                                         F.DateTimeUebermittelt = XDate(ChN(13))

@@ -95,7 +95,10 @@ Public Class AlarmTests
                 "<Zeit_Von>2026-12-15T19:00:00</Zeit_Von><Leitstellen_Nr>4711</Leitstellen_Nr><Alarmstichwort>TH1</Alarmstichwort><Einsatzort><Strasse>Bahnhofstrasse 12a</Strasse>" &
                 "<Ort>Beispieldorf</Ort><Ort_Zusatz>Baum &amp; Ast</Ort_Zusatz></Einsatzort><Einsatz_Art>Baum auf Strasse</Einsatz_Art></Allgemein><Tagebuch><Eintrag><Kategorie>Information</Kategorie>" &
                 "<Zeit>2026-12-15T19:05:00</Zeit><Empfaenger>ELW</Empfaenger><Absender>HLF 1</Absender><Meldung>Strasse gesperrt</Meldung></Eintrag></Tagebuch></Einsatz></Einsaetze>")
-            File.WriteAllLines(Auto, {Zeile("AutoEinsatz17", "EXT", "15", "Auto*A1"), Zeile("AutoEinsatz17", "EXT", "11", "Autostadt")})
+            ' Zwei Fahrzeugzeilen desselben Fahrzeugs; die erste hat nur zehn Felder (ohne S7 und S8).
+            Dim Fzg1 As String = String.Join(Chr(30), {"HLF 1", "1/8", "0: Gesamt", "F1", "", "", "12:00", "", "", ""})
+            Dim Fzg2 As String = String.Join(Chr(30), {"HLF 1", "1/8", "0: Gesamt", "F1", "", "", "", "12:30", "", "", "", ""})
+            File.WriteAllLines(Auto, {Zeile("AutoEinsatz17", "EXT", "15", "Auto*A1"), Zeile("AutoEinsatz17", "EXT", "11", "Autostadt"), Zeile("AutoEinsatz17", "EXT", "42", Fzg1), Zeile("AutoEinsatz17", "EXT", "42", Fzg2)})
             Rufe(Frm, "TimerAutoFileCheck_Tick", Nothing, EventArgs.Empty)
             Assert.False(File.Exists(Xml))
             Assert.False(File.Exists(Auto))
@@ -103,6 +106,8 @@ Public Class AlarmTests
             Assert.Equal({"Beispieldorf", "Bahnhofstrasse", "12a", "Baum & Ast", "Baum auf Strasse*TH1", "2"}, {X.Ort, X.Strasse, X.Hausnummer, X.Text, X.StichwortText, X.GruppePri})
             Assert.Contains(Enumerable.Range(0, 20).Select(Function(i) Paket(PaketNr(X.EID), i)), Function(p) p IsNot Nothing AndAlso p.EndsWith("|51|+|Information" & Chr(30) & "0: Gesamt" & Chr(30) & "HLF 1" & Chr(30) & "ELW" & Chr(30) & "Strasse gesperrt" & Chr(30)))
             Assert.Equal({"Autostadt", "1"}, {Eintrag("AutoEinsatz17").Ort, Eintrag("AutoEinsatz17").GruppePri})
+            Dim AutoLog() As String = File.ReadAllLines(Path.Combine("Einsätze", "AutoEinsatz17" & LogExtension)).Select(Function(z) Decrypt(z, LogKey)).ToArray
+            Assert.Contains(AutoLog, Function(z) z.Contains("|42|&|HLF 1" & Chr(30) & "1/8" & Chr(30) & "0: Gesamt" & Chr(30) & "F1" & Chr(30) & Chr(30) & Chr(30) & XDate(XDate("12:00")) & Chr(30) & XDate(XDate("12:30")) & Chr(30)))
             Assert.Contains("Baum auf Strasse*TH1", Liste(Frm))
         Finally
             BeendeServer(Frm)
