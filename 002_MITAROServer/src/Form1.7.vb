@@ -222,6 +222,7 @@ Partial Public Class Form1
             LReader.Close()
             If DoUpdate Then UpdateListView()
         Catch ex As Exception
+            If LReader IsNot Nothing Then LReader.Close()
         End Try
     End Sub
     Public Sub LogReadWrite(Filename As String)
@@ -270,6 +271,7 @@ Partial Public Class Form1
             UpdateListView()
         Catch ex As Exception
             ErrLogWrite("LogReadWrite: " + ex.ToString)
+            If LReader IsNot Nothing Then LReader.Close()
         End Try
     End Sub
 #End Region

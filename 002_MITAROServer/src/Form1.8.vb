@@ -481,6 +481,7 @@ Partial Public Class Form1
             ' Any other error ends the load at that point and is logged. Values read before it
             ' stay set.
             ErrLogWrite("LoadConfig: " & ex.ToString)
+            If sr IsNot Nothing Then sr.Close()
         End Try
 
     End Sub
