@@ -93,7 +93,7 @@ Partial Public Class Form1
         Dim st As String = Wert1.Replace(Delimiter, DelimiterR)
 
         res = 0
-        If (Typ > 9 And Typ < 90) Or (Typ > 100 And Typ < 900) Then
+        If (Typ > 9 And Typ < 91) Or (Typ > 100 And Typ < 900) Then
             If Typ = 18 Then
                 st = CInt(Val(Wert1) * 1000000).ToString & Delimiter2 & CInt(Val(Wert2) * 1000000).ToString & Delimiter2 & "2"
             End If
@@ -104,7 +104,7 @@ Partial Public Class Form1
             Dim CTyp As String = Typ.ToString.Trim
             ss = EID & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & ClID & Delimiter & CTyp & Delimiter & Aktion & Delimiter & st
             res = ProcData(ss, False, GruppePri, "", "", False, "")
-            If (res > 9 And res < 90) Or (res > 100 And res < 900) Then
+            If (res > 9 And res < 91) Or (res > 100 And res < 900) Then
                 If Not ss.EndsWith(vbNewLine) Then ss = ss & vbNewLine
                 If res = 90 Then
                     s.SendToAllClients(ss, EGrp, edServerKey, res, 0, ClID)

@@ -173,10 +173,11 @@ Public Class ServerFensterTests
                         Antwort.Add(Frm.EinheitenJSONToEinsatz(EID, "[{""Name"":""HLF 1"",""Abschnitt"":"""",""Staerke"":""1/8""}]", "WEB1", "1", "+"))
                         Antwort.Add(Frm.PersonalJSONToEinsatz(EID, "[{""Vorname"":""Meier""}]", "WEB1", "1", "+"))
                         Antwort.Add(Frm.PreProcDataWeb(EID, 5, "x", "", "WEB1", "1"))
+                        Antwort.Add(Frm.PreProcDataWeb(EID, 90, "Web", "", "WEB1", "1"))
                     End Sub)
                 Assert.True(Warte(Function() Aufruf.IsCompleted))
                 Dim Ja As String = "{""result"": true}", Nein As String = "{""result"": false}"
-                Assert.Equal({Ja, Ja, Ja, Nein, Nein}, Antwort)
+                Assert.Equal({Ja, Ja, Ja, Nein, Nein, Ja}, Antwort)
 
                 Dim Erwartet() As String = {"|WEB1|15|+|Web" & DelimiterR & "Brand", "|WEB1|43|+|Meier" & Chr(30) & "HLF 1" & Chr(30) & "GF", "|WEB1|42|+|HLF 1" & Chr(30) & "1/8" & Chr(30) & "0: Gesamt"}
                 Dim Log() As String = File.ReadAllLines(Path.Combine(Environment.CurrentDirectory, "Einsätze", EID & LogExtension)).Select(Function(z) Decrypt(z, LogKey)).ToArray
@@ -185,6 +186,8 @@ Public Class ServerFensterTests
                     Assert.Single(Log, Function(z) z.Contains(E))
                     Assert.Contains(Enumerable.Range(0, 10).Select(Function(i) Paket(PaketNr(EID), i)), Function(z) z IsNot Nothing AndAlso z.Contains(E))
                 Next
+                ' Die Anwesenheit (90) geht an die anderen Clients des Einsatzes.
+                Assert.StartsWith(EID & "|", C.Lies("|WEB1|90|+|Web"))
                 Assert.Equal("Web" & DelimiterR & "Brand", EListe(EListeNr(EID)).StichwortText)
             End Using
         Finally
