@@ -16,7 +16,7 @@ Partial Public Class Form1
                     Dim ss As String
                     Dim res As Integer
                     For i = LBound(LArr) To UBound(LArr)
-                        ss = LArr(i).Name & Delimiter2 & LArr(i).Einheit & Delimiter2 & LArr(i).Funktion & Delimiter2 & LArr(i).PAmin & Delimiter2 & LArr(i).VA.ToString & Delimiter2 & LArr(i).Bemerkung
+                        ss = DelimX(LArr(i).Name) & Delimiter2 & DelimX(LArr(i).Einheit) & Delimiter2 & DelimX(LArr(i).Funktion) & Delimiter2 & LArr(i).PAmin & Delimiter2 & LArr(i).VA.ToString & Delimiter2 & DelimX(LArr(i).Bemerkung)
                         Dim ssn As String
                         ssn = EID & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & ClID & Delimiter & "43" & Delimiter & Action & Delimiter & ss
                         res = ProcData(ssn, False, GruppePri, "", "", False, "")
