@@ -307,10 +307,10 @@ Partial Public Class Form1
             ' Query the next request
             listener.BeginGetContext(New AsyncCallback(AddressOf ListenerCallback), listener)
             If (request.RawUrl.StartsWith("/POS&") Or request.RawUrl.StartsWith("/POS?")) And request.RawUrl.ToLower.Contains("loc=") Then
-                ProcHTTPpos(request.RawUrl)
+                Me.Invoke(New Action(Of String)(AddressOf ProcHTTPpos), request.RawUrl)
             End If
             If request.RawUrl.ToLower.Contains("lat=") And request.RawUrl.ToLower.Contains("lon=") And (request.RawUrl.ToLower.Contains("user=") Or request.RawUrl.ToLower.Contains("fms=")) Then
-                ProcHTTPpos(request.RawUrl)
+                Me.Invoke(New Action(Of String)(AddressOf ProcHTTPpos), request.RawUrl)
             End If
         Catch ex As Exception
             ErrLogWrite("HTTPCallback: " + ex.ToString)
@@ -364,7 +364,7 @@ Partial Public Class Form1
                 If FMS.Trim = "" Then FMS = IMEI.Trim
 
                 If (AAFLocalPort > 0 AndAlso sAAF.ClientCount > 0) And Loc.X <> 0 And Loc.Y <> 0 And FMS.Trim <> "" Then
-                    sAAF.SendToAllClients(Encrypt(":FP:" + Delimiter + FMS + Delimiter + Loc.X.ToString("0.000000", New System.Globalization.CultureInfo("en-US")) + Delimiter + Loc.Y.ToString("0.000000", New System.Globalization.CultureInfo("en-US")) + Delimiter + vbCrLf, AAFServerKey))
+                    sAAF.SendToAllClients(Encrypt(":FP:" + Delimiter + FMS + Delimiter + Loc.X.ToString("0.000000", New System.Globalization.CultureInfo("en-US")) + Delimiter + Loc.Y.ToString("0.000000", New System.Globalization.CultureInfo("en-US")) + Delimiter + Zeit.ToBinary.ToString + Delimiter + vbCrLf, AAFServerKey))
                 End If
 
                 If Loc.X <> 0 And Loc.Y <> 0 And FMS.Trim <> "" Then

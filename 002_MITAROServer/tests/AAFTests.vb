@@ -115,11 +115,14 @@ Public Class AAFTests
             Using A As New TestClient(13251, AAFKey), W As New WebClient
                 Assert.True(Warte(Function() CType(Wert(Frm, "sAAF"), TCPsck.NetServer).ClientCount = 1))
                 Assert.Contains("OK", W.DownloadString("http://127.0.0.1:13252/POS?fms=12345678&loc=50.1,8.7&pw=pw"))
-                Assert.Equal(":FP:|12345678|8.700000|50.100000|", A.Lies(":FP:|"))
+                Assert.StartsWith(":FP:|12345678|8.700000|50.100000|", A.Lies(":FP:|"))
                 Assert.Equal(New Drawing.PointF(8.7, 50.1), CType(FMScoll("12345678"), FahrzeugClass).Position)
                 W.DownloadString("http://127.0.0.1:13252/POS?fms=92345678&loc=50.1,8.7&pw=falsch")
                 W.DownloadString("http://127.0.0.1:13252/?lat=50.2&lon=8.8&user=Handy1&pw=pw&age=120")
-                Assert.Equal(":FP:|Handy1|8.800000|50.200000|", A.Lies(":FP:|"))
+                Dim FP() As String = A.Lies(":FP:|").Split("|"c)
+                Assert.Equal({":FP:", "Handy1", "8.800000", "50.200000"}, FP.Take(4))
+                ' Die Zeit des Fixes (age=120) reist im FP mit.
+                Assert.InRange(Date.FromBinary(CLng(FP(4))), Now.AddSeconds(-125), Now.AddSeconds(-115))
                 Assert.InRange(CType(FMScoll("Handy1"), FahrzeugClass).ZeitPosition, Now.AddSeconds(-125), Now.AddSeconds(-115))
             End Using
         Finally
