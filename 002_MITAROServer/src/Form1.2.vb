@@ -253,6 +253,7 @@ Partial Public Class Form1
                 s.SendToAllClients(lData, EHBPS, edServerKey, ret, 0, "xxx")
             End If
         Catch ex As Exception
+            ErrLogWrite("PreProcDataMaster: " + ex.ToString)
         End Try
     End Sub
 

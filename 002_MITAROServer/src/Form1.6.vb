@@ -163,6 +163,7 @@ Partial Public Class Form1
             End If
 
         Catch ex As Exception
+            ErrLogWrite("ProcDataTETRAcontrol: " + T + " / " + ex.ToString())
         End Try
     End Sub
 
