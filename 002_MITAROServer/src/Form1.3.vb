@@ -16,7 +16,7 @@ Partial Public Class Form1
                     Dim ss As String
                     Dim res As Integer
                     For i = LBound(LArr) To UBound(LArr)
-                        ss = LArr(i).Name & Delimiter2 & LArr(i).Einheit & Delimiter2 & LArr(i).Funktion & Delimiter2 & LArr(i).PAmin & Delimiter2 & LArr(i).VA.ToString & Delimiter2 & LArr(i).Bemerkung
+                        ss = DelimX(LArr(i).Name) & Delimiter2 & DelimX(LArr(i).Einheit) & Delimiter2 & DelimX(LArr(i).Funktion) & Delimiter2 & LArr(i).PAmin & Delimiter2 & LArr(i).VA.ToString & Delimiter2 & DelimX(LArr(i).Bemerkung)
                         Dim ssn As String
                         ssn = EID & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & ClID & Delimiter & "43" & Delimiter & Action & Delimiter & ss
                         res = ProcData(ssn, False, GruppePri, "", "", False, "")
@@ -93,7 +93,7 @@ Partial Public Class Form1
         Dim st As String = Wert1.Replace(Delimiter, DelimiterR)
 
         res = 0
-        If (Typ > 9 And Typ < 90) Or (Typ > 100 And Typ < 900) Then
+        If (Typ > 9 And Typ < 91) Or (Typ > 100 And Typ < 900) Then
             If Typ = 18 Then
                 st = CInt(Val(Wert1) * 1000000).ToString & Delimiter2 & CInt(Val(Wert2) * 1000000).ToString & Delimiter2 & "2"
             End If
@@ -104,7 +104,7 @@ Partial Public Class Form1
             Dim CTyp As String = Typ.ToString.Trim
             ss = EID & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & ClID & Delimiter & CTyp & Delimiter & Aktion & Delimiter & st
             res = ProcData(ss, False, GruppePri, "", "", False, "")
-            If (res > 9 And res < 90) Or (res > 100 And res < 900) Then
+            If (res > 9 And res < 91) Or (res > 100 And res < 900) Then
                 If Not ss.EndsWith(vbNewLine) Then ss = ss & vbNewLine
                 If res = 90 Then
                     s.SendToAllClients(ss, EGrp, edServerKey, res, 0, ClID)
