@@ -33,8 +33,6 @@ Public Class WSSMsgClass
         Next
         Text = System.Text.Encoding.UTF8.GetString(B)
         Type = AscW(Data(0)) And 15
-        ' Binärframes verarbeitet der Aufrufer nicht; sie beenden seine Schleife
-        If Type = 2 Then PacketLen = Math.Max(PacketLen, Data.Length)
     End Sub
 
 End Class

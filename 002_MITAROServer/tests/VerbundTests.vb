@@ -222,10 +222,8 @@ Public Class VerbundTests
                 Warte(Function() False, 300)
                 TC.Sende(F.Substring(20))
                 Assert.StartsWith(":FZ:|2345678|3|" & T.ToString("dd.MM.yyyy HH:mm:ss") & "|", A.Lies(":FZ:|"))
-                ' Ein Binärframe wird übergangen; die Frames danach kommen weiter an.
-                TC.Sende(ChrW(&H82) & ChrW(2) & "xy")
-                Warte(Function() False, 300)
-                TC.Sende(Frame("{""type"":""pos"",""srcSSI"":""2345678"",""Lat"":50.2,""Lon"":8.8}"))
+                ' Ein Binärframe wird übergangen; der Frame danach im selben Paket kommt an.
+                TC.Sende(ChrW(&H82) & ChrW(2) & "xy" & Frame("{""type"":""pos"",""srcSSI"":""2345678"",""Lat"":50.2,""Lon"":8.8}"))
                 Assert.StartsWith(":FP:|2345678|8.800000|50.200000|", A.Lies(":FP:|"))
                 TC.Sende(Frame("{""type"":""call"",""radioID"":2,""ID"":""c1"",""destSSI"":""4711"",""destName"":""TMO"",""srcSSI"":""2345678"",""srcName"":""HLF""}"))
                 Assert.StartsWith(":TC:|CALL|2|c1|4711|TMO|2345678|HLF|", A.Lies(":TC:|"))
