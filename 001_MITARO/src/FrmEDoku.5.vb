@@ -29,8 +29,8 @@ Partial Public Class FrmEDoku
                             End If
                             ExportStr3 = ExportStr3 & vbNewLine & "      <Fahrzeug>"
                             ExportStr3 = ExportStr3 & vbNewLine & "        <FMS_ID>" & XL(3) & "</FMS_ID>"
-                            ExportStr3 = ExportStr3 & vbNewLine & "        <Bezeichnung>" & XL(0).Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Bezeichnung>"
-                            ExportStr3 = ExportStr3 & vbNewLine & "        <Funkrufname>" & XL(0).Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Funkrufname>"
+                            ExportStr3 = ExportStr3 & vbNewLine & "        <Bezeichnung>" & XL(0).Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Bezeichnung>"
+                            ExportStr3 = ExportStr3 & vbNewLine & "        <Funkrufname>" & XL(0).Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Funkrufname>"
                             If XL(1) <> "" Then
                                 Dim FZBes As Integer = 0
                                 ' Crew given as "1/8" is summed to 9. Only the first two parts
@@ -95,7 +95,7 @@ Partial Public Class FrmEDoku
                         ' Entries without Delimiter2 are skipped entirely.
                         If EDAkt.Personal(i).Contains(Delimiter2) Then
                             ExportStr2 = ExportStr2 & vbNewLine & vbTab & vbTab & "<Person>"
-                            Dim DPName As String = GetElem(EDAkt.Personal(i), 0, Delimiter2).Trim
+                            Dim DPName As String = GetElem(EDAkt.Personal(i), 0, Delimiter2).Trim.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'")
                             Dim Nummer As String = ""
                             ' "[12] Müller, Hans" gives Nummer 12, Nachname Müller and Vorname
                             ' Hans. "Hans Peter Müller" gives Vorname Hans and Nachname Müller,
@@ -133,13 +133,13 @@ Partial Public Class FrmEDoku
                             End If
                             Dim Aufgabe As String = GetElem(EDAkt.Personal(i), 2, Delimiter2).Trim
                             If Aufgabe <> "" Then
-                                ExportStr2 = ExportStr2 & vbNewLine & vbTab & vbTab & vbTab & "<Aufgabe>" & Aufgabe.Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Aufgabe>"
+                                ExportStr2 = ExportStr2 & vbNewLine & vbTab & vbTab & vbTab & "<Aufgabe>" & Aufgabe.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Aufgabe>"
                             End If
                             ' If several persons match, the last one wins. The full name without
                             ' the number is used.
                             If Aufgabe = "EL" Or Aufgabe.ToLower.Contains("einsatzlei") Then EditiereName = DPName
                             If Info <> "" Then
-                                ExportStr2 = ExportStr2 & vbNewLine & vbTab & vbTab & vbTab & "<Infotext>" & Info.Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Infotext>"
+                                ExportStr2 = ExportStr2 & vbNewLine & vbTab & vbTab & vbTab & "<Infotext>" & Info.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Infotext>"
                             End If
                             If Fahrzeug <> "" Then
                                 Dim FZID As String = Fahrzeug.Trim
@@ -154,16 +154,16 @@ Partial Public Class FrmEDoku
                 Next
                 ExportStr2 = ExportStr2 & vbNewLine & vbTab & "</Personal>"
                 If EditiereName <> "" Then exportFile.WriteLine("      <Einsatzleiter>" & EditiereName & "</Einsatzleiter>")
-                If EDAkt.MeldenderName <> "" Then exportFile.WriteLine("      <Alarmgeber>" & EDAkt.MeldenderName & "</Alarmgeber>")
-                exportFile.WriteLine("      <Alarmstichwort>" & Stichwort.Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Alarmstichwort>")
+                If EDAkt.MeldenderName <> "" Then exportFile.WriteLine("      <Alarmgeber>" & EDAkt.MeldenderName.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Alarmgeber>")
+                exportFile.WriteLine("      <Alarmstichwort>" & Stichwort.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Alarmstichwort>")
                 exportFile.WriteLine("      <Einsatzort>")
-                exportFile.WriteLine("        <Strasse>" & Trim(EDAkt.Strasse & " " & EDAkt.Hausnummer).Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Strasse>")
-                exportFile.WriteLine("        <Ort>" & EDAkt.Ort.Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Ort>")
-                exportFile.WriteLine("        <Ort_Zusatz>" & EDAkt.Text.Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Ort_Zusatz>")
+                exportFile.WriteLine("        <Strasse>" & Trim(EDAkt.Strasse & " " & EDAkt.Hausnummer).Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Strasse>")
+                exportFile.WriteLine("        <Ort>" & EDAkt.Ort.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Ort>")
+                exportFile.WriteLine("        <Ort_Zusatz>" & EDAkt.Text.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Ort_Zusatz>")
                 exportFile.WriteLine("      </Einsatzort>")
-                exportFile.WriteLine("      <Einsatz_Art>" & StichwortName.Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Einsatz_Art>")
-                exportFile.WriteLine("      <Einsatz_Lage>" & EDAkt.Lage.Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Einsatz_Lage>")
-                exportFile.WriteLine("      <Einsatz_Verlauf>" & EDAkt.Massnahmen.Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Einsatz_Verlauf>")
+                exportFile.WriteLine("      <Einsatz_Art>" & StichwortName.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Einsatz_Art>")
+                exportFile.WriteLine("      <Einsatz_Lage>" & EDAkt.Lage.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Einsatz_Lage>")
+                exportFile.WriteLine("      <Einsatz_Verlauf>" & EDAkt.Massnahmen.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Einsatz_Verlauf>")
                 'Meldungen
                 exportFile.WriteLine("    </Allgemein>")
                 exportFile.WriteLine("    <Tagebuch>")
@@ -172,7 +172,7 @@ Partial Public Class FrmEDoku
                         If EDAkt.Meldungen(k).Trim <> "" Then
                             ' Escaping is applied to the whole line before splitting, so every
                             ' field is escaped.
-                            Dim ML As String() = Split(EDAkt.Meldungen(k).Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'"), Delimiter2)
+                            Dim ML As String() = Split(EDAkt.Meldungen(k).Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'"), Delimiter2)
                             ' At least seven fields are required, and field 0 must hold date and
                             ' time separated by a space. Entries starting with "-" are skipped.
                             If UBound(ML) > 5 AndAlso Not ML(0).StartsWith("-") And ML(0).Contains(" ") Then

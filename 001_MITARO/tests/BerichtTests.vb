@@ -183,7 +183,7 @@ Public Class BerichtTests
         Using U = NeuerEinsatz(0)
             Dim D As FrmEDoku = U.F.FrmEDoku
             EDAkt.EinsatzNr = "E-1" : EDAkt.Ort = "Musterstadt" : EDAkt.Strasse = "Hauptstraße" : EDAkt.Hausnummer = "3"
-            EDAkt.StichwortText = "Brand Wohnung*B3" : EDAkt.Lage = "Rauch <sichtbar>"
+            EDAkt.StichwortText = "Brand Wohnung*B3" : EDAkt.Lage = "Rauch <sichtbar>" : EDAkt.Massnahmen = "Lüften & Sichern"
             EDAkt.Einheiten(0) = Join({"HLF 20", "1/8", "0: ", "46123", "", "", XDate(Now.AddMinutes(-20)), "", "", ""}, D2)
             EDAkt.Personal(0) = Join({"[101] Müller, Anna", "HLF 20", "EL", "0", "0", ""}, D2)
             EDAkt.Meldungen(0) = Join({"01.02.26 10:00:00", "TESTB", "Auftrag", "0: ", "A", "B", "Sag ""Hallo"""}, D2)
@@ -208,6 +208,7 @@ Public Class BerichtTests
             Assert.Equal(U.EID, X.SelectSingleNode("/e:Einsaetze[@version='2016.3']/e:Einsatz/@id", N).Value)
             Assert.Equal("B3", X.SelectSingleNode("//e:Allgemein/e:Alarmstichwort", N).InnerText)
             Assert.Equal("Rauch <sichtbar>", X.SelectSingleNode("//e:Allgemein/e:Einsatz_Lage", N).InnerText)
+            Assert.Equal("Lüften & Sichern", X.SelectSingleNode("//e:Allgemein/e:Einsatz_Verlauf", N).InnerText)
             Assert.Equal("Hauptstraße 3", X.SelectSingleNode("//e:Einsatzort/e:Strasse", N).InnerText)
             Assert.Equal(1, X.SelectNodes("//e:Tagebuch/e:Eintrag", N).Count)
             Assert.Equal("Auftrag", X.SelectSingleNode("//e:Eintrag/e:Kategorie", N).InnerText)
