@@ -14,6 +14,7 @@ Partial Public Class FrmTEL_Einsatz
 
     Dim MouseKlickPosL As Point  'Merker für Drag&Drop
     Dim DragImageKey As String   'Merker für Drag&Drop
+    Dim DragCursor As Cursor     'Cursor des letzten GiveFeedback, beim nächsten freigegeben
 
     Dim tsUpdateEinsatz As Date
     Dim tsUpdateEinheiten As Date
@@ -208,13 +209,19 @@ Partial Public Class FrmTEL_Einsatz
         ' ID marks the drag as coming from the Dispo list.
         e.UseDefaultCursors = False
         If (e.Effect And DragDropEffects.Copy) = DragDropEffects.Copy Then
+            Dim AltCursor As Cursor = DragCursor
             If DragImageKey <> "" AndAlso iconListEinh.Images.ContainsKey(DragImageKey) Then
-                Dim bmp As New Bitmap(iconListEinh.Images(DragImageKey))
-                'Fahrzeugbild als Dragmarker
-                Cursor.Current = New Cursor(bmp.GetHicon)
+                Using bmp As New Bitmap(iconListEinh.Images(DragImageKey))
+                    'Fahrzeugbild als Dragmarker
+                    DragCursor = New Cursor(bmp.GetHicon)
+                End Using
             Else
-                Cursor.Current = New Cursor(My.Resources.FzgFW.GetHicon)
+                Using bmp As Bitmap = My.Resources.FzgFW
+                    DragCursor = New Cursor(bmp.GetHicon)
+                End Using
             End If
+            Cursor.Current = DragCursor
+            If AltCursor IsNot Nothing Then AltCursor.Dispose()
             DragDropActive = True
             DragDropID = 121
         Else
@@ -300,13 +307,19 @@ Partial Public Class FrmTEL_Einsatz
     Private Sub lvwEinheitenEinsatz_GiveFeedback(sender As Object, e As GiveFeedbackEventArgs) Handles lvwEinheitenEinsatz.GiveFeedback
         e.UseDefaultCursors = False
         If (e.Effect And DragDropEffects.Copy) = DragDropEffects.Copy Then
+            Dim AltCursor As Cursor = DragCursor
             If DragImageKey <> "" AndAlso iconListEinh.Images.ContainsKey(DragImageKey) Then
-                Dim bmp As New Bitmap(iconListEinh.Images(DragImageKey))
-                'Fahrzeugbild als Dragmarker
-                Cursor.Current = New Cursor(bmp.GetHicon)
+                Using bmp As New Bitmap(iconListEinh.Images(DragImageKey))
+                    'Fahrzeugbild als Dragmarker
+                    DragCursor = New Cursor(bmp.GetHicon)
+                End Using
             Else
-                Cursor.Current = New Cursor(My.Resources.FzgFW.GetHicon)
+                Using bmp As Bitmap = My.Resources.FzgFW
+                    DragCursor = New Cursor(bmp.GetHicon)
+                End Using
             End If
+            Cursor.Current = DragCursor
+            If AltCursor IsNot Nothing Then AltCursor.Dispose()
             DragDropActive = True
             DragDropID = 122
         Else
