@@ -7,7 +7,7 @@ Partial Public Class FrmEDoku
     ''' <summary>
     ''' Vehicles and crew are collected into strings first. The crew loop needs FZBez to map
     ''' vehicles to FMS IDs, and it also finds the Einsatzleiter, which must be written inside
-    ''' Allgemein. Any exception is swallowed, so the caller gets no error.
+    ''' Allgemein. Any exception is shown in the status line, and the caller gets no error.
     ''' </summary>
     Private Sub EinsatzExportXML(Dateiname As String)
         If Dateiname.Trim <> "" Then
@@ -211,6 +211,8 @@ Partial Public Class FrmEDoku
                 exportFile.Close()
                 exportFile.Dispose()
             Catch ex As Exception
+                If exportFile IsNot Nothing Then exportFile.Close()
+                StatusInfo("XMLExport: " & ex.Message)
             End Try
         End If
     End Sub
@@ -231,7 +233,7 @@ Partial Public Class FrmEDoku
     End Sub
     ''' <summary>
     ''' The file is written in the system ANSI code page, unlike the UTF-8 XML export. Errors are
-    ''' swallowed.
+    ''' shown in the status line.
     ''' </summary>
     Private Sub MeldungenExportCSV(Dateiname As String)
         If Dateiname.Trim <> "" Then
@@ -249,10 +251,10 @@ Partial Public Class FrmEDoku
                             ' into date and time at the space.
                             If UBound(ML) > 5 AndAlso Not ML(0).StartsWith("-") And ML(0).Contains(" ") Then
                                 Dim DT As String() = Split(ML(0), " ")
-                                ' Quotes inside the message are doubled so the quoted CSV field
-                                ' stays intact.
+                                ' Quotes inside the message and the other quoted fields are
+                                ' doubled so the quoted CSV fields stay intact.
                                 Dim MS As String = ML(6).Replace("""", """""")
-                                exportFile.WriteLine(DT(0) & CSVsep & DT(1) & CSVsep & """" & ML(2) & """" & CSVsep & """" & ML(3) & """" & CSVsep & """" & ML(4) & """" & CSVsep & """" & ML(5) & """" & CSVsep & """" & MS & """")
+                                exportFile.WriteLine(DT(0) & CSVsep & DT(1) & CSVsep & """" & ML(2).Replace("""", """""") & """" & CSVsep & """" & ML(3).Replace("""", """""") & """" & CSVsep & """" & ML(4).Replace("""", """""") & """" & CSVsep & """" & ML(5).Replace("""", """""") & """" & CSVsep & """" & MS & """")
                             End If
                         End If
                     End If
@@ -260,6 +262,7 @@ Partial Public Class FrmEDoku
                 exportFile.Close()
                 exportFile.Dispose()
             Catch ex As Exception
+                StatusInfo("CSVExport: " & ex.Message)
             End Try
         End If
     End Sub
@@ -356,6 +359,7 @@ Partial Public Class FrmEDoku
                 End With
             End If
         Catch ex As Exception
+            If importFile IsNot Nothing Then importFile.Close()
             StatusInfo("EinsatzImport: " & ex.ToString)
             Return -2
         End Try
