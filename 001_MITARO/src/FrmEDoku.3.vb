@@ -275,7 +275,7 @@ Partial Public Class FrmEDoku
             ' The street list is rebuilt for the new place, with each street added only once.
             cmbStrasse.Items.Clear()
             For i As Integer = LBound(OrteStr) To UBound(OrteStr)
-                If OrteStr(i).Ort = cmbOrt.Text Then
+                If LCase(OrteStr(i).Ort) = LCase(cmbOrt.Text) Then
                     If Not cmbStrasse.Items.Contains(OrteStr(i).Strasse) Then
                         cmbStrasse.Items.Add(OrteStr(i).Strasse)
                     End If
@@ -320,7 +320,7 @@ Partial Public Class FrmEDoku
             Try
                 Dim found As Integer = 0
                 For i As Integer = LBound(OrteStr) To UBound(OrteStr)
-                    If cmbOrt.Text = OrteStr(i).Ort And LCase(cmbStrasse.Text) = LCase(OrteStr(i).Strasse) Then
+                    If cmbOrt.Text = OrteStr(i).Ort And LCase(cmbStrasse.Text.Trim) = LCase(OrteStr(i).Strasse) Then
                         cmbStrasse.Text = OrteStr(i).Strasse 'Richtige Groß/Kleinschreibung übernehmen
                         EinsatzTempZiel.X = OrteStr(i).CoordE
                         EinsatzTempZiel.Y = OrteStr(i).CoordN

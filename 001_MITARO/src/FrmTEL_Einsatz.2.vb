@@ -41,7 +41,7 @@ Partial Public Class FrmTEL_Einsatz
                     For i As Integer = LBound(OrteStr) To UBound(OrteStr)
                         ' The city must match exactly, while the street is compared ignoring case.
                         ' On a match, the catalog spelling replaces what was typed.
-                        If (cmbOrt.Text = OrteStr(i).Ort) And (LCase(cmbStrasse.Text) = LCase(OrteStr(i).Strasse)) Then
+                        If (cmbOrt.Text = OrteStr(i).Ort) And (LCase(cmbStrasse.Text.Trim) = LCase(OrteStr(i).Strasse)) Then
                             cmbStrasse.Text = OrteStr(i).Strasse
                             EinsatzTempZiel.X = OrteStr(i).CoordE
                             EinsatzTempZiel.Y = OrteStr(i).CoordN

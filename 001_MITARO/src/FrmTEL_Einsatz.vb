@@ -476,7 +476,7 @@ Partial Public Class FrmTEL_Einsatz
                 Cursor.Current = Cursors.WaitCursor
                 cmbStrasse.Items.Clear()
                 For i As Integer = LBound(OrteStr) To UBound(OrteStr)
-                    If OrteStr(i).Ort = cmbOrt.Text Then
+                    If LCase(OrteStr(i).Ort) = LCase(cmbOrt.Text) Then
                         If Not cmbStrasse.Items.Contains(OrteStr(i).Strasse) Then cmbStrasse.Items.Add(OrteStr(i).Strasse)
                     End If
                 Next
