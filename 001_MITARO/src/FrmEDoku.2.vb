@@ -61,7 +61,8 @@ Partial Public Class FrmEDoku
                 sr.Close()
             End If
         Catch ex As Exception
-            StatusInfo("FktLaden: " & Err.ToString)
+            If sr IsNot Nothing Then sr.Close()
+            StatusInfo("FktLaden: " & ex.Message)
         End Try
     End Sub
     Private Sub MeldungVorgabenLaden()
@@ -88,7 +89,7 @@ Partial Public Class FrmEDoku
                 Sr.Close()
             End If
         Catch ex As Exception
-            StatusInfo("MeldungenLaden: " & Err.ToString)
+            StatusInfo("MeldungenLaden: " & ex.Message)
         End Try
     End Sub
     Public Sub MaterialLaden()
@@ -108,7 +109,7 @@ Partial Public Class FrmEDoku
                 Sr.Close()
             End If
         Catch ex As Exception
-            StatusInfo("MatLaden: " & Err.ToString)
+            StatusInfo("MatLaden: " & ex.Message)
         End Try
     End Sub
 
@@ -429,9 +430,9 @@ Partial Public Class FrmEDoku
                                 ' The field order must match the Pos mapping above: 0 name, 3 FMS,
                                 ' 6 S3, 7 S4, 8 S1, 9 S2, 10 S7, 11 S8.
                                 EDAkt.Einheiten(Free) = fname & Delimiter2 & Delimiter2 & tmpFzgNeu.Abschnitt & Delimiter2 & FMS & Delimiter2 & Delimiter2 & Delimiter2 & XDate(tmpFzgNeu.DateTimeS3) & Delimiter2 & XDate(tmpFzgNeu.DateTimeS4) & Delimiter2 & XDate(tmpFzgNeu.DateTimeS1) & Delimiter2 & XDate(tmpFzgNeu.DateTimeS2) & Delimiter2 & XDate(tmpFzgNeu.DateTimeS7) & Delimiter2 & XDate(tmpFzgNeu.DateTimeS8) & Delimiter2 & XDate(tmpFzgNeu.DateTimeZugeteilt) & Delimiter2 & XDate(tmpFzgNeu.DateTimeUebermittelt) & Delimiter2 & tmpFzgNeu.AGT & Delimiter2 & XDate(tmpFzgNeu.DateTimeS6)
-                                ' "&" is sent only when no empty slot was seen before the chosen
-                                ' one, that is, when the slot came from a name match.
-                                If Freereserve < 0 Then
+                                ' "&" is sent when the slot came from a name match, "+" when it
+                                ' is the first empty slot.
+                                If Free <> Freereserve Then
                                     o = "&"
                                 Else
                                     o = "+"
