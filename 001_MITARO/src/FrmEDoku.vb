@@ -102,6 +102,7 @@ Partial Public Class FrmEDoku
                                         If EListe(i).EinsatzNr.Trim <> "" Then
 
                                             If EListe(i).ZeitBeginn > EDMaxENrZeit Then
+                                                EDMaxENrZeit = EListe(i).ZeitBeginn
                                                 EDMaxENrVal = EListe(i).EinsatzNr
                                                 EDMaxENrText = EListe(i).ZeitBeginn.ToString("dd.MM.") & " " & EListe(i).StichwortText & ": " & EListe(i).Ort & ", " & EListe(i).Strasse
                                             End If

@@ -220,7 +220,7 @@ Partial Public Class FrmTEL_Einsatz
                 pdEinsatz.Print()
             End If
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message, "Einsatzauftrag Drucken", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 

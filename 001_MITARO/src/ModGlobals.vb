@@ -690,7 +690,7 @@ Module ModGlobals
 
     Public Sub FadeOut(ByRef Frm As Form)
         For t As Integer = 19 To 0 Step -1
-            Frm.Opacity = t * 5
+            Frm.Opacity = t * 5 / 100
             Sleep(4)
         Next
         Frm.Visible = False
@@ -1146,13 +1146,16 @@ Module ModGlobals
         If Rotate = 270 Then rot = RotateFlipType.Rotate270FlipNone
 
         If My.Computer.FileSystem.FileExists(SrcFile) Then
-            Dim Pic As New Bitmap(Image.FromFile(SrcFile))
+            Dim Bild As Image = Image.FromFile(SrcFile)
+            Dim Pic As New Bitmap(Bild)
+            Bild.Dispose()
             Dim neuW As Integer = Pic.Width * Scale / 100
             Dim neuH As Integer = Pic.Height * Scale / 100
             Dim neuBMP As New Bitmap(neuW, neuH)
             Dim graph As Graphics = Graphics.FromImage(neuBMP)
             graph.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBilinear
             graph.DrawImage(Pic, 0, 0, neuW - 1, neuH - 1)
+            graph.Dispose()
             neuBMP.RotateFlip(rot)
             Return neuBMP
         Else
@@ -1412,6 +1415,7 @@ Module ModGlobals
             Dim T1 As New Font(FontFamily.GenericSansSerif, t, FntStyle)
             Dim Req As SizeF = g.MeasureString(Txt, T1)
             If Req.Height <= Sze.Height And Req.Width <= Sze.Width Then Return T1
+            T1.Dispose()
         Next
         Return New Font(FontFamily.GenericSansSerif, 4, FntStyle)
     End Function
