@@ -441,7 +441,8 @@ Partial Public Class FrmEDoku
                                     "Entfernung Eintragen!", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
                 End If
             Catch ex As Exception
-
+                Cursor = Cursors.Default
+                StatusInfo("Entfernung: " & ex.Message)
             End Try
         Else
             txtEntfernung.BackColor = txtZeitEnde.BackColor

@@ -660,7 +660,7 @@ Module ModGlobals
 
     Public Sub XLogWrite(ByVal T As String, Optional ByVal Filename As String = "")
         If Filename = "" Then Filename = "Log.mitaro"
-        T.Replace(vbCrLf, "").Split(Delimiter)
+        T = T.Replace(vbCrLf, "")
         Try
             Dim LStream As New System.IO.StreamWriter(Filename, True, System.Text.Encoding.Default)
             LStream.WriteLine(T)
