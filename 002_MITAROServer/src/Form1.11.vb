@@ -132,9 +132,11 @@ Partial Public Class Form1
         Try
 
             ' Runs on an I/O thread; EndRead returns 0 when the peer closed the connection, and
-            ' then no further read is queued.
+            ' then the client is dropped so the next TimerCheckConnect tick reconnects.
             intReceiverBytes = Me.TCl.GetStream.EndRead(ar)
             If intReceiverBytes < 1 Then
+                TCl.Close()
+                TCl = Nothing
                 Exit Sub
             End If
 

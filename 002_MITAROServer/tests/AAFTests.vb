@@ -75,6 +75,15 @@ Public Class AAFTests
                     Assert.NotNull(A.Lies(":FP:|12345678|8.699904|50.099970|"))
                     Dec.Sende("x#![]!#y#![]!#92345678#![]!#4#![]!#z#![]!#false#![]!#a" & vbCrLf)
                     Assert.NotNull(A.Lies(":FZ:|92345678|4|"))
+                    ' Der Decoder schließt die Verbindung: der Server verbindet sich neu und empfängt weiter
+                    CType(Wert(Dec, "Cl"), Net.Sockets.TcpClient).Close()
+                    Dim L As Net.Sockets.TcpListener = CType(Wert(Dec, "L"), Net.Sockets.TcpListener)
+                    Assert.True(Warte(Function() L.Pending))
+                    Using Neu As Net.Sockets.TcpClient = L.AcceptTcpClient()
+                        Dim B() As Byte = Text.Encoding.ASCII.GetBytes("FMSTlg" & vbTab & "12345679" & vbTab & vbTab & vbTab & vbTab & vbTab & "3" & vbTab & vbTab & "0" & vbCrLf)
+                        Neu.GetStream.Write(B, 0, B.Length)
+                        Assert.NotNull(A.Lies(":FZ:|12345679|3|"))
+                    End Using
                 End Using
             Finally
                 BeendeServer(Frm)
