@@ -97,8 +97,9 @@ Partial Public Class Form1
                             End SyncLock
                         Catch exp As Exception
                             ' A failed password write drops the client so the next check tick
-                            ' reconnects and sends it again.
+                            ' reconnects and sends it again; the status stays "Getrennt!".
                             TCl = Nothing
+                            Exit Sub
                         End Try
                     End If
                 End If
@@ -755,7 +756,7 @@ Partial Public Class Form1
             SaveFzgStatus()
 
         Catch ex As Exception
-
+            ErrLogWrite("SetStatus:" & ex.ToString)
         End Try
 
     End Sub
