@@ -83,6 +83,7 @@ Partial Public Class Form1
             UpdateClientListView()
 
         Catch ex As Exception
+            ErrLogWrite("AAFClientConnected:" & ex.ToString)
         End Try
     End Sub
     Private Sub sdisAFF(Mess As String) Handles sAAF.ClientDisconnected
@@ -386,6 +387,7 @@ Partial Public Class Form1
                         If UpstrTCl.Connected = False Then
                             If Now.Subtract(UpstreamAAFServerConnectTime).TotalSeconds > 60 Then
                                 If DebugMode Then DebugLogWrite("UpstreamAAF Disconnected. Reconnecting... ")
+                                UpstreamAAFDisconnectFromServer()
                                 UpstreamAAFConnectToServer(UpstreamAAFServerAddr, UpstreamAAFServerPort)
                             End If
                         End If
@@ -493,13 +495,14 @@ Partial Public Class Form1
             End If
         Catch ex As Exception
             ErrLogWrite("UpstrTClSendData:" & ex.ToString)
-            UpstrTCl = Nothing
+            UpstreamAAFDisconnectFromServer()
         End Try
     End Sub
     Private Sub UpstreamAAFReceiveMessage(ByVal ar As IAsyncResult)
         Try
             Dim bytesRead As Int32 = UpstrTCl.GetStream.EndRead(ar)
             If bytesRead < 1 Then
+                UpstreamAAFDisconnectFromServer()
                 Exit Sub
             End If
             Me.Invoke(New delUpstreamAAFUpdateHistory(AddressOf UpstreamAAFUpdateHistory), System.Text.Encoding.Default.GetString(UpstrDataCl, 0, bytesRead))

@@ -153,15 +153,15 @@ Partial Public Class Form1
             My.Application.DoEvents()
             StatusUpstrAAF(UpstreamAAFServerAddr & ":" & UpstreamAAFServerPort.ToString & " [" & UpstreamAAFcount.ToString & " seit " & UpstreamAAFServerConnectTime.ToString("dd.MM. HH:mm") & "]")
         Catch ex As Exception
+            ErrLogWrite("UpstrTClReceive:" & ex.ToString)
         End Try
 
     End Sub
 
     Private Sub UpstreamAAFDisconnectFromServer()
         Try
-            ' The field is cleared only when the client was connected. A client that is no longer
-            ' connected stays assigned.
-            If UpstrTCl IsNot Nothing AndAlso UpstrTCl.Connected Then
+            ' The client is closed and the field cleared whether or not it is still connected.
+            If UpstrTCl IsNot Nothing Then
                 UpstrTCl.Close()
                 UpstrTCl = Nothing
             End If
@@ -256,6 +256,7 @@ Partial Public Class Form1
             End If
 
         Catch ex As Exception
+            ErrLogWrite("SetStatusAll:" & ex.ToString)
         End Try
 
     End Sub
