@@ -121,14 +121,18 @@ Partial Public Class Form1
         End If
         ' The KoordinatenReihenfolge value chooses the source: "F" picks Fremdkoordinaten and "A"
         ' picks Anfahrtskoordinaten. This happens only if both values are present and Y is not
-        ' "0"; otherwise the WGS values stay.
+        ' "0"; otherwise the WGS values stay and the choice becomes "E".
         If (FremdKoordX <> "") And (FremdKoordY <> "") And (KoordinatenRef = "F") And (FremdKoordY <> "0") Then
             KoordinatenX = Val(FremdKoordX.Replace(",", "."))
             KoordinatenY = Val(FremdKoordY.Replace(",", "."))
+        ElseIf KoordinatenRef = "F" Then
+            KoordinatenRef = "E"
         End If
         If (AnfahrtsKoordX <> "") And (AnfahrtsKoordY <> "") And (KoordinatenRef = "A") And (AnfahrtsKoordY <> "0") Then
             KoordinatenX = Val(AnfahrtsKoordX.Replace(",", "."))
             KoordinatenY = Val(AnfahrtsKoordY.Replace(",", "."))
+        ElseIf KoordinatenRef = "A" Then
+            KoordinatenRef = "E"
         End If
         ' A target is set only when both coordinates are nonzero. ZielPrecision 2 then marks it;
         ' records 18 are sent only when ZielPrecision is above 0.
