@@ -67,7 +67,7 @@ Partial Public Class Form1
             EFile.Close()
             EFile.Dispose()
         Catch ex As Exception
-
+            ErrLogWrite("eMonitorEinsatzExportToFile: " & ex.ToString)
         End Try
 
 
@@ -403,8 +403,8 @@ Partial Public Class Form1
 
     Public Sub AktionenAusfuehren(ByVal lEins As EinsatzClass)
         Try
-            Dim lAktionURL1 As String = AktionURL1.Replace("$ORT$", lEins.Ort).Replace("$STR$", lEins.Strasse).Replace("$HSNR$", lEins.Hausnummer).Replace("$STRNR$", lEins.StrasseNummer).Replace("$STWID$", lEins.StichwortID).Replace("$STWTXT$", lEins.StichwortText).Replace("$TEXT$", lEins.Text).Replace("$SOSI$", lEins.SoSi.ToString)
-            Dim lAktionURL2 As String = AktionURL2.Replace("$ORT$", lEins.Ort).Replace("$STR$", lEins.Strasse).Replace("$HSNR$", lEins.Hausnummer).Replace("$STRNR$", lEins.StrasseNummer).Replace("$STWID$", lEins.StichwortID).Replace("$STWTXT$", lEins.StichwortText).Replace("$TEXT$", lEins.Text).Replace("$SOSI$", lEins.SoSi.ToString)
+            Dim lAktionURL1 As String = AktionURL1.Replace("$ORT$", URLfromTextDivera(lEins.Ort)).Replace("$STR$", URLfromTextDivera(lEins.Strasse)).Replace("$HSNR$", URLfromTextDivera(lEins.Hausnummer)).Replace("$STRNR$", URLfromTextDivera(lEins.StrasseNummer)).Replace("$STWID$", URLfromTextDivera(lEins.StichwortID)).Replace("$STWTXT$", URLfromTextDivera(lEins.StichwortText)).Replace("$TEXT$", URLfromTextDivera(lEins.Text)).Replace("$SOSI$", lEins.SoSi.ToString)
+            Dim lAktionURL2 As String = AktionURL2.Replace("$ORT$", URLfromTextDivera(lEins.Ort)).Replace("$STR$", URLfromTextDivera(lEins.Strasse)).Replace("$HSNR$", URLfromTextDivera(lEins.Hausnummer)).Replace("$STRNR$", URLfromTextDivera(lEins.StrasseNummer)).Replace("$STWID$", URLfromTextDivera(lEins.StichwortID)).Replace("$STWTXT$", URLfromTextDivera(lEins.StichwortText)).Replace("$TEXT$", URLfromTextDivera(lEins.Text)).Replace("$SOSI$", lEins.SoSi.ToString)
             Dim lAktionFile1 As String = AktionFile1.Replace("$ORT$", lEins.Ort).Replace("$STR$", lEins.Strasse).Replace("$HSNR$", lEins.Hausnummer).Replace("$STRNR$", lEins.StrasseNummer).Replace("$STWID$", lEins.StichwortID).Replace("$STWTXT$", lEins.StichwortText).Replace("$TEXT$", lEins.Text).Replace("$SOSI$", lEins.SoSi.ToString)
             Dim lAktionFile2 As String = AktionFile2.Replace("$ORT$", lEins.Ort).Replace("$STR$", lEins.Strasse).Replace("$HSNR$", lEins.Hausnummer).Replace("$STRNR$", lEins.StrasseNummer).Replace("$STWID$", lEins.StichwortID).Replace("$STWTXT$", lEins.StichwortText).Replace("$TEXT$", lEins.Text).Replace("$SOSI$", lEins.SoSi.ToString)
             If lAktionFile1.Trim <> "" Then System.Diagnostics.Process.Start(lAktionFile1)
@@ -491,6 +491,9 @@ Partial Public Class Form1
         S = Replace(S, "=", "%3D")
         S = Replace(S, "?", "%3F")
         S = Replace(S, Chr(34), "%22")
+        S = Replace(S, "#", "%23")
+        S = Replace(S, vbCr, "%0D")
+        S = Replace(S, vbLf, "%0A")
         If IsNothing(S) Then
             S = ""
         End If
