@@ -111,6 +111,10 @@ Public Class AAFTests
                 U.Sende(":FP:|12345678|8.5|50.5")
                 Assert.NotNull(D.Lies(":FP:|12345678|8.500000|50.500000|"))
             End Using
+            ' Der obere Server startet neu und trennt dabei: die Verbindung nach oben wird neu aufgebaut
+            ZweiterServer.Beende(Oben)
+            Oben = ZweiterServer.Starte("SERVERPORT=13240", "AAFLOCALPORT=13241", "UIDAAF=unten;^[19]")
+            Assert.True(Warte(Function() Oben.AAFKennungen = "unten", 10000))
         Finally
             BeendeServer(Frm)
             ZweiterServer.Beende(Oben)
