@@ -97,8 +97,9 @@ Partial Public Class Form1
                             End SyncLock
                         Catch exp As Exception
                             ' A failed password write drops the client so the next check tick
-                            ' reconnects and sends it again.
+                            ' reconnects and sends it again; the status stays "Getrennt!".
                             TCl = Nothing
+                            Exit Sub
                         End Try
                     End If
                 End If
@@ -132,9 +133,11 @@ Partial Public Class Form1
         Try
 
             ' Runs on an I/O thread; EndRead returns 0 when the peer closed the connection, and
-            ' then no further read is queued.
+            ' then the client is dropped so the next TimerCheckConnect tick reconnects.
             intReceiverBytes = Me.TCl.GetStream.EndRead(ar)
             If intReceiverBytes < 1 Then
+                TCl.Close()
+                TCl = Nothing
                 Exit Sub
             End If
 
@@ -753,7 +756,7 @@ Partial Public Class Form1
             SaveFzgStatus()
 
         Catch ex As Exception
-
+            ErrLogWrite("SetStatus:" & ex.ToString)
         End Try
 
     End Sub

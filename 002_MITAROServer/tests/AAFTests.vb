@@ -75,6 +75,15 @@ Public Class AAFTests
                     Assert.NotNull(A.Lies(":FP:|12345678|8.699904|50.099970|"))
                     Dec.Sende("x#![]!#y#![]!#92345678#![]!#4#![]!#z#![]!#false#![]!#a" & vbCrLf)
                     Assert.NotNull(A.Lies(":FZ:|92345678|4|"))
+                    ' Der Decoder schließt die Verbindung: der Server verbindet sich neu und empfängt weiter
+                    CType(Wert(Dec, "Cl"), Net.Sockets.TcpClient).Close()
+                    Dim L As Net.Sockets.TcpListener = CType(Wert(Dec, "L"), Net.Sockets.TcpListener)
+                    Assert.True(Warte(Function() L.Pending))
+                    Using Neu As Net.Sockets.TcpClient = L.AcceptTcpClient()
+                        Dim B() As Byte = Text.Encoding.ASCII.GetBytes("FMSTlg" & vbTab & "12345679" & vbTab & vbTab & vbTab & vbTab & vbTab & "3" & vbTab & vbTab & "0" & vbCrLf)
+                        Neu.GetStream.Write(B, 0, B.Length)
+                        Assert.NotNull(A.Lies(":FZ:|12345679|3|"))
+                    End Using
                 End Using
             Finally
                 BeendeServer(Frm)
@@ -102,6 +111,10 @@ Public Class AAFTests
                 U.Sende(":FP:|12345678|8.5|50.5")
                 Assert.NotNull(D.Lies(":FP:|12345678|8.500000|50.500000|"))
             End Using
+            ' Der obere Server startet neu und trennt dabei: die Verbindung nach oben wird neu aufgebaut
+            ZweiterServer.Beende(Oben)
+            Oben = ZweiterServer.Starte("SERVERPORT=13240", "AAFLOCALPORT=13241", "UIDAAF=unten;^[19]")
+            Assert.True(Warte(Function() Oben.AAFKennungen = "unten", 10000))
         Finally
             BeendeServer(Frm)
             ZweiterServer.Beende(Oben)
