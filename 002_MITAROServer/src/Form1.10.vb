@@ -6,7 +6,6 @@ Imports System.Xml.Serialization
 Imports System.Runtime.InteropServices
 Imports System.Net.Sockets
 Imports MITARO_Server.TCPsck
-Imports MITARO_Server.TCPAHK
 Imports System.Windows.Forms.VisualStyles
 
 Partial Public Class Form1

@@ -3,7 +3,6 @@ Imports System.Net.Mail
 Imports System.Net.Sockets
 Imports System.Security.Cryptography
 Imports System.Web.Script.Serialization
-Imports MITARO_Server.ModExtensions
 Imports MITARO_Server.TCPsck
 Imports System.Security.Principal
 

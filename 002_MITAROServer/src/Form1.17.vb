@@ -6,8 +6,6 @@ Imports System.Drawing.Text
 Imports System.IO.Ports
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Security.Cryptography
-Imports eLAFcomLib
-Imports MITARO_Server.ModCodeplug
 
 Partial Public Class Form1
     Inherits Form

@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports System.Threading
-Imports MITARO_Server.TCPsckClient
 Imports MITARO_Server.TCPsck
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Net.Security
