@@ -29,7 +29,7 @@ Public Class DatenklassenTests
         Assert.Equal(F.Status1Zeit, Neu.Status1Zeit)
         Assert.Equal(F.Status8Zeit, Neu.Status8Zeit)
         Assert.Equal("2345678", Neu.ISSI1)
-        ' :FP: so gelesen wie in Form1.12/Form1.13
+        ' :FP: so gelesen wie in Form1.AAFUndWebSocket/Form1.UpstreamUndXML
         Dim A() As String = Split(F.FahrzeugPos2String(F, "|"c), "|")
         Assert.Equal(":FP:", A(0))
         Assert.Equal("61234567", A(1))
