@@ -86,7 +86,7 @@ Partial Public Class Form1
             ErrLogWrite("AAFClientConnected:" & ex.ToString)
         End Try
     End Sub
-    Private Sub sdisAFF(Mess As String) Handles sAAF.ClientDisconnected
+    Private Sub sdisAAF(Mess As String) Handles sAAF.ClientDisconnected
     End Sub
     Private Sub sdataAAF(Data As String) Handles sAAF.ClientDataReceived
         Try

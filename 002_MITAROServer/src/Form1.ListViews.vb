@@ -376,7 +376,7 @@ Partial Public Class Form1
     ' *  Aktualisiere ListView Events
     ' ===========================================================================
 
-    Private Sub TimerMaintenance30min_Tick(sender As Object, e As EventArgs) Handles TimerMaintenance10min.Tick
+    Private Sub TimerMaintenance10min_Tick(sender As Object, e As EventArgs) Handles TimerMaintenance10min.Tick
         UpdateListView()
 
         ' Keys of 12 characters or fewer never trigger an online check. Within 30 days of expiry
