@@ -29,7 +29,7 @@ Partial Public Class FrmTEL_Einsatz
             ' again there. The incident may be gone by then, and the result is then dropped.
             wbf.Tile = EID
             wbf.Filename = ""
-            wbf.ULRorg = ULR
+            wbf.URLorg = ULR
             wbf.OvlNum = 0
             wbf.RetryCnt = 0
             ' The handler is attached before DownloadDataAsync starts, so the completion cannot be

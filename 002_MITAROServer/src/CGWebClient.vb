@@ -1,11 +1,11 @@
 ''' <summary>
-''' WebClient mit Timeout (ms), Cookies und Angaben zum Aufruf (Tile, Filename, ULRorg, OvlNum, RetryCnt).
+''' WebClient mit Timeout (ms), Cookies und Angaben zum Aufruf (Tile, Filename, URLorg, OvlNum, RetryCnt).
 ''' </summary>
 Public Class CGWebClient
     Inherits System.Net.WebClient
 
     Public Timeout As Integer = 100000
-    Public Tile As String = "", Filename As String = "", ULRorg As String = ""
+    Public Tile As String = "", Filename As String = "", URLorg As String = ""
     Public OvlNum As Integer = 0, RetryCnt As Integer = 0
     Public CookieContainer As New System.Net.CookieContainer
 

@@ -92,7 +92,7 @@ Partial Public Class Form1
             Dim wb As New CGWebClient
             wb.Tile = "eMonitor"
             wb.Filename = ""
-            wb.ULRorg = eMonitorURL
+            wb.URLorg = eMonitorURL
             wb.OvlNum = 0
             wb.RetryCnt = 0
             wb.CookieContainer.Add(CookieJar)
@@ -116,7 +116,7 @@ Partial Public Class Form1
 
         wb = sender
         Dim OvlNum = 1
-        CookieJar = wb.CookieContainer.GetCookies(New Uri(wb.ULRorg))
+        CookieJar = wb.CookieContainer.GetCookies(New Uri(wb.URLorg))
         If Not e.Cancelled Then
             If Not e.Error Is Nothing Then
                 If e.Error.Message.Contains("(404)") Then
@@ -156,7 +156,7 @@ Partial Public Class Form1
             Dim wb As New CGWebClient
             wb.Tile = "NBXziel"
             wb.Filename = ""
-            wb.ULRorg = url
+            wb.URLorg = url
             wb.OvlNum = Num
             wb.RetryCnt = 0
             AddHandler wb.DownloadDataCompleted, AddressOf Me.wbCompletedNBXzielXML
@@ -179,7 +179,7 @@ Partial Public Class Form1
                 ErrLogWrite("wbNBXzielXML-Err: " & e.Error.ToString)
                 If wb.RetryCnt = 0 Then
                     wb.RetryCnt += 1
-                    wb.DownloadDataAsync(New Uri(wb.ULRorg))
+                    wb.DownloadDataAsync(New Uri(wb.URLorg))
                 End If
             Else
                 Try
@@ -504,7 +504,7 @@ Partial Public Class Form1
     Public Sub GetURLAsyncFS(ByVal URL As String, ByVal AuthToken As String)          '21.1.2022
         Dim wb As New CGWebClient
         Try
-            wb.ULRorg = URL
+            wb.URLorg = URL
             wb.RetryCnt = 0
             AddHandler wb.DownloadStringCompleted, AddressOf Me.wbCompletedURL
             wb.Timeout = 8000
@@ -534,7 +534,7 @@ Partial Public Class Form1
         Try
 
             wb = New CGWebClient
-            wb.ULRorg = URL
+            wb.URLorg = URL
             wb.RetryCnt = 0
             AddHandler wb.DownloadStringCompleted, AddressOf Me.wbCompletedURL
             wb.Timeout = 8000

@@ -160,15 +160,15 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub wbCompletedURL(ByVal sender As Object, ByVal e As DownloadStringCompletedEventArgs)
         Dim wb As CGWebClient = sender
-        Dim Abfrage As Boolean = wb.ULRorg.Contains("/api/v2/") Or wb.ULRorg = FeuerSoftwareURL
+        Dim Abfrage As Boolean = wb.URLorg.Contains("/api/v2/") Or wb.URLorg = FeuerSoftwareURL
         Try
             If e.Cancelled Or e.Error IsNot Nothing Then
-                ErrLogWrite("wbCompletedURL: " & If(e.Error Is Nothing, "abgebrochen", e.Error.Message) & "/URL=" & wb.ULRorg)
+                ErrLogWrite("wbCompletedURL: " & If(e.Error Is Nothing, "abgebrochen", e.Error.Message) & "/URL=" & wb.URLorg)
                 If Abfrage Then StatuseMonitor(Now.ToString("HH:mm:ss") & " - Fehler!")
-            ElseIf wb.ULRorg.Contains("/api/v2/alarms") Then
-                ProcDiveraEinsatzDataAll(e.Result, wb.ULRorg, wb.Tile, "", "")
+            ElseIf wb.URLorg.Contains("/api/v2/alarms") Then
+                ProcDiveraEinsatzDataAll(e.Result, wb.URLorg, wb.Tile, "", "")
                 StatuseMonitor(Now.ToString("HH:mm:ss") & " - OK")
-            ElseIf wb.ULRorg.Contains("/api/v2/pull/all") Then
+            ElseIf wb.URLorg.Contains("/api/v2/pull/all") Then
                 ProcDiveraUnitData(e.Result)
             ElseIf Abfrage Then
                 ' FeuerSoftware: jede Operation wie ein Divera-Alarm; Referenz ist ihr Beginn (ms), bekannte kommen nicht neu
