@@ -118,10 +118,10 @@ Partial Public Class Form1
     Private Sub ProcDiveraEinsatz(E As Divera_EinsatzV2, GrPri As String, GrRW As String, GrRO As String)
 
         Dim EM As New EDokuClass
-        Dim tempX As String = ""
+        Dim tempStrasse As String = ""
         Dim tempS As String = ""
-        Dim tempH As String = ""
-        Dim tempE As String = ""
+        Dim tempOrt As String = ""
+        Dim tempHausnummer As String = ""
 
 
         EM.LstReferenz = E.id.ToString
@@ -184,15 +184,15 @@ Partial Public Class Form1
                 tempS = E.address
                 If E.address.Contains(",") Then
                     Dim AT() As String = Split(E.address, ",")
-                    tempH = AT(1).Trim
+                    tempOrt = AT(1).Trim
                     tempS = AT(0).Trim
                     If tempS.Contains(" ") Then
-                        tempX = tempS.Substring(0, tempS.LastIndexOf(" ")).Trim
-                        tempE = tempS.Substring(tempS.LastIndexOf(" ")).Trim
+                        tempStrasse = tempS.Substring(0, tempS.LastIndexOf(" ")).Trim
+                        tempHausnummer = tempS.Substring(tempS.LastIndexOf(" ")).Trim
                     End If
-                    EM.Ort = tempH
-                    EM.Strasse = tempX
-                    EM.Hausnummer = tempE
+                    EM.Ort = tempOrt
+                    EM.Strasse = tempStrasse
+                    EM.Hausnummer = tempHausnummer
                 End If
             End If
 

@@ -22,11 +22,11 @@ Partial Public Class Form1
 
         If lData.Contains(Delimiter) = True Then
             Dim lErgebnis As Integer
-            Dim tBenutzer As String = ""
+            Dim tEID As String = ""
             Dim tClientUser As String = ""
             Dim zZugriff As Integer = 0
             Dim xSlice() As String = Split(lData, Delimiter)
-            tBenutzer = xSlice(0)
+            tEID = xSlice(0)
             If UBound(xSlice) > 2 Then zZugriff = Val(xSlice(3))
             If zZugriff <= 0 Then Exit Sub
             If ClID <> "" Then
@@ -55,23 +55,23 @@ Partial Public Class Form1
             ' Lines for a deleted incident are echoed back to the sender unprocessed, so the
             ' client sees its own line again. IDs of 5 characters or fewer are never treated as
             ' deleted.
-            If tBenutzer.Length > 5 AndAlso GeloeschteEinsaetze.Contains("$" & tBenutzer & "$") Then
+            If tEID.Length > 5 AndAlso GeloeschteEinsaetze.Contains("$" & tEID & "$") Then
                 If lData.EndsWith(vbCrLf) = False Then lData &= vbCrLf
                 If tUser2.Typ <> 3 Then
                     s.SendToClient_byIPPort(ClID, Encrypt(lData, edServerKey))
                 End If
                 Exit Sub
             End If
-            Dim EGruppen As String = EinsatzGruppen(tBenutzer)
+            Dim EGruppen As String = EinsatzGruppen(tEID)
             Dim tAccessLevel As Integer = tUser2(EGruppen)
             ' Access levels are 0 = none, 1 = read only and 2 = write. Codes 4 and 5 always pass,
             ' and read-only users may also send codes 1 and 2.
             If tAccessLevel < 1 And zZugriff <> 4 And zZugriff <> 5 Then
-                If zZugriff <> 0 Then s.SendToClient_byIPPort(ClID, Encrypt(tBenutzer & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & EigeneID & Delimiter & "04" & Delimiter & "-" & Delimiter & "NOACCESS", edServerKey) & vbCrLf)
-                If AccessLogLevel > 1 AndAlso UBound(xSlice) > 1 Then Call AccessLogWrite(zZugriff.ToString, "NO ACCESS: " & tBenutzer, tClientUser, xSlice(2), ClID)
+                If zZugriff <> 0 Then s.SendToClient_byIPPort(ClID, Encrypt(tEID & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & EigeneID & Delimiter & "04" & Delimiter & "-" & Delimiter & "NOACCESS", edServerKey) & vbCrLf)
+                If AccessLogLevel > 1 AndAlso UBound(xSlice) > 1 Then Call AccessLogWrite(zZugriff.ToString, "NO ACCESS: " & tEID, tClientUser, xSlice(2), ClID)
             ElseIf tAccessLevel < 2 And zZugriff <> 1 And zZugriff <> 2 And zZugriff <> 4 And zZugriff <> 5 Then
-                If zZugriff <> 0 Then s.SendToClient_byIPPort(ClID, Encrypt(tBenutzer & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & EigeneID & Delimiter & "04" & Delimiter & "-" & Delimiter & "NOWRITE", edServerKey) & vbCrLf)
-                If AccessLogLevel > 2 AndAlso UBound(xSlice) > 1 Then Call AccessLogWrite(zZugriff.ToString, "NO WRITE ACCESS: " & tBenutzer, tClientUser, xSlice(2), ClID)
+                If zZugriff <> 0 Then s.SendToClient_byIPPort(ClID, Encrypt(tEID & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & EigeneID & Delimiter & "04" & Delimiter & "-" & Delimiter & "NOWRITE", edServerKey) & vbCrLf)
+                If AccessLogLevel > 2 AndAlso UBound(xSlice) > 1 Then Call AccessLogWrite(zZugriff.ToString, "NO WRITE ACCESS: " & tEID, tClientUser, xSlice(2), ClID)
             Else
                 ' Code 8 sends an incident mail and needs at least 6 fields. Field 4 is the mail
                 ' mode, where 0 or non-numeric means MailOptionen.Alle, and field 6 optionally
@@ -83,7 +83,7 @@ Partial Public Class Form1
                     If tRecMails.Contains("@") Then
                         Dim zMailMode As MailOptionen = MailOptionen.Alle
                         If CInt(Val(xSlice(4))) > 0 Then zMailMode = CType(CInt(Val(xSlice(4))), MailOptionen)
-                        SendeEinsatzMail(tBenutzer, tRecMails, tBetreff, zMailMode)
+                        SendeEinsatzMail(tEID, tRecMails, tBetreff, zMailMode)
                     End If
                     Exit Sub
                 End If
@@ -101,14 +101,14 @@ Partial Public Class Form1
                     ' Result -2 deletes the incident locally, echoes the line and forwards it to
                     ' the master server.
                     If lErgebnis = -2 Then
-                        Call EinsatzLoeschen(tBenutzer)
+                        Call EinsatzLoeschen(tEID)
                         If lData.EndsWith(vbCrLf) = False Then lData &= vbCrLf
                         If tUser2.Typ <> 3 Then s.SendToClient_byIPPort(ClID, Encrypt(lData, edServerKey))
                         If Not IsNothing(MasterCl) AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(lData, MasterServerKey))
                     Else
                         ' The group string is re-read for these results, so the broadcast below
                         ' uses the groups as stored after ProcData.
-                        If (lErgebnis > 9 And lErgebnis < 21) Or lErgebnis = 111 Then EGruppen = EinsatzGruppen(tBenutzer)
+                        If (lErgebnis > 9 And lErgebnis < 21) Or lErgebnis = 111 Then EGruppen = EinsatzGruppen(tEID)
                         ' Result 90 is broadcast but not logged: the logged range stops at 89,
                         ' while the broadcast range reaches 90.
                         If (lErgebnis > 9 And lErgebnis < 90) Or (lErgebnis > 100 And lErgebnis < 900) Then Call LogWrite(lData)
@@ -169,13 +169,13 @@ Partial Public Class Form1
                                 ' so 48 is used.
                                 Dim MaxAlterStunden As Integer = Val(GetElem(xSlice(5), 3, Delimiter2))
                                 If MaxAlterStunden < 2 Then MaxAlterStunden = MaxAlterPaket
-                                Dim MaxAlterTage As Integer = MaxAlterStunden * 4
-                                If MaxAlterTage > 144 Then MaxAlterTage = MaxAlterStunden
+                                Dim MaxAlterStundenOffen As Integer = MaxAlterStunden * 4
+                                If MaxAlterStundenOffen > 144 Then MaxAlterStundenOffen = MaxAlterStunden
                                 ClListeUpdateMaxAlter(ClID, MaxAlterStunden)
                                 For i As Integer = LBound(EListe) To UBound(EListe)
                                     If Not EListe(i) Is Nothing Then
                                         ' Einsatzinformationen übertragen
-                                        If (Now.Subtract(EListe(i).ZeitBeginn).TotalHours < MaxAlterStunden) OrElse ((EListe(i).ZeitEnde < EListe(i).ZeitBeginn) AndAlso (Now.Subtract(EListe(i).ZeitBeginn).TotalHours < MaxAlterTage)) Then
+                                        If (Now.Subtract(EListe(i).ZeitBeginn).TotalHours < MaxAlterStunden) OrElse ((EListe(i).ZeitEnde < EListe(i).ZeitBeginn) AndAlso (Now.Subtract(EListe(i).ZeitBeginn).TotalHours < MaxAlterStundenOffen)) Then
                                             Dim tRechte As Integer = tBenutzer2(EListe(i).GruppePri, "$" & EListe(i).GruppenRW, "$" & EListe(i).GruppenRO)
                                             ' Incidents without a primary group are sent with
                                             ' write rights (2) to everyone.

@@ -240,16 +240,16 @@ Partial Public Class Form1
             If (Format > 9 And Format < 91) Or (Format > 100 And Format < 900) Then
                 ret = ProcData(lData, True, MasterServerGrPri, MasterServerGrRW, MasterServerGrRO, True, "")
                 If (ret > 9 And ret < 91) Or (ret > 100 And ret < 900) Then
-                    Dim EHBPS As String = EinsatzGruppen(EID)
+                    Dim EGruppen As String = EinsatzGruppen(EID)
                     If ret <> 90 Then LogWrite(lData, "")
                     If Not lData.EndsWith(vbCrLf) Then lData += vbCrLf
-                    s.SendToAllClients(lData, EHBPS, edServerKey, ret, 0, "xxx")
+                    s.SendToAllClients(lData, EGruppen, edServerKey, ret, 0, "xxx")
                 End If
             End If
 
             If Format = 3 Then 'Monitor
-                Dim EHBPS As String = EinsatzGruppen(EID)
-                s.SendToAllClients(lData, EHBPS, edServerKey, ret, 0, "xxx")
+                Dim EGruppen As String = EinsatzGruppen(EID)
+                s.SendToAllClients(lData, EGruppen, edServerKey, ret, 0, "xxx")
             End If
         Catch ex As Exception
             ErrLogWrite("PreProcDataMaster: " + ex.ToString)
