@@ -321,7 +321,7 @@ Partial Public Class Form1
                 If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
 
                 DiveraTarget = EinsatzGruppen(EM.EID)
-                s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 111, 0, "xxx")
+                s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 111, TCPsck.NetServer.MsgType.Data, "xxx")
 
                 If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then
                     ' The master server gets the record encrypted with MasterServerKey; the tablet
@@ -339,7 +339,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "DIVERA") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 11, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 11, TCPsck.NetServer.MsgType.Data, "xxx")
 
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then
                         MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
@@ -351,7 +351,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "DIVERA") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 12, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 12, TCPsck.NetServer.MsgType.Data, "xxx")
 
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then
                         MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
@@ -363,7 +363,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 13, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 13, TCPsck.NetServer.MsgType.Data, "xxx")
 
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
                 End If
@@ -375,7 +375,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 14, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 14, TCPsck.NetServer.MsgType.Data, "xxx")
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
                 End If
             End If
@@ -387,7 +387,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 15, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 15, TCPsck.NetServer.MsgType.Data, "xxx")
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
                 End If
             End If
@@ -396,7 +396,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 10, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 10, TCPsck.NetServer.MsgType.Data, "xxx")
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
                 End If
             End If
@@ -407,7 +407,7 @@ Partial Public Class Form1
             If ProcDataEMon(DiveraData, "") > 1 Then
                 LogWrite(DiveraData, "")
                 If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 16, 0, "xxx")
+                s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 16, TCPsck.NetServer.MsgType.Data, "xxx")
                 If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
             End If
 
@@ -419,7 +419,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 18, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 18, TCPsck.NetServer.MsgType.Data, "xxx")
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
                 End If
             End If
@@ -430,7 +430,7 @@ Partial Public Class Form1
             If ProcDataEMon(DiveraData, "") > 1 Then
                 LogWrite(DiveraData, "")
                 If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 104, 0, "xxx")
+                s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 104, TCPsck.NetServer.MsgType.Data, "xxx")
                 If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
             End If
 
@@ -439,7 +439,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 27, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 27, TCPsck.NetServer.MsgType.Data, "xxx")
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
                 End If
             End If

@@ -347,7 +347,7 @@ Partial Public Class Form1
                 For i As Integer = LBound(Paket, 2) To UBound(Paket, 2)
                     If Paket(PKNr, i) IsNot Nothing Then
                         ' The group arguments limit which connected clients receive each packet.
-                        s.SendToAllClients(Paket(PKNr, i) & vbCrLf, GrPRI, GrRW, GrRO, edServerKey, 0, 3)
+                        s.SendToAllClients(Paket(PKNr, i) & vbCrLf, GrPRI, GrRW, GrRO, edServerKey, 0, TCPsck.NetServer.MsgType.Sync)
                         Sleep(1)
                     Else
                         Exit For

@@ -313,7 +313,7 @@ Partial Public Class Form1
                                 If GruppePRI <> "" Then
                                     Paket(EP, 0) = EID1 + Delimiter + TS.ToString("dd.MM.yy HH:mm:ss") & Delimiter + EigeneID & Delimiter + "111" & Delimiter & "+" & Delimiter & GruppePRI & Delimiter2 & GruppeRW & Delimiter2 & GruppeRO
                                     LogWrite(Paket(EP, 0), "")
-                                    s.SendToAllClients(Paket(EP, 0) + vbCrLf, GruppePRI, "$" + GruppeRW, "$" + GruppeRO, edServerKey, CID, 0)
+                                    s.SendToAllClients(Paket(EP, 0) + vbCrLf, GruppePRI, "$" + GruppeRW, "$" + GruppeRO, edServerKey, CID, TCPsck.NetServer.MsgType.Data)
                                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected = True Then MasterCl.SendData(Encrypt(Paket(EP, 0), MasterServerKey) + vbCrLf)
                                     I = 1
                                 End If

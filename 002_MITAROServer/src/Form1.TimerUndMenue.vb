@@ -41,7 +41,7 @@ Partial Public Class Form1
                                     If EListe(i).GruppePri = "" Then
                                         s.SendToAllClients(EListe(i).EID & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & EigeneID & Delimiter & "03" & Delimiter & "+" & Delimiter & EListe(i).EinsatzNr & Delimiter2 & EListe(i).StichwortText & Delimiter2 & EListe(i).Ort & Delimiter2 & EListe(i).Strasse & Delimiter2 & EListe(i).Hausnummer & Delimiter2 & EListe(i).Text & Delimiter2 & EListe(i).ZeitBeginn.ToString("dd.MM.yy HH:mm:ss") & Delimiter2 & EListe(i).ZeitEnde.ToString("dd.MM.yy HH:mm:ss") & Delimiter & "2" & vbNewLine, True, edServerKey)
                                     Else
-                                        s.SendToAllClients(EListe(i).EID & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & EigeneID & Delimiter & "03" & Delimiter & "+" & Delimiter & EListe(i).EinsatzNr & Delimiter2 & EListe(i).StichwortText & Delimiter2 & EListe(i).Ort & Delimiter2 & EListe(i).Strasse & Delimiter2 & EListe(i).Hausnummer & Delimiter2 & EListe(i).Text & Delimiter2 & EListe(i).ZeitBeginn.ToString("dd.MM.yy HH:mm:ss") & Delimiter2 & EListe(i).ZeitEnde.ToString("dd.MM.yy HH:mm:ss") & Delimiter & "0" & vbNewLine, EListe(i).GruppePri, "$" & EListe(i).GruppenRW, "$" & EListe(i).GruppenRO, edServerKey, 3, 0)
+                                        s.SendToAllClients(EListe(i).EID & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & EigeneID & Delimiter & "03" & Delimiter & "+" & Delimiter & EListe(i).EinsatzNr & Delimiter2 & EListe(i).StichwortText & Delimiter2 & EListe(i).Ort & Delimiter2 & EListe(i).Strasse & Delimiter2 & EListe(i).Hausnummer & Delimiter2 & EListe(i).Text & Delimiter2 & EListe(i).ZeitBeginn.ToString("dd.MM.yy HH:mm:ss") & Delimiter2 & EListe(i).ZeitEnde.ToString("dd.MM.yy HH:mm:ss") & Delimiter & "0" & vbNewLine, EListe(i).GruppePri, "$" & EListe(i).GruppenRW, "$" & EListe(i).GruppenRO, edServerKey, 3, TCPsck.NetServer.MsgType.Data)
                                     End If
                                     ' A 1 ms pause separates consecutive pushes.
                                     Sleep(1)
@@ -365,7 +365,7 @@ Partial Public Class Form1
                         ' The "-" marks a removal, unlike the "+" of the live pushes, and the text
                         ' fields carry placeholders.
                         Dim SendString As String = locEID & Delimiter & Now.ToString("dd.MM.yy HH:mm:ss") & Delimiter & EigeneID & Delimiter & "03" & Delimiter & "-" & Delimiter & Delimiter2 & "KEIN EINSATZ" & Delimiter2 & "KEIN ORT" & Delimiter2 & Delimiter2 & Delimiter2 & vbNewLine
-                        s.SendToAllClients(SendString, Gruppe, edServerKey, 0, 0, "xxx")
+                        s.SendToAllClients(SendString, Gruppe, edServerKey, 0, TCPsck.NetServer.MsgType.Data, "xxx")
                         If Not IsNothing(MasterCl) Then
                             If MasterCl.IsConnected Then
                                 MasterCl.SendData(Encrypt(SendString, MasterServerKey))

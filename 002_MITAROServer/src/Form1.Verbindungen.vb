@@ -243,13 +243,13 @@ Partial Public Class Form1
                     Dim EGruppen As String = EinsatzGruppen(EID)
                     If ret <> 90 Then LogWrite(lData, "")
                     If Not lData.EndsWith(vbCrLf) Then lData += vbCrLf
-                    s.SendToAllClients(lData, EGruppen, edServerKey, ret, 0, "xxx")
+                    s.SendToAllClients(lData, EGruppen, edServerKey, ret, TCPsck.NetServer.MsgType.Data, "xxx")
                 End If
             End If
 
             If Format = 3 Then 'Monitor
                 Dim EGruppen As String = EinsatzGruppen(EID)
-                s.SendToAllClients(lData, EGruppen, edServerKey, ret, 0, "xxx")
+                s.SendToAllClients(lData, EGruppen, edServerKey, ret, TCPsck.NetServer.MsgType.Data, "xxx")
             End If
         Catch ex As Exception
             ErrLogWrite("PreProcDataMaster: " + ex.ToString)

@@ -23,7 +23,7 @@ Partial Public Class Form1
                         If (res > 9 And res < 90) Or (res > 100 And res < 900) Then
                             If Not ssn.EndsWith(vbNewLine) Then ssn = ssn & vbNewLine
                             LogWrite(ssn.Trim, "")
-                            s.SendToAllClients(ssn, EGrp, edServerKey, res, 0, "xxx")
+                            s.SendToAllClients(ssn, EGrp, edServerKey, res, TCPsck.NetServer.MsgType.Data, "xxx")
                             If Not IsNothing(MasterCl) Then
                                 If MasterCl.IsConnected Then
                                     MasterCl.SendData(Encrypt(ssn, MasterServerKey))
@@ -68,7 +68,7 @@ Partial Public Class Form1
                         If (res > 9 And res < 90) Or (res > 100 And res < 900) Then
                             If Not ssn.EndsWith(vbNewLine) Then ssn = ssn & vbNewLine
                             LogWrite(ssn.Trim, "")
-                            s.SendToAllClients(ssn, EGrp, edServerKey, res, 0, "xxx")
+                            s.SendToAllClients(ssn, EGrp, edServerKey, res, TCPsck.NetServer.MsgType.Data, "xxx")
                             If Not IsNothing(MasterCl) Then
                                 If MasterCl.IsConnected Then
                                     MasterCl.SendData(Encrypt(ssn, MasterServerKey))
@@ -107,10 +107,10 @@ Partial Public Class Form1
             If (res > 9 And res < 91) Or (res > 100 And res < 900) Then
                 If Not ss.EndsWith(vbNewLine) Then ss = ss & vbNewLine
                 If res = 90 Then
-                    s.SendToAllClients(ss, EGrp, edServerKey, res, 0, ClID)
+                    s.SendToAllClients(ss, EGrp, edServerKey, res, TCPsck.NetServer.MsgType.Data, ClID)
                 Else
                     LogWrite(ss.Trim, "")
-                    s.SendToAllClients(ss, EGrp, edServerKey, res, 0, "xxx")
+                    s.SendToAllClients(ss, EGrp, edServerKey, res, TCPsck.NetServer.MsgType.Data, "xxx")
                 End If
                 If Not IsNothing(MasterCl) Then
                     If MasterCl.IsConnected Then

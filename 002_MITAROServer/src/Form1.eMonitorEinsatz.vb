@@ -374,7 +374,7 @@ Partial Public Class Form1
             LogWrite(EM111, "")
             If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
             LstGruppen = EinsatzGruppen(Einsatz.EID)
-            s.SendToAllClients(EM111, LstGruppen, edServerKey, 111, 0, "xxx")
+            s.SendToAllClients(EM111, LstGruppen, edServerKey, 111, TCPsck.NetServer.MsgType.Data, "xxx")
             If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
         End If
 
@@ -387,7 +387,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 11, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 11, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
             End If
         End If
@@ -397,7 +397,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 12, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 12, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
             End If
         End If
@@ -407,7 +407,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 13, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 13, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
             End If
         End If
@@ -417,7 +417,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 14, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 14, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
             End If
         End If
@@ -427,7 +427,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 15, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 15, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
             End If
         End If
@@ -436,7 +436,7 @@ Partial Public Class Form1
         If ProcDataEMon(EM111, "") > 1 Then
             LogWrite(EM111, "")
             If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-            s.SendToAllClients(EM111, LstGruppen, edServerKey, 16, 0, "xxx")
+            s.SendToAllClients(EM111, LstGruppen, edServerKey, 16, TCPsck.NetServer.MsgType.Data, "xxx")
             If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
         End If
 
@@ -446,7 +446,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 18, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 18, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
 
                 ' A coordinate message is added only when Fremd or Anfahrt coordinates were
@@ -470,7 +470,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 103, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 103, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
             End If
         End If
@@ -479,7 +479,7 @@ Partial Public Class Form1
         If ProcDataEMon(EM111, "") > 1 Then
             LogWrite(EM111, "")
             If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-            s.SendToAllClients(EM111, LstGruppen, edServerKey, 104, 0, "xxx")
+            s.SendToAllClients(EM111, LstGruppen, edServerKey, 104, TCPsck.NetServer.MsgType.Data, "xxx")
             If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
         End If
 
@@ -507,7 +507,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 27, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 27, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
             End If
         End If
@@ -521,7 +521,7 @@ Partial Public Class Form1
                 If ProcDataEMon(EM111, "") > 1 Then
                     LogWrite(EM111, "")
                     If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                    s.SendToAllClients(EM111, LstGruppen, edServerKey, 51, 0, "xxx")
+                    s.SendToAllClients(EM111, LstGruppen, edServerKey, 51, TCPsck.NetServer.MsgType.Data, "xxx")
                     If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
                 End If
             Next
@@ -538,7 +538,7 @@ Partial Public Class Form1
                     If EM111 <> "" Then
                         LogWrite(EM111, "")
                         If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                        s.SendToAllClients(EM111, LstGruppen, edServerKey, 42, 0, "xxx")
+                        s.SendToAllClients(EM111, LstGruppen, edServerKey, 42, TCPsck.NetServer.MsgType.Data, "xxx")
                         If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
                     End If
                 Next
