@@ -452,7 +452,7 @@ Partial Public Class Form1
         Try
             UpstrTCl.EndConnect(ar)
             ReDim UpstrDataCl(UpstrTCl.ReceiveBufferSize)
-            UpstrTCl.GetStream.BeginRead(UpstrDataCl, 0, CInt(UpstrTCl.ReceiveBufferSize), New AsyncCallback(AddressOf UpstreamAAFReceiveMessage), Nothing)  ' начало считывания с потока
+            UpstrTCl.GetStream.BeginRead(UpstrDataCl, 0, UpstrTCl.ReceiveBufferSize, New AsyncCallback(AddressOf UpstreamAAFReceiveMessage), Nothing)  ' начало считывания с потока
             UpstreamAAFServerConnectTime = Now
             UpstreamAAFServerStatus = 1
 

@@ -130,7 +130,7 @@ Partial Public Class Form1
                 StatuseMonitor(Now.ToString("HH:mm:ss") & " - LEIS Fehler (C)")
             Else
                 Try
-                    Dim XML As String = System.Text.UTF8Encoding.UTF8.GetString(CType(e.Result, Byte()))
+                    Dim XML As String = System.Text.UTF8Encoding.UTF8.GetString(e.Result)
                     If XML.Contains("<Wartung>false</Wartung>") = True Then
                         ProcXMLeMonitor(XML, OvlNum)
                     ElseIf XML.Contains("<Wartung>true</Wartung>") = True Then
@@ -183,7 +183,7 @@ Partial Public Class Form1
                 End If
             Else
                 Try
-                    Dim XML As String = System.Text.Encoding.Default.GetString(CType(e.Result, Byte()))
+                    Dim XML As String = System.Text.Encoding.Default.GetString(e.Result)
 
                 Catch ex As Exception
                     ErrLogWrite("wbCompletedNBXzielXML:" & ex.ToString)

@@ -237,8 +237,7 @@ Partial Public Class Form1
         If Not Verz.EndsWith("\") Then Verz = Verz & "\"
         If Not My.Computer.FileSystem.DirectoryExists(Verz) Then My.Computer.FileSystem.CreateDirectory(Verz)
 
-        Dim dirnfo As String = Verz
-        Dim di As New IO.DirectoryInfo(dirnfo)
+        Dim di As New IO.DirectoryInfo(Verz)
         Dim aryFi As IO.FileInfo() = di.GetFiles("20*.mitaro")
         Dim fi As IO.FileInfo
         Dim newEinsatz As Boolean = False

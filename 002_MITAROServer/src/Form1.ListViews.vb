@@ -191,8 +191,7 @@ Partial Public Class Form1
                                                 ' gets one back in front of the tag. Example:
                                                 ' "$Bericht" gives "$[UPDATE] Bericht", and
                                                 ' "Bericht" gives the same.
-                                                Dim t_Subject As String = MailBetreffBericht.TrimStart("$"c)
-                                                s_Subject = "$[UPDATE] " & t_Subject
+                                                s_Subject = "$[UPDATE] " & MailBetreffBericht.TrimStart("$"c)
                                             End If
                                             Dim s_MailTo As String = dictMailto(EListe(item_Idx).GruppePri)
                                             If s_MailTo <> "" Then
@@ -316,8 +315,7 @@ Partial Public Class Form1
                     lvwClients.Items.Insert(0, lvitem)
                 End If
             Next
-            Dim aaf_clientlist As ArrayList = sAAF.ListClients()
-            For Each aaf_row As TCPsck.NetServer.ListClientsEntry In aaf_clientlist
+            For Each aaf_row As TCPsck.NetServer.ListClientsEntry In sAAF.ListClients()
                 Dim lvitem As New ListViewItem(Strings.Left(aaf_row.ID, 6))
                 With lvitem.SubItems
                     .Add("AAF:" & aaf_row.Username & "/" & aaf_row.RegX)

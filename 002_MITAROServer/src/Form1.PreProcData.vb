@@ -250,8 +250,7 @@ Partial Public Class Form1
 #Region "Hauptprogramm ++++++++++++"
     Private Sub sclc() Handles s.ClientListChange
 
-        Dim tClientList As ArrayList = s.ListClients
-        For Each objItem As NetServer.ListClientsEntry In tClientList
+        For Each objItem As NetServer.ListClientsEntry In s.ListClients
             Dim xSlice As NetServer.ListClientsEntry = objItem
         Next
 

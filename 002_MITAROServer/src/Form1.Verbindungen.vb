@@ -355,8 +355,7 @@ Partial Public Class Form1
                     If Reqb(0).ToLower = "lon" Then Loc.X = Val(Reqb(1).Replace(",", "."))
                     If Reqb(0).ToLower = "age" Then Zeit = Now.AddSeconds(-Val(Reqb(1)))
                     If Reqb(0).ToLower = "time" Then
-                        Dim sampleDate As DateTime = New DateTime(1970, 1, 1, 0, 0, 0, 0)
-                        Zeit = sampleDate.AddSeconds(Val(Reqb(1))).ToLocalTime
+                        Zeit = New DateTime(1970, 1, 1, 0, 0, 0, 0).AddSeconds(Val(Reqb(1))).ToLocalTime
                     End If
                 End If
             Next

@@ -844,7 +844,7 @@ Module ModGlobals
         Dim targetBase As Integer = chars.Length
         Do
             result &= chars(value Mod targetBase)
-            value = CInt(value \ targetBase)
+            value = value \ targetBase
         Loop While value > 0
         If result.Length < sLen Then result &= "_"
         If result.Length < sLen Then result &= "_"
