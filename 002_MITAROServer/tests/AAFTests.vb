@@ -2,7 +2,7 @@ Imports System.Net
 Imports MITARO_Server
 Imports MITARO_Server.ModGlobals
 
-''' <summary>AAF-Server, FMS-Decoder, Upstream-AAF und HTTP-Positionen (S9, S10, S12, S14).</summary>
+''' <summary>AAF-Server, FMS-Decoder, Upstream-AAF und HTTP-Positionen.</summary>
 Public Class AAFTests
 
     Private Shared Function Jetzt(Optional Sek As Integer = 0) As String
@@ -10,7 +10,7 @@ Public Class AAFTests
     End Function
 
     <Fact>
-    Public Sub S9_AAFClientsMeldungenUndStandBeimVerbinden()
+    Public Sub AAFClientsMeldungenUndStandBeimVerbinden()
         Dim Frm = StarteServer("SERVERPORT=0", "AAFLOCALPORT=13221") ' ohne ED-Port: AAF-Meldungen hängen nur an AAFLOCALPORT
         Try
             Using A As New TestClient(13221, AAFKey)
@@ -37,7 +37,7 @@ Public Class AAFTests
     End Sub
 
     <Fact>
-    Public Sub S9_FilterNachUIDAAFUndStatuszeiten()
+    Public Sub FilterNachUIDAAFUndStatuszeiten()
         Dim Frm = StarteServer("SERVERPORT=13222", "AAFLOCALPORT=13223", "UIDAAF=leit;^1")
         Try
             Using Leit As New TestClient(13223, AAFKey), Fremd As New TestClient(13223, AAFKey), Alle As New TestClient(13223, AAFKey)
@@ -60,7 +60,7 @@ Public Class AAFTests
     End Sub
 
     <Fact>
-    Public Sub S10_FMSDecoderStatusUndGPSZumAAFClientUndInDieDatei()
+    Public Sub FMSDecoderStatusUndGPSZumAAFClientUndInDieDatei()
         Using Dec As New Gegenstelle(13230)
             Dim Frm = StarteServer("SERVERPORT=13231", "AAFLOCALPORT=13232", "FMSSERVERADR=127.0.0.1", "FMSSERVERPORT=13230", "CRUPW=fmspw")
             Try
@@ -97,7 +97,7 @@ Public Class AAFTests
     End Sub
 
     <Fact>
-    Public Sub S12_UpstreamBekommtIDUndStatusUndPositionenLaufenDurch()
+    Public Sub UpstreamBekommtIDUndStatusUndPositionenLaufenDurch()
         Dim Oben = ZweiterServer.Starte("SERVERPORT=13240", "AAFLOCALPORT=13241", "UIDAAF=unten;^[19]")
         Dim Frm = StarteServer("SERVERPORT=0", "AAFLOCALPORT=13243", "UPSTREAMAAFSERVERADDR=127.0.0.1", "UPSTREAMAAFSERVERPORT=13241",
                                "UPSTREAMAAFSERVERMODE=2", "UPSTREAMAAFSERVERKRYPT=" & AAFKey, "UPSTREAMAAFUID=unten")
@@ -122,7 +122,7 @@ Public Class AAFTests
     End Sub
 
     <Fact>
-    Public Sub S14_HTTPPositionAlsFPUndFahrzeugposition()
+    Public Sub HTTPPositionAlsFPUndFahrzeugposition()
         Dim Frm = StarteServer("SERVERPORT=13250", "AAFLOCALPORT=13251", "HTTPSERVERPORT=13252", "HTTPSERVERPW=pw")
         Try
             Using A As New TestClient(13251, AAFKey), W As New WebClient

@@ -2,7 +2,7 @@ Imports System.IO
 Imports MITARO_Server
 Imports MITARO_Server.ModGlobals
 
-''' <summary>Alarme von außen: eMonitor (S16), XML-Ablage und Auto-Datei (S17), Divera (S18), FeuerSoftware (S19).</summary>
+''' <summary>Alarme von außen: eMonitor, XML-Ablage und Auto-Datei, Divera, FeuerSoftware.</summary>
 Public Class AlarmTests
 
     Const DiveraKey As String = "abcdefghijklmnopqrstuvwxyz0123"
@@ -59,7 +59,7 @@ Public Class AlarmTests
     End Function
 
     <Fact>
-    Public Sub S16_eMonitorAlarmWirdEinsatzInListeLogClientUndAAF()
+    Public Sub eMonitorAlarmWirdEinsatzInListeLogClientUndAAF()
         Using W As New WebDienste(13310)
             Dim Frm = StarteServer("SERVERPORT=13301", "AAFLOCALPORT=13302", "EMONITOR=1|||http://127.0.0.1:13310/eMonitor/", "EINSATZEXPORTFILE=Export.xml",
                                    "NBXURL1=http://127.0.0.1:13310/nbx?box=1", "AKTIONURL1=http://127.0.0.1:13310/aktion?ort=$ORT$")
@@ -85,7 +85,7 @@ Public Class AlarmTests
     End Sub
 
     <Fact>
-    Public Sub S17_XmlAblageUndAutoDateiWerdenEinsaetzeUndGeloescht()
+    Public Sub XmlAblageUndAutoDateiWerdenEinsaetzeUndGeloescht()
         Dim Verz As String = Path.Combine(Path.GetTempPath, "MITAROXml_" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(Verz)
         Dim Xml As String = Path.Combine(Verz, "e.xml"), Auto As String = Path.Combine(Verz, "AutoEinsatz.txt")
@@ -116,7 +116,7 @@ Public Class AlarmTests
     End Sub
 
     <Fact>
-    Public Sub S18_DiveraAlarmWirdEinsatzUndNeuerEinsatzAlarmiertDiveraEinmal()
+    Public Sub DiveraAlarmWirdEinsatzUndNeuerEinsatzAlarmiertDiveraEinmal()
         Using W As New WebDienste(13320)
             W.Alarm("Brand Wohnung;Rauch;Hauptstrasse 5, Musterstadt;LF Musterstadt")
             Dim Frm = StarteServer("SERVERPORT=13321", "AAFLOCALPORT=13322", "DIVERAURL=http://127.0.0.1:13320", "GRUPPE=1|Feuerwehr Musterstadt|*|||" & DiveraKey,
@@ -142,7 +142,7 @@ Public Class AlarmTests
     End Sub
 
     <Fact>
-    Public Sub S18_SocketIoMeldetSichMitJwtAnUndPingt()
+    Public Sub SocketIoMeldetSichMitJwtAnUndPingt()
         Using W As New WebDienste(13340, 13341)
             Dim Frm = StarteServer("SERVERPORT=13342", "AAFLOCALPORT=13343", "SSLCLURL=127.0.0.1", "SSLCLJWTURL=http://127.0.0.1:13340/jwt")
             Try
@@ -162,7 +162,7 @@ Public Class AlarmTests
     End Sub
 
     <Fact>
-    Public Sub S19_FeuerSoftwareOperationWirdEinsatzInListeLogClientUndAAFUndNurEinmal()
+    Public Sub FeuerSoftwareOperationWirdEinsatzInListeLogClientUndAAFUndNurEinmal()
         Using W As New WebDienste(13350)
             Dim Frm = StarteServer("SERVERPORT=13351", "AAFLOCALPORT=13352", "FEUERSOFTWAREKEY=fs-0123456789abcdefghij", "FEUERSOFTWAREURL=http://127.0.0.1:13350/interfaces/public/operation")
             Try

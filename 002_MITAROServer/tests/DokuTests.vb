@@ -1,7 +1,7 @@
 Imports System.IO
 Imports MITARO_Server.ModGlobals
 
-''' <summary>Einsatzdokumentation zwischen Clients und Server (S2, S3, S5, S6).</summary>
+''' <summary>Einsatzdokumentation zwischen Clients und Server.</summary>
 Public Class DokuTests
 
     Private Shared Function LogZeilen(EID As String) As String()
@@ -11,7 +11,7 @@ Public Class DokuTests
     End Function
 
     <Fact>
-    Public Sub S2_LoginWirdVonDerLizenzMitMaxconnBeantwortet()
+    Public Sub LoginWirdVonDerLizenzMitMaxconnBeantwortet()
         Dim Frm = StarteServer("SERVERPORT=13001", "AAFLOCALPORT=13002")
         Try
             Using C As New TestClient(13001, EDKey)
@@ -24,7 +24,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub S2_GewaehrterLoginSendetGruppenMail1UndEinsatzliste()
+    Public Sub GewaehrterLoginSendetGruppenMail1UndEinsatzliste()
         Dim Frm = StarteServer("SERVERPORT=13003", "AAFLOCALPORT=13004", "SMTPSERVER=127.0.0.1")
         Try
             Using A = Angemeldet(Frm, 13003)
@@ -52,7 +52,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub S2_VorDemLoginPlsauthUndStationNurGanzGezaehlt()
+    Public Sub VorDemLoginPlsauthUndStationNurGanzGezaehlt()
         Dim Frm = StarteServer("SERVERPORT=13005", "AAFLOCALPORT=13006")
         Try
             Using C As New TestClient(13005, EDKey), A = Angemeldet(Frm, 13005)
@@ -72,7 +72,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub S3_ZeileWirdGespeichertProtokolliertUndVerteilt()
+    Public Sub ZeileWirdGespeichertProtokolliertUndVerteilt()
         Dim Frm = StarteServer("SERVERPORT=13007", "AAFLOCALPORT=13008")
         Try
             Using A = Angemeldet(Frm, 13007), B = Angemeldet(Frm, 13007)
@@ -92,7 +92,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub S3_BeitrittSendetEinsatzAnwesenheitUndAbmeldung()
+    Public Sub BeitrittSendetEinsatzAnwesenheitUndAbmeldung()
         Dim Frm = StarteServer("SERVERPORT=13009", "AAFLOCALPORT=13010")
         Try
             Using A = Angemeldet(Frm, 13009)
@@ -115,7 +115,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub S3_RechteNurLesenUndKeinZugriff()
+    Public Sub RechteNurLesenUndKeinZugriff()
         ' Ein Wert mit Zeilenumbruch ergibt mehrere USER-Zeilen in der Konfiguration.
         Dim Frm = StarteServer("SERVERPORT=13011", "AAFLOCALPORT=13012", "USER=admin|geheim|4|1" & vbCrLf & "USER=leser|lesen|2|||1" & vbCrLf & "USER=gast|gast|2|2")
         Try
@@ -139,7 +139,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub S3_DoppelteZeileNurAlsEchoAnDenAbsender()
+    Public Sub DoppelteZeileNurAlsEchoAnDenAbsender()
         Dim Frm = StarteServer("SERVERPORT=13013", "AAFLOCALPORT=13014")
         Try
             Using A = Angemeldet(Frm, 13013), B = Angemeldet(Frm, 13013)
@@ -162,7 +162,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub S3_LoeschenNurMitLoeschcode()
+    Public Sub LoeschenNurMitLoeschcode()
         Dim Frm = StarteServer("SERVERPORT=13015", "AAFLOCALPORT=13016")
         Try
             Using A = Angemeldet(Frm, 13015)
@@ -189,7 +189,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub S5_ClientlisteUndKeepalive()
+    Public Sub ClientlisteUndKeepalive()
         Dim Frm = StarteServer("SERVERPORT=13017", "AAFLOCALPORT=13018")
         Try
             Using A = Angemeldet(Frm, 13017), U As New TestClient(13017, EDKey)
@@ -214,7 +214,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub S5_ZeitUeberschreitungUndNeuLadenVonKonfigurationUndFMS()
+    Public Sub ZeitUeberschreitungUndNeuLadenVonKonfigurationUndFMS()
         Dim Frm = StarteServer("SERVERPORT=13019", "AAFLOCALPORT=13020")
         Try
             Using A = Angemeldet(Frm, 13019), U As New TestClient(13019, EDKey)
@@ -239,7 +239,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub S6_EinsatzNachNeustartAusDemLog()
+    Public Sub EinsatzNachNeustartAusDemLog()
         Dim Frm = StarteServer("SERVERPORT=13021", "AAFLOCALPORT=13022")
         Dim EID = NeueEID()
         Try

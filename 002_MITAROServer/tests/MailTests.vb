@@ -1,6 +1,6 @@
 Imports netDumbster.smtp
 
-''' <summary>Einsatzmail über SMTP (S8); netDumbster nimmt die Mails an.</summary>
+''' <summary>Einsatzmail über SMTP; netDumbster nimmt die Mails an.</summary>
 Public Class MailTests
 
     Private Shared Function Text(M As SmtpMessage) As String
@@ -8,7 +8,7 @@ Public Class MailTests
     End Function
 
     <Fact>
-    Public Sub S8_Typ8ZeileSendetEinsatzmail()
+    Public Sub Typ8ZeileSendetEinsatzmail()
         Using Smtp = SimpleSmtpServer.Start(13059)
             Dim Frm = StarteServer("SERVERPORT=13051", "AAFLOCALPORT=13052", "SMTPSERVER=127.0.0.1", "SMTPPORT=13059", "SMTPSSL=0", "SMTPFROM=server@example.org")
             Try
@@ -32,7 +32,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub S8_OhneAdresseKeineMail()
+    Public Sub OhneAdresseKeineMail()
         Using Smtp = SimpleSmtpServer.Start(13069)
             Dim Frm = StarteServer("SERVERPORT=13061", "AAFLOCALPORT=13062", "SMTPSERVER=127.0.0.1", "SMTPPORT=13069", "SMTPSSL=0")
             Try
@@ -53,7 +53,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub S8_BerichtEinmalNachEndeUndUpdateNurNachAenderung()
+    Public Sub BerichtEinmalNachEndeUndUpdateNurNachAenderung()
         Using Smtp = SimpleSmtpServer.Start(13079)
             Dim Frm = StarteServer("SERVERPORT=13071", "AAFLOCALPORT=13072", "SMTPSERVER=127.0.0.1", "SMTPPORT=13079", "SMTPSSL=0", "SMTPWAIT=1",
                                    "GRUPPE=1|Feuerwehr Musterstadt|*|bericht@example.org")

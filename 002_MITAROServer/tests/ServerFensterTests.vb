@@ -4,8 +4,8 @@ Imports MITARO_Server
 Imports MITARO_Server.ModGlobals
 
 ''' <summary>
-''' Einsatzliste, Schließen, Lizenzprüfung, Geheimnisse in der Konfiguration und Web-Aufrufe
-''' (S4, S7, S20, S21, S22). Ports 13100-13199.
+''' Einsatzliste, Schließen, Lizenzprüfung, Geheimnisse in der Konfiguration und Web-Aufrufe.
+''' Ports 13100-13199.
 ''' </summary>
 Public Class ServerFensterTests
 
@@ -14,7 +14,7 @@ Public Class ServerFensterTests
     End Sub
 
     <Fact>
-    Public Sub S4_EinsatzlisteFarbenNeuSendenUndExport()
+    Public Sub EinsatzlisteFarbenNeuSendenUndExport()
         Dim Frm = StarteServer("SERVERPORT=13101", "AAFLOCALPORT=13102")
         Dim EID As String = "20S4NEU", Alt As String = "20S4ALT"
         Try
@@ -82,7 +82,7 @@ Public Class ServerFensterTests
     End Sub
 
     <Fact>
-    Public Sub S7_SchliessenFragtUndFalschesPasswortLaesstServerLaufen()
+    Public Sub SchliessenFragtUndFalschesPasswortLaesstServerLaufen()
         Dim Frm = StarteServer("SERVERPORT=13121", "AAFLOCALPORT=13122")
         Try
             ' Hinter der Lizenz (DemoMode 0) fragt der Server nach dem ENDEPW.
@@ -121,7 +121,7 @@ Public Class ServerFensterTests
     End Sub
 
     <Fact>
-    Public Sub S20_LizenzserverNichtErreichbarStehtImFenster()
+    Public Sub LizenzserverNichtErreichbarStehtImFenster()
         Dim Frm = StarteServer("SERVERPORT=13131", "AAFLOCALPORT=13132")
         Try
             Dim L = CType(Wert(Frm, "lblFehler"), Label)
@@ -134,7 +134,7 @@ Public Class ServerFensterTests
     End Sub
 
     <Fact>
-    Public Sub S21_KlartextGeheimnisseWerdenVerschluesseltUndWiederGelesen()
+    Public Sub KlartextGeheimnisseWerdenVerschluesseltUndWiederGelesen()
         Dim Frm = StarteServer("SERVERPORT=13141", "AAFLOCALPORT=13142", "SMTPUSER=mailer", "SMTPPASS=pass wort", "DIVERAALARMKEY=diverakey1")
         Try
             Dim Cfg() As String = File.ReadAllLines(FileNameConfigFull)
@@ -159,7 +159,7 @@ Public Class ServerFensterTests
     End Sub
 
     <Fact>
-    Public Sub S22_WebAufrufeSpeichernProtokollierenUndSenden()
+    Public Sub WebAufrufeSpeichernProtokollierenUndSenden()
         Dim Frm = StarteServer("SERVERPORT=13151", "AAFLOCALPORT=13152")
         Dim EID As String = "20S22WEB"
         Try

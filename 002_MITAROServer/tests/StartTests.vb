@@ -6,7 +6,7 @@ Imports System.Net.Sockets
 Public Class StartTests
 
     <Fact>
-    Public Sub S1_StartMitBeispielKonfiguration()
+    Public Sub StartMitBeispielKonfiguration()
         Dim Frm = StarteServer()
         Try
             Dim Cfg() As String = File.ReadAllLines("Server.cfg")

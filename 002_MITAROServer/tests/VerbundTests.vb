@@ -163,7 +163,7 @@ Public Class ZweiterServer
     End Function
 End Class
 
-''' <summary>TETRAcontrol, Masterserver und TLS-Listener (S11, S13, S15).</summary>
+''' <summary>TETRAcontrol, Masterserver und TLS-Listener.</summary>
 Public Class VerbundTests
 
     ''' <summary>
@@ -191,7 +191,7 @@ Public Class VerbundTests
     End Sub
 
     <Fact>
-    Public Sub S11_TETRAcontrolFunkgeraetSDSHinUndZurueckUndPing()
+    Public Sub TETRAcontrolFunkgeraetSDSHinUndZurueckUndPing()
         MitTETRAcontrol(13260,
             Sub(Frm, TC, A)
                 TC.Sende(Frame("{""type"":""radio"",""radioID"":1,""GSSI"":""4711"",""GSSIname"":""TMO"",""radioName"":""HLF"",""enaLIP"":true,""mode"":0,""active"":1}") &
@@ -209,7 +209,7 @@ Public Class VerbundTests
     End Sub
 
     <Fact>
-    Public Sub S11_FramesStatusPositionGespraechGeteiltUndLangeSDSundLIP()
+    Public Sub FramesStatusPositionGespraechGeteiltUndLangeSDSundLIP()
         MitTETRAcontrol(13263,
             Sub(Frm, TC, A)
                 ' Zeit als UTC von TETRAcontrol; der Server rechnet sie in Ortszeit um
@@ -235,7 +235,7 @@ Public Class VerbundTests
     End Sub
 
     <Fact>
-    Public Sub S13_MasterSlaveSyncHinterDerLizenzInBeideRichtungen()
+    Public Sub MasterSlaveSyncHinterDerLizenzInBeideRichtungen()
         Dim Master = ZweiterServer.Starte("SERVERPORT=13270", "AAFLOCALPORT=13271")
         Master.NeuerBenutzer("slave|slavepw|3|1")
         Dim Frm = StarteServer("SERVERPORT=13272", "AAFLOCALPORT=13273", "MASTERSERVERADDR=127.0.0.1", "MASTERSERVERPORT=13270",
@@ -263,7 +263,7 @@ Public Class VerbundTests
     End Sub
 
     <Fact>
-    Public Sub S13_AnmeldungNeuNachPLSAUTHWeiterleitenUndKeepalive()
+    Public Sub AnmeldungNeuNachPLSAUTHWeiterleitenUndKeepalive()
         Using M As New Gegenstelle(13280, EDKey)
             Dim Frm = StarteServer("SERVERPORT=13281", "AAFLOCALPORT=13282", "MASTERSERVERADDR=127.0.0.1", "MASTERSERVERPORT=13280",
                                    "MASTERSERVERKRYPT=" & EDKey, "MASTERSERVERUSER=slave", "MASTERSERVERPASSWORT=slavepw", "MASTERSERVERGRPRI=1")
@@ -293,7 +293,7 @@ Public Class VerbundTests
     End Sub
 
     <Fact>
-    Public Sub S15_TLSListenerMitEigenemZertifikatOhneDateiFehlerImLog()
+    Public Sub TLSListenerMitEigenemZertifikatOhneDateiFehlerImLog()
         ' Eigenes Zertifikat (Mono liest PKCS#12 mit 3DES)
         Dim Verz As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "MITAROTest_" & Guid.NewGuid.ToString("N"))).FullName
         For Each A In {"req -x509 -newkey rsa:2048 -nodes -keyout k.pem -out c.pem -subj /CN=localhost -days 2",
