@@ -83,7 +83,7 @@ Public Class NetzwerkTests
         Srv.AuthorizeClient(ID(1), "bert")
         ' Schlüssel "" = unverschlüsselt
         Srv.SendToAllClients("L1", "G1|$|$", "", 10, , "xxx")
-        Srv.SendToAllClients("L2" & vbCrLf, "", "", 10, 0, "xxx")
+        Srv.SendToAllClients("L2" & vbCrLf, "", "", 10, NetServer.MsgType.Data, "xxx")
         Srv.SendToAllClients("L3", "", "", 90, , ID(0))
         Srv.SendToAllClients("ENDE" & vbCrLf)
         For i As Integer = 0 To 2
