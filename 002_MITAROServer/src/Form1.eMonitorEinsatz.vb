@@ -63,12 +63,12 @@ Partial Public Class Form1
             If Not EKS2.Contains("null") Then Einsatz.StichwortID2 = EKS2
         End If
 
-        Dim STeXt2 = HTMLtoText(XtractFirstLeer(E, "<Stichwort2>", "</Stichwort2>"))
+        Dim SText2 = HTMLtoText(XtractFirstLeer(E, "<Stichwort2>", "</Stichwort2>"))
         ' A second keyword text longer than 5 characters becomes the primary one. Texts and IDs
         ' are swapped together so each text keeps its own ID.
-        If STeXt2.Length > 5 Then
+        If SText2.Length > 5 Then
             Einsatz.StichwortText2 = Einsatz.StichwortText
-            Einsatz.StichwortText = STeXt2
+            Einsatz.StichwortText = SText2
             Dim tmpSW As String = Einsatz.StichwortID
             Einsatz.StichwortID = Einsatz.StichwortID2
             Einsatz.StichwortID2 = tmpSW
@@ -189,8 +189,8 @@ Partial Public Class Form1
             Next
 
             Dim AlarmX = XtractFirstLeer(E, "<Alarmierungen>", "</Alarmierungen>")
-            Dim ALarm = XtractXMLall(AlarmX, "<Alarmierung>", "</Alarmierung>")
-            For Each Al In ALarm
+            Dim Alarme = XtractXMLall(AlarmX, "<Alarmierung>", "</Alarmierung>")
+            For Each Al In Alarme
                 Dim alarmtext = XtractFirstLeer(Al, "<Alarmzeit>", "</Alarmzeit>")
                 ' Alarms attach to a measure only by an exact match of the time text. Codes
                 ' already contained in Codierung, including as a substring, are not added again. A
