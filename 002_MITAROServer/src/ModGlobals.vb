@@ -15,10 +15,10 @@ Module ModGlobals
 
     Public LocalPort As Integer = 12001
 
-    Public Delimiter As Char = Chr(&H7CS)
-    Public Delimiter2 As Char = Chr(&H1EUS)
-    Public DelimiterR As Char = Chr(&H2FS)
-    Public Delimiter2R As Char = Chr(&H32S)
+    Public Delimiter As Char = Chr(&H7C)
+    Public Delimiter2 As Char = Chr(&H1E)
+    Public DelimiterR As Char = Chr(&H2F)
+    Public Delimiter2R As Char = Chr(&H32)
 
     Public LogKey As String = "<LOG_KEY>"
     Public SMTPKey As String = "<SMTP_KEY>"
