@@ -3,7 +3,6 @@ Imports System.Net.Mail
 Imports System.Net.Sockets
 Imports System.Security.Cryptography
 Imports System.Web.Script.Serialization
-Imports MITARO_Server.ModExtensions
 Imports MITARO_Server.TCPsck
 Imports System.Security.Principal
 
@@ -119,10 +118,10 @@ Partial Public Class Form1
     Private Sub ProcDiveraEinsatz(E As Divera_EinsatzV2, GrPri As String, GrRW As String, GrRO As String)
 
         Dim EM As New EDokuClass
-        Dim tempX As String = ""
+        Dim tempStrasse As String = ""
         Dim tempS As String = ""
-        Dim tempH As String = ""
-        Dim tempE As String = ""
+        Dim tempOrt As String = ""
+        Dim tempHausnummer As String = ""
 
 
         EM.LstReferenz = E.id.ToString
@@ -185,15 +184,15 @@ Partial Public Class Form1
                 tempS = E.address
                 If E.address.Contains(",") Then
                     Dim AT() As String = Split(E.address, ",")
-                    tempH = AT(1).Trim
+                    tempOrt = AT(1).Trim
                     tempS = AT(0).Trim
                     If tempS.Contains(" ") Then
-                        tempX = tempS.Substring(0, tempS.LastIndexOf(" ")).Trim
-                        tempE = tempS.Substring(tempS.LastIndexOf(" ")).Trim
+                        tempStrasse = tempS.Substring(0, tempS.LastIndexOf(" ")).Trim
+                        tempHausnummer = tempS.Substring(tempS.LastIndexOf(" ")).Trim
                     End If
-                    EM.Ort = tempH
-                    EM.Strasse = tempX
-                    EM.Hausnummer = tempE
+                    EM.Ort = tempOrt
+                    EM.Strasse = tempStrasse
+                    EM.Hausnummer = tempHausnummer
                 End If
             End If
 
@@ -322,7 +321,7 @@ Partial Public Class Form1
                 If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
 
                 DiveraTarget = EinsatzGruppen(EM.EID)
-                s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 111, 0, "xxx")
+                s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 111, TCPsck.NetServer.MsgType.Data, "xxx")
 
                 If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then
                     ' The master server gets the record encrypted with MasterServerKey; the tablet
@@ -340,7 +339,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "DIVERA") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 11, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 11, TCPsck.NetServer.MsgType.Data, "xxx")
 
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then
                         MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
@@ -352,7 +351,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "DIVERA") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 12, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 12, TCPsck.NetServer.MsgType.Data, "xxx")
 
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then
                         MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
@@ -364,7 +363,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 13, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 13, TCPsck.NetServer.MsgType.Data, "xxx")
 
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
                 End If
@@ -376,7 +375,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 14, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 14, TCPsck.NetServer.MsgType.Data, "xxx")
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
                 End If
             End If
@@ -388,7 +387,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 15, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 15, TCPsck.NetServer.MsgType.Data, "xxx")
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
                 End If
             End If
@@ -397,7 +396,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 10, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 10, TCPsck.NetServer.MsgType.Data, "xxx")
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
                 End If
             End If
@@ -408,7 +407,7 @@ Partial Public Class Form1
             If ProcDataEMon(DiveraData, "") > 1 Then
                 LogWrite(DiveraData, "")
                 If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 16, 0, "xxx")
+                s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 16, TCPsck.NetServer.MsgType.Data, "xxx")
                 If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
             End If
 
@@ -420,7 +419,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 18, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 18, TCPsck.NetServer.MsgType.Data, "xxx")
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
                 End If
             End If
@@ -431,7 +430,7 @@ Partial Public Class Form1
             If ProcDataEMon(DiveraData, "") > 1 Then
                 LogWrite(DiveraData, "")
                 If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 104, 0, "xxx")
+                s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 104, TCPsck.NetServer.MsgType.Data, "xxx")
                 If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
             End If
 
@@ -440,7 +439,7 @@ Partial Public Class Form1
                 If ProcDataEMon(DiveraData, "") > 1 Then
                     LogWrite(DiveraData, "")
                     If Not DiveraData.EndsWith(vbCrLf) Then DiveraData &= vbCrLf
-                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 27, 0, "xxx")
+                    s.SendToAllClients(DiveraData, DiveraTarget, edServerKey, 27, TCPsck.NetServer.MsgType.Data, "xxx")
                     If IsNothing(MasterCl) = False AndAlso MasterCl.IsConnected Then MasterCl.SendData(Encrypt(DiveraData, MasterServerKey))
                 End If
             End If

@@ -92,7 +92,7 @@ Partial Public Class Form1
             Dim wb As New CGWebClient
             wb.Tile = "eMonitor"
             wb.Filename = ""
-            wb.ULRorg = eMonitorURL
+            wb.URLorg = eMonitorURL
             wb.OvlNum = 0
             wb.RetryCnt = 0
             wb.CookieContainer.Add(CookieJar)
@@ -116,7 +116,7 @@ Partial Public Class Form1
 
         wb = sender
         Dim OvlNum = 1
-        CookieJar = wb.CookieContainer.GetCookies(New Uri(wb.ULRorg))
+        CookieJar = wb.CookieContainer.GetCookies(New Uri(wb.URLorg))
         If Not e.Cancelled Then
             If Not e.Error Is Nothing Then
                 If e.Error.Message.Contains("(404)") Then
@@ -130,7 +130,7 @@ Partial Public Class Form1
                 StatuseMonitor(Now.ToString("HH:mm:ss") & " - LEIS Fehler (C)")
             Else
                 Try
-                    Dim XML As String = System.Text.UTF8Encoding.UTF8.GetString(CType(e.Result, Byte()))
+                    Dim XML As String = System.Text.UTF8Encoding.UTF8.GetString(e.Result)
                     If XML.Contains("<Wartung>false</Wartung>") = True Then
                         ProcXMLeMonitor(XML, OvlNum)
                     ElseIf XML.Contains("<Wartung>true</Wartung>") = True Then
@@ -156,7 +156,7 @@ Partial Public Class Form1
             Dim wb As New CGWebClient
             wb.Tile = "NBXziel"
             wb.Filename = ""
-            wb.ULRorg = url
+            wb.URLorg = url
             wb.OvlNum = Num
             wb.RetryCnt = 0
             AddHandler wb.DownloadDataCompleted, AddressOf Me.wbCompletedNBXzielXML
@@ -179,11 +179,11 @@ Partial Public Class Form1
                 ErrLogWrite("wbNBXzielXML-Err: " & e.Error.ToString)
                 If wb.RetryCnt = 0 Then
                     wb.RetryCnt += 1
-                    wb.DownloadDataAsync(New Uri(wb.ULRorg))
+                    wb.DownloadDataAsync(New Uri(wb.URLorg))
                 End If
             Else
                 Try
-                    Dim XML As String = System.Text.Encoding.Default.GetString(CType(e.Result, Byte()))
+                    Dim XML As String = System.Text.Encoding.Default.GetString(e.Result)
 
                 Catch ex As Exception
                     ErrLogWrite("wbCompletedNBXzielXML:" & ex.ToString)
@@ -504,7 +504,7 @@ Partial Public Class Form1
     Public Sub GetURLAsyncFS(ByVal URL As String, ByVal AuthToken As String)          '21.1.2022
         Dim wb As New CGWebClient
         Try
-            wb.ULRorg = URL
+            wb.URLorg = URL
             wb.RetryCnt = 0
             AddHandler wb.DownloadStringCompleted, AddressOf Me.wbCompletedURL
             wb.Timeout = 8000
@@ -534,7 +534,7 @@ Partial Public Class Form1
         Try
 
             wb = New CGWebClient
-            wb.ULRorg = URL
+            wb.URLorg = URL
             wb.RetryCnt = 0
             AddHandler wb.DownloadStringCompleted, AddressOf Me.wbCompletedURL
             wb.Timeout = 8000

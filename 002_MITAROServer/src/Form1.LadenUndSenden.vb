@@ -237,8 +237,7 @@ Partial Public Class Form1
         If Not Verz.EndsWith("\") Then Verz = Verz & "\"
         If Not My.Computer.FileSystem.DirectoryExists(Verz) Then My.Computer.FileSystem.CreateDirectory(Verz)
 
-        Dim dirnfo As String = Verz
-        Dim di As New IO.DirectoryInfo(dirnfo)
+        Dim di As New IO.DirectoryInfo(Verz)
         Dim aryFi As IO.FileInfo() = di.GetFiles("20*.mitaro")
         Dim fi As IO.FileInfo
         Dim newEinsatz As Boolean = False
@@ -347,7 +346,7 @@ Partial Public Class Form1
                 For i As Integer = LBound(Paket, 2) To UBound(Paket, 2)
                     If Paket(PKNr, i) IsNot Nothing Then
                         ' The group arguments limit which connected clients receive each packet.
-                        s.SendToAllClients(Paket(PKNr, i) & vbCrLf, GrPRI, GrRW, GrRO, edServerKey, 0, 3)
+                        s.SendToAllClients(Paket(PKNr, i) & vbCrLf, GrPRI, GrRW, GrRO, edServerKey, 0, TCPsck.NetServer.MsgType.Sync)
                         Sleep(1)
                     Else
                         Exit For

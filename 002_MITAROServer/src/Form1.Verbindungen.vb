@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports System.Threading
-Imports MITARO_Server.TCPsckClient
 Imports MITARO_Server.TCPsck
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Net.Security
@@ -241,16 +240,16 @@ Partial Public Class Form1
             If (Format > 9 And Format < 91) Or (Format > 100 And Format < 900) Then
                 ret = ProcData(lData, True, MasterServerGrPri, MasterServerGrRW, MasterServerGrRO, True, "")
                 If (ret > 9 And ret < 91) Or (ret > 100 And ret < 900) Then
-                    Dim EHBPS As String = EinsatzGruppen(EID)
+                    Dim EGruppen As String = EinsatzGruppen(EID)
                     If ret <> 90 Then LogWrite(lData, "")
                     If Not lData.EndsWith(vbCrLf) Then lData += vbCrLf
-                    s.SendToAllClients(lData, EHBPS, edServerKey, ret, 0, "xxx")
+                    s.SendToAllClients(lData, EGruppen, edServerKey, ret, TCPsck.NetServer.MsgType.Data, "xxx")
                 End If
             End If
 
             If Format = 3 Then 'Monitor
-                Dim EHBPS As String = EinsatzGruppen(EID)
-                s.SendToAllClients(lData, EHBPS, edServerKey, ret, 0, "xxx")
+                Dim EGruppen As String = EinsatzGruppen(EID)
+                s.SendToAllClients(lData, EGruppen, edServerKey, ret, TCPsck.NetServer.MsgType.Data, "xxx")
             End If
         Catch ex As Exception
             ErrLogWrite("PreProcDataMaster: " + ex.ToString)
@@ -356,8 +355,7 @@ Partial Public Class Form1
                     If Reqb(0).ToLower = "lon" Then Loc.X = Val(Reqb(1).Replace(",", "."))
                     If Reqb(0).ToLower = "age" Then Zeit = Now.AddSeconds(-Val(Reqb(1)))
                     If Reqb(0).ToLower = "time" Then
-                        Dim sampleDate As DateTime = New DateTime(1970, 1, 1, 0, 0, 0, 0)
-                        Zeit = sampleDate.AddSeconds(Val(Reqb(1))).ToLocalTime
+                        Zeit = New DateTime(1970, 1, 1, 0, 0, 0, 0).AddSeconds(Val(Reqb(1))).ToLocalTime
                     End If
                 End If
             Next

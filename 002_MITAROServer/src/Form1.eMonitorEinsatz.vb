@@ -63,12 +63,12 @@ Partial Public Class Form1
             If Not EKS2.Contains("null") Then Einsatz.StichwortID2 = EKS2
         End If
 
-        Dim STeXt2 = HTMLtoText(XtractFirstLeer(E, "<Stichwort2>", "</Stichwort2>"))
+        Dim SText2 = HTMLtoText(XtractFirstLeer(E, "<Stichwort2>", "</Stichwort2>"))
         ' A second keyword text longer than 5 characters becomes the primary one. Texts and IDs
         ' are swapped together so each text keeps its own ID.
-        If STeXt2.Length > 5 Then
+        If SText2.Length > 5 Then
             Einsatz.StichwortText2 = Einsatz.StichwortText
-            Einsatz.StichwortText = STeXt2
+            Einsatz.StichwortText = SText2
             Dim tmpSW As String = Einsatz.StichwortID
             Einsatz.StichwortID = Einsatz.StichwortID2
             Einsatz.StichwortID2 = tmpSW
@@ -189,8 +189,8 @@ Partial Public Class Form1
             Next
 
             Dim AlarmX = XtractFirstLeer(E, "<Alarmierungen>", "</Alarmierungen>")
-            Dim ALarm = XtractXMLall(AlarmX, "<Alarmierung>", "</Alarmierung>")
-            For Each Al In ALarm
+            Dim Alarme = XtractXMLall(AlarmX, "<Alarmierung>", "</Alarmierung>")
+            For Each Al In Alarme
                 Dim alarmtext = XtractFirstLeer(Al, "<Alarmzeit>", "</Alarmzeit>")
                 ' Alarms attach to a measure only by an exact match of the time text. Codes
                 ' already contained in Codierung, including as a substring, are not added again. A
@@ -374,7 +374,7 @@ Partial Public Class Form1
             LogWrite(EM111, "")
             If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
             LstGruppen = EinsatzGruppen(Einsatz.EID)
-            s.SendToAllClients(EM111, LstGruppen, edServerKey, 111, 0, "xxx")
+            s.SendToAllClients(EM111, LstGruppen, edServerKey, 111, TCPsck.NetServer.MsgType.Data, "xxx")
             If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
         End If
 
@@ -387,7 +387,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 11, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 11, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
             End If
         End If
@@ -397,7 +397,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 12, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 12, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
             End If
         End If
@@ -407,7 +407,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 13, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 13, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
             End If
         End If
@@ -417,7 +417,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 14, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 14, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
             End If
         End If
@@ -427,7 +427,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 15, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 15, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
             End If
         End If
@@ -436,7 +436,7 @@ Partial Public Class Form1
         If ProcDataEMon(EM111, "") > 1 Then
             LogWrite(EM111, "")
             If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-            s.SendToAllClients(EM111, LstGruppen, edServerKey, 16, 0, "xxx")
+            s.SendToAllClients(EM111, LstGruppen, edServerKey, 16, TCPsck.NetServer.MsgType.Data, "xxx")
             If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
         End If
 
@@ -446,7 +446,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 18, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 18, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
 
                 ' A coordinate message is added only when Fremd or Anfahrt coordinates were
@@ -470,7 +470,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 103, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 103, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
             End If
         End If
@@ -479,7 +479,7 @@ Partial Public Class Form1
         If ProcDataEMon(EM111, "") > 1 Then
             LogWrite(EM111, "")
             If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-            s.SendToAllClients(EM111, LstGruppen, edServerKey, 104, 0, "xxx")
+            s.SendToAllClients(EM111, LstGruppen, edServerKey, 104, TCPsck.NetServer.MsgType.Data, "xxx")
             If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
         End If
 
@@ -507,7 +507,7 @@ Partial Public Class Form1
             If ProcDataEMon(EM111, "") > 1 Then
                 LogWrite(EM111, "")
                 If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                s.SendToAllClients(EM111, LstGruppen, edServerKey, 27, 0, "xxx")
+                s.SendToAllClients(EM111, LstGruppen, edServerKey, 27, TCPsck.NetServer.MsgType.Data, "xxx")
                 If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
             End If
         End If
@@ -521,7 +521,7 @@ Partial Public Class Form1
                 If ProcDataEMon(EM111, "") > 1 Then
                     LogWrite(EM111, "")
                     If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                    s.SendToAllClients(EM111, LstGruppen, edServerKey, 51, 0, "xxx")
+                    s.SendToAllClients(EM111, LstGruppen, edServerKey, 51, TCPsck.NetServer.MsgType.Data, "xxx")
                     If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
                 End If
             Next
@@ -538,7 +538,7 @@ Partial Public Class Form1
                     If EM111 <> "" Then
                         LogWrite(EM111, "")
                         If Not EM111.EndsWith(vbCrLf) Then EM111 += vbCrLf
-                        s.SendToAllClients(EM111, LstGruppen, edServerKey, 42, 0, "xxx")
+                        s.SendToAllClients(EM111, LstGruppen, edServerKey, 42, TCPsck.NetServer.MsgType.Data, "xxx")
                         If MasterCl IsNot Nothing Then If MasterCl.IsConnected Then MasterCl.SendData(Encrypt(EM111, MasterServerKey))
                     End If
                 Next

@@ -86,7 +86,7 @@ Partial Public Class Form1
             ErrLogWrite("AAFClientConnected:" & ex.ToString)
         End Try
     End Sub
-    Private Sub sdisAFF(Mess As String) Handles sAAF.ClientDisconnected
+    Private Sub sdisAAF(Mess As String) Handles sAAF.ClientDisconnected
     End Sub
     Private Sub sdataAAF(Data As String) Handles sAAF.ClientDataReceived
         Try
@@ -452,7 +452,7 @@ Partial Public Class Form1
         Try
             UpstrTCl.EndConnect(ar)
             ReDim UpstrDataCl(UpstrTCl.ReceiveBufferSize)
-            UpstrTCl.GetStream.BeginRead(UpstrDataCl, 0, CInt(UpstrTCl.ReceiveBufferSize), New AsyncCallback(AddressOf UpstreamAAFReceiveMessage), Nothing)  ' начало считывания с потока
+            UpstrTCl.GetStream.BeginRead(UpstrDataCl, 0, UpstrTCl.ReceiveBufferSize, New AsyncCallback(AddressOf UpstreamAAFReceiveMessage), Nothing)  ' начало считывания с потока
             UpstreamAAFServerConnectTime = Now
             UpstreamAAFServerStatus = 1
 
