@@ -5,7 +5,7 @@ Imports MITARO
 
 ''' <summary>
 ''' Meldungen, Einheiten/Personal/Material/Aufträge/Patienten, Export/Import, Druck, Geocodierung,
-''' Entfernung und Wetter der Einsatzdokumentation (C6-C8, C10, C11). Die zweite Partei ist der
+''' Entfernung und Wetter der Einsatzdokumentation. Die zweite Partei ist der
 ''' TestClient T der Umgebung (Station TESTB) am echten Server im selben Testhost.
 ''' </summary>
 Public Class BerichtTests
@@ -37,9 +37,9 @@ Public Class BerichtTests
         Return String.Join(",", L.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(Nr).Text).OrderBy(Function(t) t))
     End Function
 
-    ' C6: Meldung im Client schreiben, eine von T empfangen, diese bearbeiten und die eigene löschen
+    ' Meldung im Client schreiben, eine von T empfangen, diese bearbeiten und die eigene löschen
     <Fact>
-    Public Sub C6_MeldungenSchreibenBearbeitenLoeschenUeberDenServer()
+    Public Sub MeldungenSchreibenBearbeitenLoeschenUeberDenServer()
         Using U = NeuerEinsatz(13520)
             Dim D As FrmEDoku = U.F.FrmEDoku
             D.cmbMeldungTyp.Text = "Lage" : D.cmbMeldungAbschnitt.Text = "1: " : D.cmbMeldungSender.Text = "LeitSt" : D.cmbMeldungEmpf.Text = "EinsatzL"
@@ -66,10 +66,10 @@ Public Class BerichtTests
         End Using
     End Sub
 
-    ' C6: doppelte Zustellung, Löschschlüssel mit leerem Kreis-Feld, Abschnittsfilter, gelöschte
+    ' Doppelte Zustellung, Löschschlüssel mit leerem Kreis-Feld, Abschnittsfilter, gelöschte
     ' Meldungen, Sprache (Stand-in SpeechLib) und Ton (Sound.PlaySound)
     <Fact>
-    Public Sub C6_FilterGeloeschteDoppelteSpracheUndTon()
+    Public Sub FilterGeloeschteDoppelteSpracheUndTon()
         Dim Ton As String = EDMeldungSound
         Using U = NeuerEinsatz(0)
             Dim D As FrmEDoku = U.F.FrmEDoku
@@ -107,10 +107,10 @@ Public Class BerichtTests
         EDMeldungSound = Ton
     End Sub
 
-    ' C7: Einheit, Person, Material und Auftrag aus ihren Fenstern zu T; Änderung, Löschung und
+    ' Einheit, Person, Material und Auftrag aus ihren Fenstern zu T; Änderung, Löschung und
     ' Patient von T in die Fenster; Statuszeit einer Einheit und "Zeiten bei Einheiten"
     <Fact>
-    Public Sub C7_DatensaetzeAusDenFensternUeberDenServer()
+    Public Sub DatensaetzeAusDenFensternUeberDenServer()
         Using U = NeuerEinsatz(13530)
             Dim D As FrmEDoku = U.F.FrmEDoku
             Dim Fo = MITARO.My.MyProject.Forms
@@ -163,10 +163,10 @@ Public Class BerichtTests
         End Using
     End Sub
 
-    ' C7: Status 3 eines Fahrzeugs von einer AAF-Gegenstelle des Servers kommt über die
+    ' Status 3 eines Fahrzeugs von einer AAF-Gegenstelle des Servers kommt über die
     ' Statusverbindung von Form1 in FMScoll und setzt die S3-Zeit der Einheit im offenen Einsatz
     <Fact>
-    Public Sub C7_FahrzeugstatusUeberDieStatusverbindung()
+    Public Sub FahrzeugstatusUeberDieStatusverbindung()
         Using U = NeuerEinsatz(13540), A As New TestClient(13541, AAFKey)
             U.T.Sende(Zeile(U.EID, "TESTB", 42, "LF 1" & D2 & "1/8" & D2 & "0: " & D2 & "61110111" & String.Concat(Enumerable.Repeat(D2, 12))))
             Assert.True(Warte(Function() ConnectedServer = 1 AndAlso EDAkt.Einheiten.Any(Function(x) x IsNot Nothing AndAlso x.StartsWith("LF 1"))))
@@ -177,9 +177,9 @@ Public Class BerichtTests
         End Using
     End Sub
 
-    ' C8: JSON in die Zwischenablage und in den Exportdialog, XML- und CSV-Datei
+    ' JSON in die Zwischenablage und in den Exportdialog, XML- und CSV-Datei
     <Fact>
-    Public Sub C8_ExportJsonXmlCsv()
+    Public Sub ExportJsonXmlCsv()
         Using U = NeuerEinsatz(0)
             Dim D As FrmEDoku = U.F.FrmEDoku
             EDAkt.EinsatzNr = "E-1" : EDAkt.Ort = "Musterstadt" : EDAkt.Strasse = "Hauptstraße" : EDAkt.Hausnummer = "3"
@@ -220,9 +220,9 @@ Public Class BerichtTests
         End Using
     End Sub
 
-    ' C8: eine Datei im Leitungsformat (Einsatzexport des Servers) als neuer Einsatz und in den offenen
+    ' Eine Datei im Leitungsformat (Einsatzexport des Servers) als neuer Einsatz und in den offenen
     <Fact>
-    Public Sub C8_ImportAlsNeuerEinsatzUndInDenOffenen()
+    Public Sub ImportAlsNeuerEinsatzUndInDenOffenen()
         Using U = NeuerEinsatz(13540)
             Dim D As FrmEDoku = U.F.FrmEDoku
             File.WriteAllLines("imp.mitaro", {"ALT1|01.02.26 10:00:00|X|11|+|Beispielstadt", "ALT1|01.02.26 10:00:00|X|15|+|Brand klein*B1",
@@ -245,9 +245,9 @@ Public Class BerichtTests
         End Using
     End Sub
 
-    ' C10: der Bericht über PrintDocument1 (BeginPrint/PrintPage) auf Bitmaps: Kopf, Felder, Meldungen, mehrere Seiten
+    ' Der Bericht über PrintDocument1 (BeginPrint/PrintPage) auf Bitmaps: Kopf, Felder, Meldungen, mehrere Seiten
     <Fact>
-    Public Sub C10_DruckSeitenMitKopfFeldernUndMeldungen()
+    Public Sub DruckSeitenMitKopfFeldernUndMeldungen()
         Using U = NeuerEinsatz(0)
             Dim D As FrmEDoku = U.F.FrmEDoku
             EDAkt.StichwortText = "Brand Wohnung" : EDAkt.Ort = "Musterstadt" : EDAkt.Strasse = "Hauptstraße" : EDAkt.Hausnummer = "3" : EDAkt.Lage = "Rauch im 2. OG"
@@ -286,10 +286,10 @@ Public Class BerichtTests
         End Using
     End Sub
 
-    ' C11 und Felder ohne eigenen Sender: Geocodierung, Entfernung und Wetter vom Stand-in
-    ' stubs/Geodienst, Ende jetzt; Einsatz-Nr., Lage, Kostenpflicht, Sondersignal, Meldender
+    ' Geocodierung, Entfernung und Wetter vom Stand-in stubs/Geodienst, Ende jetzt und die Felder
+    ' ohne eigenen Sender: Einsatz-Nr., Lage, Kostenpflicht, Sondersignal, Meldender
     <Fact>
-    Public Sub C11_GeocodeEntfernungWetterEndeUndFelderUeberDenServer()
+    Public Sub GeocodeEntfernungWetterEndeUndFelderUeberDenServer()
         Dim Alt = {GeoCodeURL, WetterURL, WetterAPIKey, AdrWache}
         Dim Dienst As Process = StarteStandIn("Geodienst", "13552")
         Try

@@ -2,7 +2,7 @@ Imports System.IO
 Imports netDumbster.smtp
 
 ''' <summary>
-''' Einsatzdokumentation des Clients gegen den echten Server im selben Testhost (C2-C5, C9, C13).
+''' Einsatzdokumentation des Clients gegen den echten Server im selben Testhost.
 ''' Die zweite Partei ist ein TestClient des Servers (Station TEST02), hinter der Lizenzprüfung
 ''' freigeschaltet.
 ''' </summary>
@@ -36,7 +36,7 @@ Public Class DokuTests
     End Function
 
     <Fact>
-    Public Sub C2_VerbindungZeigtOfflineOnlineUndLizenz()
+    Public Sub VerbindungZeigtOfflineOnlineUndLizenz()
         Using U As New Umgebung(13401)
             Dim F = U.Starte(Freigabe:=False)
             Dim Folge As New List(Of String)
@@ -47,7 +47,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub C2_FalschesPasswortHinterDerLizenzZeigtPasswort()
+    Public Sub FalschesPasswortHinterDerLizenzZeigtPasswort()
         Using U As New Umgebung(13403)
             Dim F = U.Starte(Pass:="falsch")
             ' Keep-alive (99) wie nach 120 s ohne Senden: die nicht angemeldete Verbindung bekommt UNAUTHORIZED
@@ -57,7 +57,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub C3C4_EinsatzAusDerListeOeffnenUndBearbeiten()
+    Public Sub EinsatzAusDerListeOeffnenUndBearbeiten()
         Using U As New Umgebung(13405)
             Dim F = EinsatzOeffnen(U, "admin", "geheim")
             Dim D = F.FrmEDoku
@@ -89,7 +89,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub C4_LeserBekommtNowrite()
+    Public Sub LeserBekommtNowrite()
         ' Der Leser hat nur Leserecht in Gruppe 1; die zweite Partei gibt den Einsatz der Gruppe 1
         Using U As New Umgebung(13407, "USER=admin|geheim|4|1" & vbCrLf & "USER=leser|lesen|2|||1")
             Dim F = EinsatzOeffnen(U, "leser", "lesen", Zeile(U.EID, "TEST02", 111, "1" & Chr(30) & Chr(30)))
@@ -100,7 +100,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub C5_ZeilenDerAnderenParteiErscheinenInFeldernListenUndLive()
+    Public Sub ZeilenDerAnderenParteiErscheinenInFeldernListenUndLive()
         Using U As New Umgebung(13409)
             Dim D = EinsatzOeffnen(U, "admin", "geheim").FrmEDoku
             D.mnuFenLive.PerformClick()
@@ -119,7 +119,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub C13_SchliessenMeldetDenTeilnehmerAb()
+    Public Sub SchliessenMeldetDenTeilnehmerAb()
         Using U As New Umgebung(13411)
             Dim F = EinsatzOeffnen(U, "admin", "geheim")
             ' Mit dem Keep-alive gehört die zweite Partei keinem Einsatz an: der Server meldet ihr
@@ -156,7 +156,7 @@ Public Class DokuTests
     End Sub
 
     <Fact>
-    Public Sub C9_EinsatzmailGehtAlsTyp8AnDenServer()
+    Public Sub EinsatzmailGehtAlsTyp8AnDenServer()
         Using Smtp = SimpleSmtpServer.Start(13419), U As New Umgebung(13413, "SMTPSERVER=127.0.0.1", "SMTPPORT=13419", "SMTPSSL=0", "SMTPFROM=server@example.org")
             Dim F = EinsatzOeffnen(U, "admin", "geheim", Zeile(U.EID, "TEST02", 15, "Brand"))
             ' MAIL1 bei der Anmeldung schaltet den Menüpunkt frei

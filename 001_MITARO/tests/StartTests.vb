@@ -4,10 +4,10 @@ Imports System.Net.Sockets
 
 Public Class StartTests
 
-    ' Start (C1): Hauptfenster liest die Konfiguration aus dem Arbeitsordner und öffnet die
+    ' Start: Hauptfenster liest die Konfiguration aus dem Arbeitsordner und öffnet die
     ' Einsatzdokumentation mit Einsatzliste; ohne Server zeigt der Status OFFLINE.
     <Fact>
-    Public Sub C1_HauptfensterOeffnetEinsatzdokumentationOffline()
+    Public Sub HauptfensterOeffnetEinsatzdokumentationOffline()
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
         Dim Port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port

@@ -3,7 +3,7 @@ Imports System.Drawing
 Imports System.Drawing.Printing
 
 ''' <summary>
-''' TEL-Modul (C12) hinter der Lizenzprüfung: FrmTEL_MDI wird direkt geöffnet. Der offene Einsatz
+''' TEL-Modul hinter der Lizenzprüfung: FrmTEL_MDI wird direkt geöffnet. Der offene Einsatz
 ''' TEL1 ist ein TEL-Einsatz; seine Teileinsätze kommen von der zweiten Partei T (TestClient am
 ''' echten Server im selben Testhost), die auch jede Änderung des Clients empfängt.
 ''' </summary>
@@ -79,7 +79,7 @@ Public Class TELTests
     ' eine Meldung des Teileinsatzes; ein anderer Einsatz aus der Einsatzliste schließt FrmTEL_MDI
     ' und verbirgt btnTEL
     <Fact>
-    Public Sub C12_MDIZeigtTeileinsaetzeMitEinheitenNachStatus()
+    Public Sub MDIZeigtTeileinsaetzeMitEinheitenNachStatus()
         Try
             Dim Alt = Now.AddMinutes(-5)
             Oeffne(13601, "SUB1$SUB2", False, Sub1(Einheit("A3", 3, Alt), Einheit("G11", 11, Alt)).Concat({Zeile("SUB2", "TEST02", 15, "B2"), Zeile("SUB2", "TEST02", 42, Einheit("B5", 3, Alt))}).ToArray)
@@ -117,7 +117,7 @@ Public Class TELTests
     ' Ziehen Einsatz -> Dispo setzt 11 (zugeteilt), Dispo -> Einsatz setzt 3 im Teileinsatz und
     ' im offenen Einsatz; jede Änderung erreicht T
     <Fact>
-    Public Sub C12_ZiehenZwischenDenListenSetztStatusUndSendet()
+    Public Sub ZiehenZwischenDenListenSetztStatusUndSendet()
         Try
             Dim Alt = Now.AddMinutes(-5)
             Dim F = Oeffne(13603, "SUB1", True, Sub1(Einheit("A3", 3, Alt), Einheit("G11", 11, Alt)))
@@ -136,7 +136,7 @@ Public Class TELTests
 
     ' Stichwort, Ort, Straße, Beginn, Ende (mit Meldung BEENDET), Lage und Maßnahmen erreichen T
     <Fact>
-    Public Sub C12_FelderErreichenDieZweitePartei()
+    Public Sub FelderErreichenDieZweitePartei()
         Try
             Dim F = Oeffne(13605, "SUB1", True, Sub1())
             Eingabe(F.cmbStichwort, "B2*17")
@@ -165,7 +165,7 @@ Public Class TELTests
     ' Ende jetzt: 17, Lagesymbol 61, Meldung BEENDET; die noch aktive Einheit geht nach "Ja" im
     ' Teileinsatz und im offenen Einsatz auf Status 1 zur Endezeit
     <Fact>
-    Public Sub C12_EndeJetztMeldetUndGibtAktiveEinheitenFrei()
+    Public Sub EndeJetztMeldetUndGibtAktiveEinheitenFrei()
         Try
             Dim F = Oeffne(13607, "SUB1", True, Sub1(Einheit("HLF", 3, Now.AddMinutes(-5), "40123456")))
             EDAkt.Einheiten(0) = Einheit("HLF", 3, Now.AddMinutes(-5), "40123456")
@@ -187,7 +187,7 @@ Public Class TELTests
 
     ' Neue Meldung: FrmTEL_Meldung öffnet mit Teileinsatz und Zeit, Speichern sendet 51 in TEL1
     <Fact>
-    Public Sub C12_NeueMeldungZumTeileinsatz()
+    Public Sub NeueMeldungZumTeileinsatz()
         Try
             Dim F = Oeffne(13609, "SUB1", True, Sub1())
             F.tabEinsatzbericht.SelectedIndex = 3
@@ -210,7 +210,7 @@ Public Class TELTests
     ' Geocodieren über den Stand-in stubs/Geodienst: Ziel 18 und Lagesymbol 61 mit der Priorität;
     ' ohne Straße setzt der Knopf das Ziel von Hand auf die Kartenmitte
     <Fact>
-    Public Sub C12_GeocodierenUndZielVonHand()
+    Public Sub GeocodierenUndZielVonHand()
         Dim Alt As String = GeoCodeURL
         Dim Dienst As Process = StarteStandIn("Geodienst", "13699")
         Try
@@ -238,7 +238,7 @@ Public Class TELTests
 
     ' Lagesymbol am Ziel (61 mit Symbol, Größe, Drehung, Name, Bemerkung) und Ziel auf der Karte
     <Fact>
-    Public Sub C12_LagesymbolUndZielAufDerKarte()
+    Public Sub LagesymbolUndZielAufDerKarte()
         Try
             Dim F = Oeffne(13619, "SUB1", True, Sub1())
             F.tabEinsatzbericht.SelectedIndex = 1
@@ -257,7 +257,7 @@ Public Class TELTests
     ' Einsatzauftrag: der Knopf öffnet den Druckdialog (hier abgebrochen) mit dem Dokument, dessen
     ' Seite hier auf ein A4-Bild (100 dpi) geht: Kartenausschnitt mit Ziel im Kartenrahmen oben rechts
     <Fact>
-    Public Sub C12_EinsatzauftragMitKartenausschnitt()
+    Public Sub EinsatzauftragMitKartenausschnitt()
         Dim Abbruch As New Timer With {.Interval = 1000}
         AddHandler Abbruch.Tick, Sub()
                                      For Each B In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal And x.Text = "Print").SelectMany(Function(x) x.Controls.OfType(Of Button)).ToList
