@@ -88,7 +88,7 @@ Partial Public Class FrmEDoku
                 ' Zeit_Bis is written only when the end lies after the start.
                 If EDAkt.ZeitEnde > EDAkt.ZeitBeginn Then exportFile.WriteLine("      <Zeit_Bis>" & EDAkt.ZeitEnde.ToString("s") & "</Zeit_Bis>")
                 If EDAkt.LstReferenz <> "" Then exportFile.WriteLine("      <Leitstellen_Nr>" & EDAkt.LstReferenz & "</Leitstellen_Nr>")
-                Dim EditiereName As String = ""
+                Dim EinsatzleiterName As String = ""
                 ExportStr2 = ExportStr2 & vbTab & "<Personal>"
                 For i As Integer = LBound(EDAkt.Personal) To UBound(EDAkt.Personal)
                     If Not EDAkt.Personal(i) Is Nothing Then
@@ -137,7 +137,7 @@ Partial Public Class FrmEDoku
                             End If
                             ' If several persons match, the last one wins. The full name without
                             ' the number is used.
-                            If Aufgabe = "EL" Or Aufgabe.ToLower.Contains("einsatzlei") Then EditiereName = DPName
+                            If Aufgabe = "EL" Or Aufgabe.ToLower.Contains("einsatzlei") Then EinsatzleiterName = DPName
                             If Info <> "" Then
                                 ExportStr2 = ExportStr2 & vbNewLine & vbTab & vbTab & vbTab & "<Infotext>" & Info.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Infotext>"
                             End If
@@ -153,7 +153,7 @@ Partial Public Class FrmEDoku
                     End If
                 Next
                 ExportStr2 = ExportStr2 & vbNewLine & vbTab & "</Personal>"
-                If EditiereName <> "" Then exportFile.WriteLine("      <Einsatzleiter>" & EditiereName & "</Einsatzleiter>")
+                If EinsatzleiterName <> "" Then exportFile.WriteLine("      <Einsatzleiter>" & EinsatzleiterName & "</Einsatzleiter>")
                 If EDAkt.MeldenderName <> "" Then exportFile.WriteLine("      <Alarmgeber>" & EDAkt.MeldenderName.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Alarmgeber>")
                 exportFile.WriteLine("      <Alarmstichwort>" & Stichwort.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "'") & "</Alarmstichwort>")
                 exportFile.WriteLine("      <Einsatzort>")

@@ -22,14 +22,14 @@ Partial Public Class FrmTEL_Einsatz
         ' Format follows the current culture, so a decimal comma is replaced by the dot the URL
         ' needs. For example, centre 50.0 N / 8.0 E gives bounds=49.4,7.3|50.6,8.7.
         Dim GeoCodeUrlBias As String = "&bounds=" & Format(tmpPos.Y - 0.6F, "").Replace(",", ".") & "," & Format(tmpPos.X - 0.7F, "").Replace(",", ".") & "|" & Format(tmpPos.Y + 0.6F, "").Replace(",", ".") & "," & Format(tmpPos.X + 0.7F, "").Replace(",", ".")
-        Dim ULR As String = GeoCodeURL & "?address=" & FixURL(AddrNach) & "&region=de" & "&sensor=false" & GeoCodeUrlBias & "&key=" & GoogleGeoCodeAPIKey
+        Dim GeoURL As String = GeoCodeURL & "?address=" & FixURL(AddrNach) & "&region=de" & "&sensor=false" & GeoCodeUrlBias & "&key=" & GoogleGeoCodeAPIKey
         Try
             Dim wbf As New CGWebClient
             ' Tile carries the incident ID to the completion handler, which looks the incident up
             ' again there. The incident may be gone by then, and the result is then dropped.
             wbf.Tile = EID
             wbf.Filename = ""
-            wbf.ULRorg = ULR
+            wbf.ULRorg = GeoURL
             wbf.OvlNum = 0
             wbf.RetryCnt = 0
             ' The handler is attached before DownloadDataAsync starts, so the completion cannot be
@@ -39,7 +39,7 @@ Partial Public Class FrmTEL_Einsatz
             wbf.Proxy = HTTPProxy
             wbf.Encoding = System.Text.Encoding.UTF8
             wbf.Headers.Add("Accept-Language: de-de,en-us;q=0.7,en;q=0.3")
-            wbf.DownloadDataAsync(New Uri(ULR))
+            wbf.DownloadDataAsync(New Uri(GeoURL))
         Catch ex As Exception
 
         End Try

@@ -857,7 +857,7 @@ Module ModGlobals
 
         Dim zEntf As Double
 
-        Dim liPih As New SortedList
+        Dim Hydranten As New SortedList
         Try
             If My.Computer.FileSystem.FileExists(ObjektDatei) Then
                 FStream = New StreamReader(ObjektDatei, System.Text.Encoding.Default)
@@ -876,7 +876,7 @@ Module ModGlobals
                                 If zEntf <= MaxEntf Then
                                     ZNr += 1
                                     Try
-                                        liPih.Add(CInt(zEntf * 10000), "_13,H," & WertY.ToString("0.00000", New Globalization.CultureInfo("en-US")) & "," & WertX.ToString("0.00000", New Globalization.CultureInfo("en-US")))
+                                        Hydranten.Add(CInt(zEntf * 10000), "_13,H," & WertY.ToString("0.00000", New Globalization.CultureInfo("en-US")) & "," & WertX.ToString("0.00000", New Globalization.CultureInfo("en-US")))
                                     Catch ex As Exception
                                     End Try
                                 End If
@@ -885,10 +885,10 @@ Module ModGlobals
                     End If
 
                 Loop
-                Dim Ends As Integer = liPih.Count - 1
+                Dim Ends As Integer = Hydranten.Count - 1
                 If Ends > 15 Then Ends = 15
                 For i As Integer = 0 To Ends
-                    Antw &= liPih.GetValueList()(i).ToString
+                    Antw &= Hydranten.GetValueList()(i).ToString
                 Next
                 FStream.Close()
             End If
