@@ -253,8 +253,7 @@ Partial Public Class FrmEDoku
                                 Dim DT As String() = Split(ML(0), " ")
                                 ' Quotes inside the message and the other quoted fields are
                                 ' doubled so the quoted CSV fields stay intact.
-                                Dim MS As String = ML(6).Replace("""", """""")
-                                exportFile.WriteLine(DT(0) & CSVsep & DT(1) & CSVsep & """" & ML(2).Replace("""", """""") & """" & CSVsep & """" & ML(3).Replace("""", """""") & """" & CSVsep & """" & ML(4).Replace("""", """""") & """" & CSVsep & """" & ML(5).Replace("""", """""") & """" & CSVsep & """" & MS & """")
+                                exportFile.WriteLine(DT(0) & CSVsep & DT(1) & CSVsep & """" & ML(2).Replace("""", """""") & """" & CSVsep & """" & ML(3).Replace("""", """""") & """" & CSVsep & """" & ML(4).Replace("""", """""") & """" & CSVsep & """" & ML(5).Replace("""", """""") & """" & CSVsep & """" & ML(6).Replace("""", """""") & """")
                             End If
                         End If
                     End If

@@ -19,8 +19,7 @@ Partial Public Class FrmEDoku
         ' caller until it returns, so messages are handled one at a time in arrival order. A
         ' message box opened below also holds up the receiving thread.
         If Me.InvokeRequired Then
-            Dim d As New ProcDataDelegate(AddressOf ProcData)
-            Me.Invoke(d, New Object() {T})
+            Me.Invoke(New ProcDataDelegate(AddressOf ProcData), New Object() {T})
         Else
 
             ' Text without Delimiter is ignored entirely.

@@ -548,8 +548,7 @@ Module ModGlobals
     End Function
 
     Public Function FzgName(ByVal FMSKenn As String) As String
-        Dim IndL As Integer = LBound(Fzg)
-        For i As Integer = IndL To UBound(Fzg)
+        For i As Integer = LBound(Fzg) To UBound(Fzg)
             If Fzg(i) Is Nothing Then Exit For
             If Fzg(i).FMS = FMSKenn Then Return Fzg(i).Name
         Next
@@ -557,8 +556,7 @@ Module ModGlobals
     End Function
 
     Public Function FzgFunkrufName(ByVal FMSKenn As String) As String
-        Dim IndL As Integer = LBound(Fzg)
-        For i As Integer = IndL To UBound(Fzg)
+        For i As Integer = LBound(Fzg) To UBound(Fzg)
             If Fzg(i) Is Nothing Then Exit For
             If Fzg(i).FMS = FMSKenn Then Return Fzg(i).Funkrufname
         Next
@@ -566,8 +564,7 @@ Module ModGlobals
     End Function
 
     Public Function FzgKennungAusFunkrufName(ByVal Funkrufname As String) As String
-        Dim IndL As Integer = LBound(Fzg)
-        For i As Integer = IndL To UBound(Fzg)
+        For i As Integer = LBound(Fzg) To UBound(Fzg)
             If Fzg(i) Is Nothing Then Exit For
             If Fzg(i).Funkrufname = Funkrufname And Fzg(i).FMS IsNot Nothing Then Return Fzg(i).FMS
             If Fzg(i).Name = Funkrufname And Fzg(i).FMS IsNot Nothing Then Return Fzg(i).FMS
@@ -585,8 +582,7 @@ Module ModGlobals
 
     Public Function EListeNr(ByVal EIDx As String) As Integer
         Dim frei As Integer = -1
-        Dim IndL As Integer = LBound(EListe)
-        For i As Integer = IndL To UBound(EListe)
+        For i As Integer = LBound(EListe) To UBound(EListe)
             If Not EListe(i) Is Nothing Then
                 If EListe(i).EID = EIDx Then Return i
             Else
@@ -903,8 +899,7 @@ Module ModGlobals
 
 
     Public Function PersFktFuehrung(ByVal FktName As String) As Integer
-        Dim IndL As Integer = LBound(edPersFunkt)
-        For c As Integer = IndL To UBound(edPersFunkt)
+        For c As Integer = LBound(edPersFunkt) To UBound(edPersFunkt)
             If edPersFunkt(c) Is Nothing = False Then
                 If edPersFunkt(c).Name = FktName Then Return edPersFunkt(c).Fuehrung
             End If
@@ -913,8 +908,7 @@ Module ModGlobals
     End Function
 
     Public Function PersFktFarbe(ByVal FktName As String) As Color
-        Dim IndL As Integer = LBound(edPersFunkt)
-        For c As Integer = IndL To UBound(edPersFunkt)
+        For c As Integer = LBound(edPersFunkt) To UBound(edPersFunkt)
             If edPersFunkt(c) Is Nothing = False Then
                 If edPersFunkt(c).Name = FktName Then Return edPersFunkt(c).Farbe
             End If
@@ -923,8 +917,7 @@ Module ModGlobals
     End Function
 
     Public Function PersFktFarbeDef(ByVal FktName As String, ByVal DefaultColor As Color) As Color
-        Dim IndL As Integer = LBound(edPersFunkt)
-        For c As Integer = IndL To UBound(edPersFunkt)
+        For c As Integer = LBound(edPersFunkt) To UBound(edPersFunkt)
             If edPersFunkt(c) Is Nothing = False Then
                 If edPersFunkt(c).Name = FktName Then Return edPersFunkt(c).Farbe
             End If
@@ -1236,7 +1229,7 @@ Module ModGlobals
     End Function
 
     Public Function StringToDbl6(ByVal Value As String) As Double
-        Return CDbl(StringToInt(Value) / 1000000.0)
+        Return StringToInt(Value) / 1000000.0
     End Function
 
     Public Function DblToString2(ByVal Value As Double) As String
@@ -1244,7 +1237,7 @@ Module ModGlobals
     End Function
 
     Public Function StringToDbl2(ByVal Value As String) As Double
-        Return CDbl(StringToInt(Value) / 100.0)
+        Return StringToInt(Value) / 100.0
     End Function
 
     Public Function IntToString(ByVal value As Integer, Optional sLen As Integer = 3) As String
