@@ -159,7 +159,7 @@ Partial Public Class FrmEDoku
         EDAkt.ZielE = G(0).CoordE
         EDAkt.ZielPrecision = G(0).Precision
         lblZiel.Text = EDAkt.ZielN.ToString("00.0000") & "° N" & vbNewLine & EDAkt.ZielE.ToString("00.0000") & "° O"
-        SendeUpdate(18)
+        SendeUpdate(eDataType.Ziel)
     End Sub
 
     ''' <summary>Entfernung von der Wache zum Ziel (Koordinaten, sonst Adresse) als Typ 25.</summary>

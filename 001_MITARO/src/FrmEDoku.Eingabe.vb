@@ -261,7 +261,7 @@ Partial Public Class FrmEDoku
             EDAkt.StichwortText = cmbStichwort.Text.Trim
             ' The field code is added to the update list as well as sent at once.
             EDUpdatesZuSenden = EDUpdatesZuSenden & "#15#"
-            SendeUpdate(15, EDAkt.StichwortText)
+            SendeUpdate(eDataType.Stichwort, EDAkt.StichwortText)
         End If
     End Sub
     Private Sub cmbOrt_Leave(sender As Object, e As System.EventArgs) Handles cmbOrt.Leave
@@ -283,7 +283,7 @@ Partial Public Class FrmEDoku
             Next
             EDAkt.Ort = cmbOrt.Text.Trim
             EDUpdatesZuSenden = EDUpdatesZuSenden & "#11#"
-            SendeUpdate(11)
+            SendeUpdate(eDataType.edOrt)
 
             'Koords abfragen
             For i As Integer = LBound(Orte) To UBound(Orte)
@@ -299,7 +299,7 @@ Partial Public Class FrmEDoku
                     EDAkt.ZielN = EinsatzTempZiel.Y
                     EDAkt.ZielE = EinsatzTempZiel.X
                     EDAkt.ZielPrecision = EinsatzTempZielPrecision
-                    SendeUpdate(18)
+                    SendeUpdate(eDataType.Ziel)
                     Exit For
                 End If
             Next
@@ -337,7 +337,7 @@ Partial Public Class FrmEDoku
                     EDAkt.ZielN = EinsatzTempZiel.Y
                     EDAkt.ZielE = EinsatzTempZiel.X
                     EDAkt.ZielPrecision = EinsatzTempZielPrecision
-                    SendeUpdate(18)
+                    SendeUpdate(eDataType.Ziel)
                 End If
 
             Catch

@@ -141,13 +141,13 @@ Partial Public Class FrmEDoku
         If EDAkt.Strasse <> "" Then SendeUpdate(12)
         If EDAkt.Hausnummer <> "" Then SendeUpdate(13)
         If EDAkt.Text <> "" Then SendeUpdate(14)
-        If EDAkt.StichwortText <> "" Then SendeUpdate(15)
+        If EDAkt.StichwortText <> "" Then SendeUpdate(eDataType.Stichwort)
         ' A year of 2007 or earlier means the time was never set. The same cut-off as the status
         ' times is used.
         If EDAkt.ZeitBeginn.Year > 2007 Then SendeUpdate(16)
         ' Both coordinates must be non-zero, so a target with only one axis is not sent.
-        If EDAkt.ZielN <> 0 And EDAkt.ZielE <> 0 Then SendeUpdate(18)
-        If EDAkt.Ort <> "" Then SendeUpdate(11)
+        If EDAkt.ZielN <> 0 And EDAkt.ZielE <> 0 Then SendeUpdate(eDataType.Ziel)
+        If EDAkt.Ort <> "" Then SendeUpdate(eDataType.edOrt)
         ' The sections are reset to the defaults after the incident fields have been sent.
         EDAkt.Abschnitte(0) = EDVorgabenAbschnitt(0)
         EDAkt.Abschnitte(1) = EDVorgabenAbschnitt(1)

@@ -62,7 +62,7 @@ Partial Public Class FrmTEL_Einsatz
                         ' Coordinates are sent as integer millionths of a degree, e.g. 51.234567
                         ' becomes 51234567. CInt rounds, and overflows only beyond about 2147.48
                         ' degrees.
-                        FrmEDoku.SendeUpdate(EDL.EID, 18, CInt(EDL.ZielN * 1000000).ToString & Delimiter2 &
+                        FrmEDoku.SendeUpdate(EDL.EID, eDataType.Ziel, CInt(EDL.ZielN * 1000000).ToString & Delimiter2 &
                                              CInt(EDL.ZielE * 1000000) & Delimiter2 &
                                              EDL.ZielPrecision.ToString, "", "")
                     End If

@@ -97,7 +97,7 @@ Partial Public Class FrmTEL_Einsatz
                                 ' Coordinates are sent as whole micro-degrees: 50.1234567 ×
                                 ' 1000000 gives 50123457 after CInt rounding. Int32 holds ±2147°,
                                 ' which is ample for latitude and longitude.
-                                Form1.FrmEDoku.SendeUpdate(tmpeinsatz.EID, 18, CInt(tmpeinsatz.ZielN * 1000000).ToString & Delimiter2 & CInt(tmpeinsatz.ZielE * 1000000) & Delimiter2 & tmpeinsatz.ZielPrecision.ToString, "", "")
+                                Form1.FrmEDoku.SendeUpdate(tmpeinsatz.EID, eDataType.Ziel, CInt(tmpeinsatz.ZielN * 1000000).ToString & Delimiter2 & CInt(tmpeinsatz.ZielE * 1000000) & Delimiter2 & tmpeinsatz.ZielPrecision.ToString, "", "")
                                 ' Field order is fixed and the string ends with a trailing
                                 ' Delimiter2.
                                 Dim ENSstr As String = tmpeinsatz.EID & Delimiter2 & CInt(tmpeinsatz.ZielN * 1000000).ToString & Delimiter2 & CInt(tmpeinsatz.ZielE * 1000000).ToString & Delimiter2 & Prio & Delimiter2 & "100" & Delimiter2 & "0" & Delimiter2 & tmpeinsatz.StichwortText.Trim & Delimiter2 & Format(tmpeinsatz.Ort & ", " & tmpeinsatz.Strasse.Trim & " " & tmpeinsatz.Hausnummer, "").Trim & Delimiter2
@@ -140,7 +140,7 @@ Partial Public Class FrmTEL_Einsatz
                 btnLageKarteAnzeigen.Visible = True
             End If
             ' Sent even when a coordinate is zero.
-            Form1.FrmEDoku.SendeUpdate(tmpeinsatz.EID, 18, CInt(tmpeinsatz.ZielN * 1000000).ToString & Delimiter2 & CInt(tmpeinsatz.ZielE * 1000000) & Delimiter2 & tmpeinsatz.ZielPrecision.ToString, "", "")
+            Form1.FrmEDoku.SendeUpdate(tmpeinsatz.EID, eDataType.Ziel, CInt(tmpeinsatz.ZielN * 1000000).ToString & Delimiter2 & CInt(tmpeinsatz.ZielE * 1000000) & Delimiter2 & tmpeinsatz.ZielPrecision.ToString, "", "")
             If MapImage IsNot Nothing Then MapImage.Dispose() : MapImage = Nothing
         End If
     End Sub
