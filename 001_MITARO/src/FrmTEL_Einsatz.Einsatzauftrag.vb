@@ -22,14 +22,14 @@ Partial Public Class FrmTEL_Einsatz
         ' Format follows the current culture, so a decimal comma is replaced by the dot the URL
         ' needs. For example, centre 50.0 N / 8.0 E gives bounds=49.4,7.3|50.6,8.7.
         Dim GeoCodeUrlBias As String = "&bounds=" & Format(tmpPos.Y - 0.6F, "").Replace(",", ".") & "," & Format(tmpPos.X - 0.7F, "").Replace(",", ".") & "|" & Format(tmpPos.Y + 0.6F, "").Replace(",", ".") & "," & Format(tmpPos.X + 0.7F, "").Replace(",", ".")
-        Dim ULR As String = GeoCodeURL & "?address=" & FixURL(AddrNach) & "&region=de" & "&sensor=false" & GeoCodeUrlBias & "&key=" & GoogleGeoCodeAPIKey
+        Dim GeoURL As String = GeoCodeURL & "?address=" & FixURL(AddrNach) & "&region=de" & "&sensor=false" & GeoCodeUrlBias & "&key=" & GoogleGeoCodeAPIKey
         Try
             Dim wbf As New CGWebClient
             ' Tile carries the incident ID to the completion handler, which looks the incident up
             ' again there. The incident may be gone by then, and the result is then dropped.
             wbf.Tile = EID
             wbf.Filename = ""
-            wbf.URLorg = ULR
+            wbf.URLorg = GeoURL
             wbf.OvlNum = 0
             wbf.RetryCnt = 0
             ' The handler is attached before DownloadDataAsync starts, so the completion cannot be
@@ -39,7 +39,7 @@ Partial Public Class FrmTEL_Einsatz
             wbf.Proxy = HTTPProxy
             wbf.Encoding = System.Text.Encoding.UTF8
             wbf.Headers.Add("Accept-Language: de-de,en-us;q=0.7,en;q=0.3")
-            wbf.DownloadDataAsync(New Uri(ULR))
+            wbf.DownloadDataAsync(New Uri(GeoURL))
         Catch ex As Exception
 
         End Try
@@ -97,7 +97,7 @@ Partial Public Class FrmTEL_Einsatz
                                 ' Coordinates are sent as whole micro-degrees: 50.1234567 ×
                                 ' 1000000 gives 50123457 after CInt rounding. Int32 holds ±2147°,
                                 ' which is ample for latitude and longitude.
-                                Form1.FrmEDoku.SendeUpdate(tmpeinsatz.EID, 18, CInt(tmpeinsatz.ZielN * 1000000).ToString & Delimiter2 & CInt(tmpeinsatz.ZielE * 1000000) & Delimiter2 & tmpeinsatz.ZielPrecision.ToString, "", "")
+                                Form1.FrmEDoku.SendeUpdate(tmpeinsatz.EID, eDataType.Ziel, CInt(tmpeinsatz.ZielN * 1000000).ToString & Delimiter2 & CInt(tmpeinsatz.ZielE * 1000000) & Delimiter2 & tmpeinsatz.ZielPrecision.ToString, "", "")
                                 ' Field order is fixed and the string ends with a trailing
                                 ' Delimiter2.
                                 Dim ENSstr As String = tmpeinsatz.EID & Delimiter2 & CInt(tmpeinsatz.ZielN * 1000000).ToString & Delimiter2 & CInt(tmpeinsatz.ZielE * 1000000).ToString & Delimiter2 & Prio & Delimiter2 & "100" & Delimiter2 & "0" & Delimiter2 & tmpeinsatz.StichwortText.Trim & Delimiter2 & Format(tmpeinsatz.Ort & ", " & tmpeinsatz.Strasse.Trim & " " & tmpeinsatz.Hausnummer, "").Trim & Delimiter2
@@ -140,7 +140,7 @@ Partial Public Class FrmTEL_Einsatz
                 btnLageKarteAnzeigen.Visible = True
             End If
             ' Sent even when a coordinate is zero.
-            Form1.FrmEDoku.SendeUpdate(tmpeinsatz.EID, 18, CInt(tmpeinsatz.ZielN * 1000000).ToString & Delimiter2 & CInt(tmpeinsatz.ZielE * 1000000) & Delimiter2 & tmpeinsatz.ZielPrecision.ToString, "", "")
+            Form1.FrmEDoku.SendeUpdate(tmpeinsatz.EID, eDataType.Ziel, CInt(tmpeinsatz.ZielN * 1000000).ToString & Delimiter2 & CInt(tmpeinsatz.ZielE * 1000000) & Delimiter2 & tmpeinsatz.ZielPrecision.ToString, "", "")
             If MapImage IsNot Nothing Then MapImage.Dispose() : MapImage = Nothing
         End If
     End Sub
