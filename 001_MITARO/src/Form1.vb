@@ -57,6 +57,7 @@ Public Class Form1
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles Me.Load
         LoadConfig(FileNameConfig)
+        OrteLaden()
         TimerStatus.Start()
         FzgTagUpdate()
         SetzeKontextMenuKarte()
@@ -169,6 +170,8 @@ Public Class Form1
                         Case "SERVER2ADR" : Server2Adr = Wert
                         Case "SERVER2PORT" : Server2Port = CInt(Val(Wert))
                         Case "KRYPTSTATUS" : AAFServerKey = Wert
+                        Case "URLORTE" : URLOrte = Wert
+                        Case "URLORTSLISTE" : URLOrtsliste = Wert
                     End Select
                 End If
             Next
@@ -176,6 +179,34 @@ Public Class Form1
             ErrLogWrite("LoadConfig " & filename & ": " & ex.Message)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Lädt einmal beim Start die Orte (URLOrte, Zeilen Ort;N;E) und die Straßen (URLOrtsliste,
+    ''' Zeilen Ort;Straße;Info;N;E, Zahlen mit "."). Ohne Eintrag oder bei Fehler bleiben sie leer.
+    ''' </summary>
+    Private Sub OrteLaden()
+        Try
+            Dim Zeilen() As String = OrtslisteLaden(URLOrte)
+            For i As Integer = 0 To Math.Min(UBound(Zeilen), UBound(Orte))
+                Dim f() As String = Zeilen(i).Split(";"c)
+                Orte(i) = New OrtClass With {.Ort = f(0).Trim, .OrtLC = LCase(f(0).Trim), .CoordN = Val(f(1)), .CoordE = Val(f(2))}
+            Next
+        Catch ex As Exception
+            ErrLogWrite("OrteLaden " & URLOrte & ": " & ex.Message)
+        End Try
+        Try
+            OrteStr = OrtslisteLaden(URLOrtsliste).Select(Function(z) z.Split(";"c)).Select(Function(f) New OrtStrClass With {.Ort = f(0).Trim, .Strasse = f(1).Trim, .Info = f(2).Trim, .CoordN = Val(f(3)), .CoordE = Val(f(4))}).ToArray
+        Catch ex As Exception
+            ErrLogWrite("OrteLaden " & URLOrtsliste & ": " & ex.Message)
+        End Try
+    End Sub
+
+    Private Function OrtslisteLaden(URL As String) As String()
+        If URL = "" Then Return {}
+        Using webClient As New CGWebClient() With {.Timeout = 3000, .Proxy = HTTPProxy, .Encoding = System.Text.Encoding.UTF8}
+            Return webClient.DownloadString(URL).Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        End Using
+    End Function
 
     Private Sub EDokuZeigen() Handles mniEDoku.Click, mniKC_Einsatz.Click
         FrmEDoku.Show()

@@ -16,10 +16,10 @@ Module ClientTestHilfe
     ''' Startet Form1 mit dravaZa.cfg (Server 127.0.0.1:Port, Statusverbindung Port + 1, Benutzer
     ''' und Passwort). Freigabe: hinter der Lizenzprüfung übernimmt FrmEDoku eine schon verbundene
     ''' Verbindung, die wie in Freischalten mit den Aufrufen eines gewährten Logins freigeschaltet
-    ''' ist (ein falsches Passwort ergibt dabei AuthLevel 0).
+    ''' ist (ein falsches Passwort ergibt dabei AuthLevel 0). Cfg: weitere Zeilen der Konfiguration.
     ''' </summary>
-    Public Function StarteClient(S As MITARO_Server.Form1, Port As Integer, User As String, Pass As String, Freigabe As Boolean) As MITARO.Form1
-        File.WriteAllLines("dravaZa.cfg", {"EDSERVER1ADR=127.0.0.1", "EDSERVER1PORT=" & Port, "KRYPT=" & EDKey, "EDUSERNAME=" & User, "EDPASSWORT=" & Pass, "CHATUSERNAME=Client 1", "SERVER1ADR=127.0.0.1", "SERVER1PORT=" & Port + 1, "KRYPTSTATUS=" & AAFKey})
+    Public Function StarteClient(S As MITARO_Server.Form1, Port As Integer, User As String, Pass As String, Freigabe As Boolean, Optional Cfg() As String = Nothing) As MITARO.Form1
+        File.WriteAllLines("dravaZa.cfg", {"EDSERVER1ADR=127.0.0.1", "EDSERVER1PORT=" & Port, "KRYPT=" & EDKey, "EDUSERNAME=" & User, "EDPASSWORT=" & Pass, "CHATUSERNAME=Client 1", "SERVER1ADR=127.0.0.1", "SERVER1PORT=" & Port + 1, "KRYPTSTATUS=" & AAFKey}.Concat(If(Cfg, {})))
         Dim C As New MITARO.TCPClientAHK
         If Freigabe Then
             C.Connect("127.0.0.1", Port)
@@ -46,6 +46,9 @@ Module ClientTestHilfe
         MITARO.ModGlobals.EinsatzColl.Clear()
         MITARO.ModGlobals.FMScoll.Clear()
         MITARO.ModGlobals.MailServerAvailable = 0
+        Array.Clear(MITARO.ModGlobals.Orte, 0, MITARO.ModGlobals.Orte.Length)
+        MITARO.ModGlobals.OrteStr = {}
+        MITARO.ModGlobals.URLOrte = "" : MITARO.ModGlobals.URLOrtsliste = ""
     End Sub
 
     Private Sub Meldungen_Tick(sender As Object, e As EventArgs) Handles Meldungen.Tick
@@ -83,8 +86,8 @@ Friend Class Umgebung
     End Sub
 
     ''' <summary>Startet den Client; mit Server und Freigabe hinter der Lizenzprüfung freigeschaltet.</summary>
-    Public Function Starte(Optional User As String = "admin", Optional Pass As String = "geheim", Optional Freigabe As Boolean = True) As MITARO.Form1
-        F = StarteClient(S, If(Port = 0, 13599, Port), User, Pass, Freigabe And Port > 0)
+    Public Function Starte(Optional User As String = "admin", Optional Pass As String = "geheim", Optional Freigabe As Boolean = True, Optional Cfg() As String = Nothing) As MITARO.Form1
+        F = StarteClient(S, If(Port = 0, 13599, Port), User, Pass, Freigabe And Port > 0, Cfg)
         Return F
     End Function
 

@@ -88,6 +88,24 @@ Public Class DokuTests
         End Using
     End Sub
 
+    ' Orte und Straßen aus den Beispiellisten (file-URL): Ort und Straße in anderer Schreibung
+    ' verlassen übernimmt ihre Schreibung, füllt die Straßen und sendet ihre Koordinaten als Ziel (18)
+    <Fact>
+    Public Sub OrteUndStrassenAusDenListenSetzenDasZiel()
+        Using U As New Umgebung(13417)
+            Dim Liste = Function(Name As String) New Uri(Projektpfad("001_MITARO", "beispiel", Name)).AbsoluteUri
+            Dim D = U.Starte(Cfg:={"URLORTE=" & Liste("Orte.txt"), "URLORTSLISTE=" & Liste("Ortsliste.txt")}).FrmEDoku
+            MITARO.My.MyProject.Forms.FrmEDokuEListe.btnNeu.PerformClick()
+            Assert.Contains("Neudorf", D.cmbOrt.Items.Cast(Of String))
+            Eingabe(D.cmbOrt, "beispieldorf")
+            Assert.Equal("Beispieldorf", D.cmbOrt.Text)
+            Assert.Equal({"Hauptstraße", "Schulweg"}, D.cmbStrasse.Items.Cast(Of String))
+            Assert.NotNull(U.T.Lies("|18|+|50241100" & Chr(30) & "9233700" & Chr(30) & "0"))
+            Eingabe(D.cmbStrasse, " schulweg ")
+            Assert.NotNull(U.T.Lies("|18|+|50240200" & Chr(30) & "9235000" & Chr(30) & "1"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub LeserBekommtNowrite()
         ' Der Leser hat nur Leserecht in Gruppe 1; die zweite Partei gibt den Einsatz der Gruppe 1
