@@ -263,7 +263,7 @@ Partial Public Class FrmEDoku
                                 cmbStrasse.Items.Clear()
 
                                 For i As Integer = LBound(OrteStr) To UBound(OrteStr)
-                                    If OrteStr(i).Ort = EDAkt.Ort Then
+                                    If LCase(OrteStr(i).Ort) = LCase(EDAkt.Ort) Then
                                         If Not cmbStrasse.Items.Contains(OrteStr(i).Strasse) Then
                                             cmbStrasse.Items.Add(OrteStr(i).Strasse)
                                         End If
@@ -742,7 +742,7 @@ Partial Public Class FrmEDoku
                                 cmbStrasse.Items.Clear()
 
                                 For i As Integer = LBound(OrteStr) To UBound(OrteStr)
-                                    If OrteStr(i).Ort = EDAkt.Ort Then
+                                    If LCase(OrteStr(i).Ort) = LCase(EDAkt.Ort) Then
                                         If Not cmbStrasse.Items.Contains(OrteStr(i).Strasse) Then
                                             cmbStrasse.Items.Add(OrteStr(i).Strasse)
                                         End If

@@ -94,13 +94,19 @@ Public Class DokuTests
     Public Sub OrteUndStrassenAusDenListenSetzenDasZiel()
         Using U As New Umgebung(13417)
             Dim Liste = Function(Name As String) New Uri(Projektpfad("001_MITARO", "beispiel", Name)).AbsoluteUri
-            Dim D = U.Starte(Cfg:={"URLORTE=" & Liste("Orte.txt"), "URLORTSLISTE=" & Liste("Ortsliste.txt")}).FrmEDoku
+            Dim F = U.Starte(Cfg:={"URLORTE=" & Liste("Orte.txt"), "URLORTSLISTE=" & Liste("Ortsliste.txt")})
+            Dim D = F.FrmEDoku
             MITARO.My.MyProject.Forms.FrmEDokuEListe.btnNeu.PerformClick()
             Assert.Contains("Neudorf", D.cmbOrt.Items.Cast(Of String))
-            Eingabe(D.cmbOrt, "beispieldorf")
+            ' Getippt wie vom Benutzer: ins Textfeld der Box, ohne dass sie den Listeneintrag wählt
+            CType(Wert(D.cmbOrt, "textbox_ctrl"), TextBox).Text = "beispieldorf"
+            Rufe(D.cmbOrt, "OnLeave", EventArgs.Empty)
             Assert.Equal("Beispieldorf", D.cmbOrt.Text)
             Assert.Equal({"Hauptstraße", "Schulweg"}, D.cmbStrasse.Items.Cast(Of String))
             Assert.NotNull(U.T.Lies("|18|+|50241100" & Chr(30) & "9233700" & Chr(30) & "0"))
+            ' Das Echo der Zeilen (11 wie getippt) baut die Straßenliste neu auf
+            Assert.True(Warte(Function() ZuSenden(F).Count = 0))
+            Assert.Equal({"Hauptstraße", "Schulweg"}, D.cmbStrasse.Items.Cast(Of String))
             Eingabe(D.cmbStrasse, " schulweg ")
             Assert.NotNull(U.T.Lies("|18|+|50240200" & Chr(30) & "9235000" & Chr(30) & "1"))
         End Using
